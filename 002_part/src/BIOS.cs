@@ -34,7 +34,7 @@ public class BIOS {
 						// occurrence removed.
 						int i = T.FullName.IndexOf("Plugin.");
 						if (i != -1) {
-							puller.WriteLine(T.FullName.Replace("Plugin.", "") + ":" + flist[q].Replace(AppPath + @"bin\", ""));
+							puller.WriteLine(T.FullName.Replace("Plugin.", "") + ":" + Path.GetFileName(flist[q]));
 						}
 					} catch {}
 				}

@@ -1,0 +1,70 @@
+#!/bin/bash
+# Builds every part, lays the device tree out under out/ and runs the tests.
+#   ./build.sh          build, lay out, test
+#   ./build.sh layout   build and lay out only
+# BUILD_DIR (default build/) and OUT (default out/) move the build and the tree elsewhere.
+set -eo pipefail
+here=$(cd "$(dirname "$0")" && pwd)
+export BUILD_DIR=${BUILD_DIR:-$here/build}
+OUT=${OUT:-$here/out}
+mkdir -p "$BUILD_DIR/wince"
+
+# The device stand-in (stubs/wince).
+gcc -shared -fPIC -O2 -Wall -Wno-array-parameter -o "$BUILD_DIR/wince/libwince.so" "$here/stubs/wince/wince.c" -ldl
+sed "s|@LIB@|$BUILD_DIR/wince/libwince.so|" "$here/stubs/wince/wince.config" > "$BUILD_DIR/wince/wince.config"
+
+dotnet build "$here/SimpleOS.slnx" -nologo -v q -clp:ErrorsOnly
+
+# The device tree: the base tree from the repo, then the programs where PLAN.md puts them.
+B=$BUILD_DIR/bin
+rm -rf "$OUT"
+mkdir -p "$OUT/bin" "$OUT/ce/Windows" "$OUT/ce/Temp"
+cp -r "$here/014_part/tree/." "$OUT/"
+touch "$OUT/ce/Windows/MSCOREE2_0.dll"
+put() { # put FILE DEST
+	if [ -f "$1" ]; then cp "$1" "$2"; else echo "layout: not built: $1" >&2; fi
+}
+put "$B/SimpleOS/SimpleOS.exe" "$OUT/"
+put "$B/BIOS/bios.vga" "$OUT/bin/"
+put "$B/IPKZ/ipkz.exe" "$OUT/bin/"
+put "$B/Kernel/kernel.exe" "$OUT/bin/"
+put "$B/Shutdown/shutdown.exe" "$OUT/bin/"
+put "$B/Reboot/reboot.exe" "$OUT/bin/"
+put "$B/Settings/Settings.sos" "$OUT/bin/"
+for p in MenuSync SimpleZip.Install ImageViewer.Install SimpleMail.Install SimpleOS.Install WiFi.Install; do
+	for f in "$B/$p"/*.ipkg; do put "$f" "$OUT/bin/"; done
+done
+for f in "$B"/*/*.dll; do
+	case $f in */Tests/*|*/MailTests/*) ;; *) put "$f" "$OUT/bin/";; esac
+done
+for f in SimpleOS.exe bin/Settings.sos; do cp "$BUILD_DIR/wince/wince.config" "$OUT/$f.config"; done
+
+# First start of the device: the installers put their packages in place, the scanner lists the plugins.
+for f in SimpleOS.ipkg MenuSync.ipkg SimpleZip.ipkg ImageViewer.ipkg SimpleMail.ipkg WiFi.ipkg; do
+	[ -f "$OUT/bin/$f" ] && TREE=$OUT "$here/run.sh" "bin/$f" </dev/null
+done
+TREE=$OUT "$here/run.sh" bin/bios.vga </dev/null
+echo "layout: $OUT"
+[ "${1:-all}" = layout ] && exit 0
+
+# The tests, each against its own copy of the tree.
+dotnet build "$here/tests/Tests.csproj" -nologo -v q -clp:ErrorsOnly
+dotnet build "$here/tests/Mail/MailTests.vbproj" -nologo -v q -clp:ErrorsOnly
+runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net4*/ | tail -1)
+status=0
+for t in Tests/Tests.dll MailTests/MailTests.dll; do
+	export SIMPLEOS_TREE=$BUILD_DIR/testtree
+	rm -rf "$SIMPLEOS_TREE"; cp -r "$OUT" "$SIMPLEOS_TREE"
+	TREE=$SIMPLEOS_TREE "$here/run.sh" --runner "$runner/xunit.console.exe" "$B/$t" -parallel none -noshadow -xml "$BUILD_DIR/$(basename "$t" .dll).xml" || status=1
+done
+python3 - "$BUILD_DIR"/Tests.xml "$BUILD_DIR"/MailTests.xml <<'PY' || true
+import sys, xml.etree.ElementTree as E
+p = f = s = 0
+for x in sys.argv[1:]:
+    try:
+        for a in E.parse(x).getroot().iter('assembly'):
+            p += int(a.get('passed')); f += int(a.get('failed')) + int(a.get('errors', 0)); s += int(a.get('skipped'))
+    except Exception: f += 1
+print(f"{p} passed, {f} failed, {s} skipped")
+PY
+exit $status

@@ -1,0 +1,10 @@
+#!/bin/bash
+# Starts a program of the device tree under Xvfb (a 480x640 screen) with the device stand-in:
+#   ./run.sh bin/kernel.exe Settings.About      (paths are relative to the tree, out/ by default)
+# TREE names another tree; --runner R runs R (a test runner) in the same setting.
+here=$(cd "$(dirname "$0")" && pwd)
+BUILD_DIR=${BUILD_DIR:-$here/build}
+tree=${TREE:-$here/out}
+if [ "$1" = --runner ]; then prog=$2; shift 2; else prog=$tree/$1; shift; fi
+exec xvfb-run -a -s "-screen 0 480x640x24" env WINCE_ROOT="$tree/ce" MONO_IOMAP=all \
+	LD_PRELOAD="$BUILD_DIR/wince/libwince.so" mono --debug "$prog" "$@"
