@@ -2,7 +2,8 @@
 # Builds every part, lays the device tree out under out/ and runs the tests.
 #   ./build.sh          build, lay out, test
 #   ./build.sh layout   build and lay out only
-# BUILD_DIR (default build/) and OUT (default out/) move the build and the tree elsewhere.
+# BUILD_DIR (default build/) and OUT (default out/) move the build and the tree elsewhere;
+# PROJECTS (paths of project files) builds only those, TESTS (test project files) runs only those.
 set -eo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 export BUILD_DIR=${BUILD_DIR:-$here/build}
@@ -13,7 +14,11 @@ mkdir -p "$BUILD_DIR/wince"
 gcc -shared -fPIC -O2 -Wall -Wno-array-parameter -o "$BUILD_DIR/wince/libwince.so" "$here/stubs/wince/wince.c" -ldl
 sed "s|@LIB@|$BUILD_DIR/wince/libwince.so|" "$here/stubs/wince/wince.config" > "$BUILD_DIR/wince/wince.config"
 
-dotnet build "$here/SimpleOS.slnx" -nologo -v q -clp:ErrorsOnly
+if [ -n "$PROJECTS" ]; then
+	for p in $PROJECTS; do dotnet build "$here/$p" -nologo -v q -clp:ErrorsOnly; done
+else
+	dotnet build "$here/SimpleOS.slnx" -nologo -v q -clp:ErrorsOnly
+fi
 
 # The device tree: the base tree from the repo, then the programs where PLAN.md puts them.
 B=$BUILD_DIR/bin
@@ -34,8 +39,8 @@ put "$B/Settings/Settings.sos" "$OUT/bin/"
 for p in MenuSync SimpleZip.Install ImageViewer.Install SimpleMail.Install SimpleOS.Install WiFi.Install; do
 	for f in "$B/$p"/*.ipkg; do put "$f" "$OUT/bin/"; done
 done
-for f in "$B"/*/*.dll; do
-	case $f in */Tests/*|*/MailTests/*) ;; *) put "$f" "$OUT/bin/";; esac
+for p in MessagingCE OpenNETCF OpenNETCF.Net ZipForge; do
+	for f in "$B/$p"/*.dll; do put "$f" "$OUT/bin/"; done
 done
 for f in SimpleOS.exe bin/Settings.sos; do cp "$BUILD_DIR/wince/wince.config" "$OUT/$f.config"; done
 
@@ -47,17 +52,19 @@ TREE=$OUT "$here/run.sh" bin/bios.vga </dev/null
 echo "layout: $OUT"
 [ "${1:-all}" = layout ] && exit 0
 
-# The tests, each against its own copy of the tree.
-dotnet build "$here/tests/Tests.csproj" -nologo -v q -clp:ErrorsOnly
-dotnet build "$here/tests/Mail/MailTests.vbproj" -nologo -v q -clp:ErrorsOnly
+# The tests: each test project runs against its own copy of the tree.
 runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net4*/ | tail -1)
 status=0
-for t in Tests/Tests.dll MailTests/MailTests.dll; do
-	export SIMPLEOS_TREE=$BUILD_DIR/testtree
-	rm -rf "$SIMPLEOS_TREE"; cp -r "$OUT" "$SIMPLEOS_TREE"
-	TREE=$SIMPLEOS_TREE "$here/run.sh" --runner "$runner/xunit.console.exe" "$B/$t" -parallel none -noshadow -xml "$BUILD_DIR/$(basename "$t" .dll).xml" || status=1
+results=()
+for proj in ${TESTS:-"$here"/tests/*/*.csproj "$here"/tests/*/*.vbproj}; do
+	name=$(basename "${proj%.*}")
+	dotnet build "$proj" -nologo -v q -clp:ErrorsOnly
+	export SIMPLEOS_TREE=$BUILD_DIR/testtree/$name
+	rm -rf "$SIMPLEOS_TREE"; mkdir -p "$(dirname "$SIMPLEOS_TREE")"; cp -r "$OUT" "$SIMPLEOS_TREE"
+	TREE=$SIMPLEOS_TREE "$here/run.sh" --runner "$runner/xunit.console.exe" "$B/$name/$name.dll" -parallel none -noshadow -xml "$BUILD_DIR/$name.xml" || status=1
+	results+=("$BUILD_DIR/$name.xml")
 done
-python3 - "$BUILD_DIR"/Tests.xml "$BUILD_DIR"/MailTests.xml <<'PY' || true
+python3 - "${results[@]}" <<'PY' || true
 import sys, xml.etree.ElementTree as E
 p = f = s = 0
 for x in sys.argv[1:]:
