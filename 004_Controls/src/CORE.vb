@@ -9,10 +9,10 @@ Module CORE
     Public HomeDir As String
     Public TMPVar As String
 
-    Dim x() As String
-    Dim y() As String
-    Dim xx() As String
-    Dim yy() As String
+    Public x() As Integer
+    Public y() As Integer
+    Public xx() As Integer
+    Public yy() As Integer
 
     Public StreamReader(0) As String
 

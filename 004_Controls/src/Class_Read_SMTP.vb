@@ -154,7 +154,7 @@ Class Inbox
     End Function
     Private Function cut1(ByRef f As String) As String
         Try
-            If InStr(f, Chr$(34), 0) <> 0 Then
+            If InStr(f, Chr(34), 0) <> 0 Then
                 f = f.Substring(2, f.IndexOf("<") - 4)
                 GoTo o
             End If
@@ -165,7 +165,7 @@ Class Inbox
         Catch ex As Exception
         End Try
 o:
-        f = f.Replace(Chr$(34), "")
+        f = f.Replace(Chr(34), "")
         cut1 = f
     End Function
     Private Sub IBox_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ibox.MouseMove
@@ -244,7 +244,7 @@ Class Outbox
     End Function
     Private Function cut1(ByRef f As String) As String
         Try
-            If InStr(f, Chr$(34), 0) <> 0 Then
+            If InStr(f, Chr(34), 0) <> 0 Then
                 f = f.Substring(2, f.IndexOf("<") - 4)
                 GoTo o
             End If
@@ -255,7 +255,7 @@ Class Outbox
         Catch ex As Exception
         End Try
 o:
-        f = f.Replace(Chr$(34), "")
+        f = f.Replace(Chr(34), "")
         cut1 = f
     End Function
 End Class

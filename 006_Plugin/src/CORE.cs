@@ -34,6 +34,101 @@ internal static class CORE
 	public static string[] StreamReader = new string[1];
 	public static ImageAttributes m_mattr = new ImageAttributes();
 	
+	public static void INIT()
+	{
+		// The body runs only once; after AppPath is set, later calls do nothing.
+		if (AppPath == null)
+		{
+			AppPath = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase);
+			AppPath = AppPath.Substring(0, AppPath.Length - 3);
+
+			if (Screen.PrimaryScreen.Bounds.Width > 479)
+			{
+				FontSize[0] = new Font("Arial", 5, FontStyle.Regular);
+				FontSize[1] = new Font("Arial", 6, FontStyle.Bold);
+			}
+			else
+			{
+				FontSize[0] = new Font("Arial", 9, FontStyle.Regular);
+				FontSize[1] = new Font("Arial", 8, FontStyle.Bold);
+			}
+
+			// tmp\user lists, one a line, TMPVar, HomeDir and ARTPath; without it they stay unset.
+			try
+			{
+				System.IO.StreamReader f = File.OpenText(AppPath + "tmp\\user");
+				TMPVar = f.ReadLine();
+				HomeDir = f.ReadLine();
+				ARTPath = f.ReadLine();
+				f.Close();
+			}
+			catch (Exception)
+			{
+			}
+
+			m_mattr.SetColorKey(Color.FromArgb(255, 0, 206), Color.FromArgb(255, 0, 206));
+		}
+	}
+
+	public static void ReadXY(string app, int ixy)
+	{
+		int i;
+		string key;
+		string[] myActions;
+
+		// A name containing a backslash is used as a path as it stands, and no fonts are loaded.
+		if (app.IndexOf("\\") == -1)
+		{
+			ImgPath = AppPath + "usr\\" + app + "\\";
+			app = AppPath + "usr\\" + app + ".conf";
+
+			for (i = 0; i <= 4; i++)
+			{
+				// Each fontN is "name,size,style", e.g. "Arial,9,1" gives Arial 9 pt Bold.
+				try
+				{
+					key = "font" + i;
+					myActions = ReadFromINI(ref app, ref key).Split(',');
+					FontSize[i] = new Font(myActions[0], Conversions.ToInteger(myActions[1]), (FontStyle) Conversions.ToInteger(myActions[2]));
+				}
+				catch (Exception)
+				{
+				}
+			}
+		}
+
+		if (File.Exists(app))
+		{
+			// ixy + 1 entries per array: ixy = 1 reads xy0 and xy1.
+			x = (string[]) Utils.CopyArray(x, new string[ixy + 1]);
+			xx = (string[]) Utils.CopyArray(xx, new string[ixy + 1]);
+			y = (string[]) Utils.CopyArray(y, new string[ixy + 1]);
+			yy = (string[]) Utils.CopyArray(yy, new string[ixy + 1]);
+
+			for (i = 0; i <= ixy; i++)
+			{
+				x[i] = "0";
+				xx[i] = "0";
+				y[i] = "0";
+				yy[i] = "0";
+
+				// Each xyN is "x,xx,y,yy", which XYTopology uses as left, right, top and bottom.
+				try
+				{
+					key = "xy" + i;
+					myActions = ReadFromINI(ref app, ref key).Split(',');
+					x[i] = myActions[0];
+					xx[i] = myActions[1];
+					y[i] = myActions[2];
+					yy[i] = myActions[3];
+				}
+				catch (Exception)
+				{
+				}
+			}
+		}
+	}
+
 	// **********************************************************************
 	// LECTURE D'UN FICH.INI OU AUTRE
 	// **********************************************************************

@@ -130,6 +130,10 @@ namespace SimpleOS
         internal void Closed(Window w)
         {
             Windows.Remove(w);
+            if (Disposing || IsDisposed)
+            {
+                return;
+            }
             if (Windows.Count == 0)
             {
                 Close();

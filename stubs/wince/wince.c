@@ -7,7 +7,8 @@
  *   - a path holding "file:" keeps only what follows it (the programs build paths from CodeBase);
  *   - "\" becomes "/";
  *   - the CE root folders \Windows and \Temp live under the folder named by WINCE_ROOT;
- *   - mkdir makes missing parents; a managed program that is executed runs under mono.
+ *   - mkdir makes missing parents; a managed program that is executed runs under mono;
+ *   - a program named without a folder is found in \Windows (it is on the search path).
  * Loaded through Mono's dllmap in place of coredll.dll and toolhelp.dll, it exports what the code
  * imports from them: CreateProcess starts the named program (under mono when it is an assembly)
  * and fails for what is not there; the toolhelp calls list this machine's processes, a mono
@@ -241,6 +242,21 @@ static int is_assembly(const char *path)
 		head[0] = 0;
 	fclose(fp);
 	return head[0] == 'M' && head[1] == 'Z';
+}
+
+/* As on the device, a program named without a folder is found in \Windows: it is on the search path. */
+__attribute__((constructor)) static void windows_on_path(void)
+{
+	const char *root = getenv("WINCE_ROOT"), *path = getenv("PATH");
+	char buf[MAPMAX];
+
+	if (root == NULL || path == NULL)
+		return;
+	snprintf(buf, sizeof buf, "%s/Windows", root);
+	if (strstr(path, buf) != NULL)
+		return;
+	snprintf(buf, sizeof buf, "%s:%s/Windows", path, root);
+	setenv("PATH", buf, 1);
 }
 
 static char **mapped_argv(const char *prog, char *const argv[], char *bufs)

@@ -22,7 +22,7 @@ namespace Controls
         {
             if (API._i == 7)
             {
-                API._i = 0;
+                API._i = -1;
             }
             Invalidate();
             API._i++;

@@ -28,6 +28,9 @@ namespace Controls
             this.Controls.Add(Scroller);
 
             Scroller.Paint += new PaintEventHandler(Me_Paint);
+            Scroller.MouseDown += new MouseEventHandler(Scroller_MouseDown);
+            Scroller.MouseMove += new MouseEventHandler(Scroller_MouseMove);
+            MouseMove += new MouseEventHandler(Scroll1_MouseMove);
         }
         public double SetValue
         {
@@ -70,7 +73,7 @@ namespace Controls
         public WorkUp ScrollUp;
         public delegate void WorkDown(double val);
 
-        WorkDown ScrollDown;
+        public WorkDown ScrollDown;
         private void Scroll1_MouseMove(object sender, MouseEventArgs e)
         {
             if (e.Y < Scroller.Location.Y)

@@ -12,6 +12,8 @@ namespace SimpleOS
     using ToolHelp;
     using System.Text;
 
+    // Laid out as the PROCESS_INFORMATION that CreateProcess fills (Mono marshals no class without it).
+    [StructLayout(LayoutKind.Sequential)]
     public class ProcessInfo
     {
         public int Process;

@@ -3,7 +3,6 @@ using System.Drawing;
 using System.Reflection;
 using System.Windows.Forms;
 using System.Net.Sockets;
-using OpenNETCF.ComponentModel;
 namespace Plugin.Settings
 {
     public class Keyboard : Control

@@ -4,7 +4,6 @@ using System.Drawing;
 using System.Reflection;
 using System.Windows.Forms;
 using System.Net.Sockets;
-using OpenNETCF.ComponentModel;
 namespace Plugin.Settings
 {
     public class Memory : Control

@@ -22,7 +22,7 @@ namespace Plugin.Settings
 
     public NewAccount()
    {
-
+	 API.INIT();
 	 this.Name = "Info";
 	 BackColor = Color.Silver;
 	  Rectangle rc = Screen.PrimaryScreen.Bounds;

@@ -5,7 +5,6 @@ using System.Drawing;
 using System.Windows.Forms;
 using System.Diagnostics;
 using System.Net.Sockets;
-using OpenNETCF.ComponentModel;
 namespace Plugin.Settings
 {
      public class Run : Control

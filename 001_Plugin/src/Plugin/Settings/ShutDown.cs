@@ -5,7 +5,6 @@ using System.Windows.Forms;
 using System.Diagnostics;
 using System.Net.Sockets;
 using System.Runtime.InteropServices;
-using OpenNETCF.ComponentModel;
 namespace Plugin.Settings
 {
     public class ShutDown : Control

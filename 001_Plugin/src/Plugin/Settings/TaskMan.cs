@@ -2,7 +2,6 @@ using OpenNETCF;
 using System.Drawing;
 using System.Windows.Forms;
 using System.Net.Sockets;
-using OpenNETCF.ComponentModel;
 namespace Plugin.Settings
 {
     public class TaskMan : Control
@@ -56,6 +55,7 @@ public class TProcess : Control
         try
         {
             OpenNETCF.ToolHelp.ProcessEntry[] procs = OpenNETCF.ToolHelp.ProcessEntry.GetProcesses();
+            API._i = 0;
             foreach (OpenNETCF.ToolHelp.ProcessEntry proc in procs)
             {
                 g.DrawString(proc.ExeFile.ToString(), API.FontSize[0], API.C_Black, 10, API._i * 20);

@@ -5,8 +5,6 @@ using System.Windows.Forms;
 using System.Reflection;
 using System.Security.Cryptography;
 using OpenNETCF;
-using OpenNETCF.ComponentModel;
-using OpenNETCF.Win32;
 using System.Diagnostics;
 using System.Net.Sockets;
 using System.Drawing;

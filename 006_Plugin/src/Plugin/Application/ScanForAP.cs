@@ -51,7 +51,7 @@ namespace Plugin.Application
             DrawBT_Select(Color.White);
 
             // determine which line was clicked on; store index in CORE._X
-            CORE._X = (int) Math.Round((double) e.Y / CORE._z);
+            CORE._X = (int) Math.Floor((double) e.Y / CORE._z);
 
             // set new selected
             DrawBT_Select(Color.Blue);

@@ -7,7 +7,7 @@ using OpenNETCF.Net;
 
 namespace Plugin.Application
 {
-	public class WiFi : Control
+	public partial class WiFi : Control
 	{
 		private AdapterCollection m_adapters;
 		public static Adapter m_currentAdapter;

@@ -1,0 +1,126 @@
+// What the settings tests share: a kernel that opens the panels by name, the files the panels
+// change put back after each test, and a person's input raised as WinForms raises it.
+using System;
+using System.Collections.Generic;
+using System.Drawing;
+using System.IO;
+using System.Reflection;
+using System.Runtime.InteropServices;
+using System.Windows.Forms;
+using SimpleOS;
+
+public abstract class PanelTest : TreeTest, IDisposable
+{
+    private static readonly string[] Kept = { @"etc\.passwd", @"art\default.conf", @"art\plain.conf", @"root\desktop.conf", @"home\user1\desktop.conf" };
+    private Dictionary<string, string> kept = new Dictionary<string, string>();
+    protected Kernel K;
+
+    protected PanelTest()
+    {
+        foreach (string f in Kept)
+        {
+            kept[f] = File.ReadAllText(Tree.File(f));
+        }
+        // Each test starts as a new kernel process does: the plugin reads tmp\user again.
+        API.AppPath = null;
+        API.LOGIN = false;
+    }
+
+    /// <summary>Logs in (a new kernel, unless one is running) and opens the panel by name.</summary>
+    protected Window Open(string name)
+    {
+        if (K == null)
+        {
+            K = new Kernel();
+            K.Show();
+        }
+        Window w = K.Open(name);
+        Ui.Pump();
+        return w;
+    }
+
+    public void Dispose()
+    {
+        if (K != null)
+        {
+            K.Dispose();
+        }
+        foreach (KeyValuePair<string, string> f in kept)
+        {
+            Directory.CreateDirectory(Path.GetDirectoryName(Tree.File(f.Key)));
+            File.WriteAllText(Tree.File(f.Key), f.Value);
+        }
+    }
+
+    /// <summary>Raises a control's input event (OnMouseDown, OnClick…) as WinForms does.</summary>
+    protected static void Raise(Control c, string on, EventArgs e)
+    {
+        typeof(Control).GetMethod(on, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(c, new object[] { e });
+    }
+
+    protected static MouseEventArgs At(int x, int y)
+    {
+        return new MouseEventArgs(MouseButtons.Left, 1, x, y, 0);
+    }
+
+    /// <summary>Whether anything dark is drawn in the control's rows top..bottom.</summary>
+    protected static bool Ink(Control c, int top, int bottom)
+    {
+        using (Bitmap b = new Bitmap(c.Width, c.Height))
+        {
+            c.DrawToBitmap(b, new Rectangle(0, 0, c.Width, c.Height));
+            for (int y = top; y < Math.Min(bottom, b.Height); y++)
+            {
+                for (int x = 0; x < b.Width; x++)
+                {
+                    if (b.GetPixel(x, y).GetBrightness() < 0.5)
+                    {
+                        return true;
+                    }
+                }
+            }
+        }
+        return false;
+    }
+
+    /// <summary>Puts a program at rel that writes its name into tmp\trace when it runs.</summary>
+    protected static void Tracer(string rel, string name)
+    {
+        File.WriteAllText(Tree.File(rel), "#!/bin/sh\necho " + name + " >> '" + Tree.File(@"tmp\trace") + "'\n");
+        chmod(Tree.File(rel), 493);
+    }
+
+    protected static string[] Trace(int lines)
+    {
+        string f = Tree.File(@"tmp\trace");
+        Ui.Until(() => File.Exists(f) && File.ReadAllLines(f).Length >= lines, 10000);
+        return File.Exists(f) ? File.ReadAllLines(f) : new string[0];
+    }
+
+    /// <summary>What the device stand-in reports on stderr while a runs.</summary>
+    protected static string Stderr(Action a)
+    {
+        string f = Tree.File(@"tmp\stderr");
+        int saved = dup(2);
+        using (FileStream s = File.Create(f))
+        {
+            dup2((int)s.SafeFileHandle.DangerousGetHandle(), 2);
+            try
+            {
+                a();
+            }
+            finally
+            {
+                dup2(saved, 2);
+            }
+        }
+        return File.ReadAllText(f);
+    }
+
+    [DllImport("libc")]
+    private static extern int chmod(string path, int mode);
+    [DllImport("libc")]
+    private static extern int dup(int fd);
+    [DllImport("libc")]
+    private static extern int dup2(int fd, int fd2);
+}
