@@ -90,7 +90,7 @@ namespace SimpleOS
             {
                 if (line.StartsWith(name + ":"))
                 {
-                    Assembly asm = Assembly.LoadFrom(AppPath + "bin\\" + line.Substring(name.Length + 1));
+                    Assembly asm = Assembly.LoadFrom(Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), line.Substring(name.Length + 1)));
                     Window w = new Window(this, (Control)asm.CreateInstance("Plugin." + name));
                     Windows.Add(w);
                     Controls.Add(w);

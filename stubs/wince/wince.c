@@ -4,7 +4,8 @@
  * what the programs ask of it here.
  *
  * Loaded with LD_PRELOAD (beside MONO_IOMAP=all) it maps CE paths onto this machine:
- *   - a path holding "file:" keeps only what follows it (the programs build paths from CodeBase);
+ *   - a path holding "file:" keeps only what follows the last one (the programs build paths from
+ *     CodeBase, and Mono takes "file:/x" for a relative path);
  *   - "\" becomes "/";
  *   - the CE root folders \Windows and \Temp live under the folder named by WINCE_ROOT;
  *   - mkdir makes missing parents; a managed program that is executed runs under mono;
@@ -53,6 +54,9 @@ static const char *map(const char *path, char *out)
 	if (path == NULL)
 		return path;
 	p = strstr(path, "file:");
+	if (p != NULL)
+		while (strstr(p + 5, "file:") != NULL)
+			p = strstr(p + 5, "file:");
 	if (p != NULL)
 		p += 5;
 	else if (strchr(path, '\\') == NULL && strncasecmp(path, "/Windows", 8) != 0 && strncasecmp(path, "/Temp", 5) != 0)

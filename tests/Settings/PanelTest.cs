@@ -5,6 +5,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Reflection;
+using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using SimpleOS;
@@ -13,7 +14,9 @@ public abstract class PanelTest : TreeTest, IDisposable
 {
     private static readonly string[] Kept = { @"etc\.passwd", @"art\default.conf", @"art\plain.conf", @"root\desktop.conf", @"home\user1\desktop.conf" };
     private Dictionary<string, string> kept = new Dictionary<string, string>();
-    protected Kernel K;
+    // The kernel, kept as its Form: the test classes name no type of the tree in their members, as
+    // xunit reads those before the tree's assemblies can be found.
+    protected Form Desk;
 
     protected PanelTest()
     {
@@ -21,29 +24,48 @@ public abstract class PanelTest : TreeTest, IDisposable
         {
             kept[f] = File.ReadAllText(Tree.File(f));
         }
-        // Each test starts as a new kernel process does: the plugin reads tmp\user again.
+        Fresh();
+    }
+
+    // Each test starts as a new kernel process does: the plugin reads tmp\user again. (Apart from
+    // the constructor, which runs before the tree's assemblies can be found.)
+    [MethodImpl(MethodImplOptions.NoInlining)]
+    private static void Fresh()
+    {
         API.AppPath = null;
         API.LOGIN = false;
     }
 
-    /// <summary>Logs in (a new kernel, unless one is running) and opens the panel by name.</summary>
-    protected Window Open(string name)
+    /// <summary>Logs in (a new kernel, unless one is running) and opens the panel by name: its window.</summary>
+    protected Control Open(string name)
     {
-        if (K == null)
+        if (Desk == null || Desk.IsDisposed)
         {
-            K = new Kernel();
-            K.Show();
+            Desk = new Kernel();
+            Desk.Show();
         }
-        Window w = K.Open(name);
+        Control w = ((Kernel)Desk).Open(name);
         Ui.Pump();
         return w;
     }
 
+    /// <summary>The plugin of a window, the last window opened.</summary>
+    protected static Control Plugin(Control w)
+    {
+        return ((Window)w).Plugin;
+    }
+
+    protected Control Last()
+    {
+        List<Window> windows = ((Kernel)Desk).Windows;
+        return windows[windows.Count - 1];
+    }
+
     public void Dispose()
     {
-        if (K != null)
+        if (Desk != null)
         {
-            K.Dispose();
+            Desk.Dispose();
         }
         foreach (KeyValuePair<string, string> f in kept)
         {

@@ -1,9 +1,9 @@
+using System;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
 using System.Linq;
 using System.Reflection;
-using System.Text;
 using System.Windows.Forms;
 using SimpleOS;
 using Xunit;
@@ -14,8 +14,8 @@ public class PanelTests : PanelTest
     public void AboutShowsTheCreditsPicture()
     {
         Image credits = new Bitmap(Tree.File(@"bin\credits.art"));
-        Window w = Open("Settings.About");
-        PictureBox im = (PictureBox)w.Plugin.Controls[0];
+        Control w = Open("Settings.About");
+        PictureBox im = (PictureBox)Plugin(w).Controls[0];
         Assert.Equal(credits.Size, im.Image.Size);
         Assert.Equal(credits.Size, im.Size);
         Assert.Equal(new Rectangle(50, 20, credits.Width, 640 - credits.Height / 3), w.Bounds);
@@ -24,8 +24,7 @@ public class PanelTests : PanelTest
     [Fact]
     public void WelcomeLinksHelpAndRegisterShowTheirMessages()
     {
-        Window w = Open("Settings.Welcome");
-        Control picture = w.Plugin.Controls[0];
+        Control picture = Plugin(Open("Settings.Welcome")).Controls[0];
         using (Boxes boxes = new Boxes())
         {
             foreach (int y in new int[] { 65, 125, 185, 245 })
@@ -36,38 +35,56 @@ public class PanelTests : PanelTest
         }
     }
 
-    private static List<Controls.Icon1> Icons(Window w)
+    /// <summary>The users that Accounts shows, by their icons.</summary>
+    private static List<string> Users(Control accounts)
     {
-        return w.Plugin.Controls.OfType<Controls.Icon1>().ToList();
+        List<string> users = new List<string>();
+        foreach (Control c in accounts.Controls)
+        {
+            if (c is Controls.Icon1)
+            {
+                users.Add(((Controls.Icon1)c).FullText());
+            }
+        }
+        return users;
     }
 
-    private static Controls.Icon1 Icon(Window w, string user)
+    /// <summary>Taps the user's icon (its picture).</summary>
+    private static Control Tap(Control accounts, string user)
     {
-        return Icons(w).First(i => i.FullText() == user);
+        foreach (Control c in accounts.Controls)
+        {
+            if (c is Controls.Icon1 && ((Controls.Icon1)c).FullText() == user)
+            {
+                Raise(c.Controls[0], "OnMouseDown", At(5, 5));
+                return c.Controls[0];
+            }
+        }
+        throw new ArgumentException(user);
     }
 
-    private static void Delete(Window w, string user)
+    private static void Delete(Control accounts, string user)
     {
-        Raise(Icon(w, user).b, "OnMouseDown", At(5, 5));
-        Raise(w.Plugin, "OnMouseDown", At(w.Plugin.Width - 10, 10));
+        Tap(accounts, user);
+        Raise(accounts, "OnMouseDown", At(accounts.Width - 10, 10));
     }
 
     [Fact]
     public void AccountsShowsTheUsersSavesAutoLoginAndDeletesAnotherUser()
     {
-        Window w = Open("Settings.Accounts");
-        Assert.Equal(new[] { "root", "user1" }, Icons(w).Select(i => i.FullText()));
+        Control accounts = Plugin(Open("Settings.Accounts"));
+        Assert.Equal(new[] { "root", "user1" }, Users(accounts));
 
-        Raise(Icon(w, "user1").b, "OnMouseDown", At(5, 5));
-        Raise(w.Plugin.Controls.OfType<Controls.CheckBox>().Single(), "OnClick", System.EventArgs.Empty);
+        Tap(accounts, "user1");
+        Raise(accounts.Controls[0], "OnClick", EventArgs.Empty);
         string[] conf = File.ReadAllLines(Tree.File(@"art\default.conf"));
         Assert.Contains("login=1", conf);
         Assert.Contains("user=user1", conf);
 
-        Delete(w, "user1");
+        Delete(accounts, "user1");
         Assert.DoesNotContain(File.ReadAllLines(Tree.File(@"etc\.passwd")), l => l.StartsWith("user1:"));
         Assert.False(Directory.Exists(Tree.File(@"home\user1")));
-        Assert.Equal(new[] { "root" }, Icons(w).Select(i => i.FullText()));
+        Assert.Equal(new[] { "root" }, Users(accounts));
     }
 
     [Fact]
@@ -75,37 +92,37 @@ public class PanelTests : PanelTest
     {
         string passwd = File.ReadAllText(Tree.File(@"etc\.passwd"));
         File.WriteAllText(Tree.File(@"art\default.conf"), "home=bg\\wall1.png\nbar=bg\\1.png\nlogin=1\nuser=user1\n");
-        Window w = Open("Settings.Accounts");
+        Control accounts = Plugin(Open("Settings.Accounts"));
         using (Boxes boxes = new Boxes())
         {
-            Delete(w, "root");
-            Delete(w, "user1");
+            Delete(accounts, "root");
+            Delete(accounts, "user1");
             Assert.Equal(new[] { "Permission Denied", "Permission Denied" }, boxes.Seen);
         }
         Assert.Equal(passwd, File.ReadAllText(Tree.File(@"etc\.passwd")));
         Assert.True(Directory.Exists(Tree.File(@"home\user1")));
     }
 
-    private static void Type(Window w, string name, string password)
+    /// <summary>Fills NewAccount's boxes (the name unless null) and taps it.</summary>
+    private static void Type(Control newAccount, string name, string password)
     {
-        TextBox[] box = w.Plugin.Controls.OfType<TextBox>().ToArray();
         if (name != null)
         {
-            box[0].Text = name;
+            newAccount.Controls[0].Text = name;
         }
-        box[1].Text = password;
-        Raise(w.Plugin, "OnClick", System.EventArgs.Empty);
+        newAccount.Controls[1].Text = password;
+        Raise(newAccount, "OnClick", EventArgs.Empty);
     }
 
     [Fact]
     public void NewAccountAddsAUserWithAHomeFromSkelAndAccountsReloads()
     {
-        Window accounts = Open("Settings.Accounts");
-        Raise(accounts.Plugin, "OnMouseDown", At(accounts.Plugin.Width - 70, 10));
-        Window w = K.Windows.Last();
-        Assert.Equal("Plugin.Settings.NewAccount", w.Plugin.GetType().FullName);
+        Control accounts = Plugin(Open("Settings.Accounts"));
+        Raise(accounts, "OnMouseDown", At(accounts.Width - 70, 10));
+        Control w = Last();
+        Assert.Equal("Plugin.Settings.NewAccount", Plugin(w).GetType().FullName);
 
-        Type(w, "alice", "secret");
+        Type(Plugin(w), "alice", "secret");
         Assert.True(w.IsDisposed);
         Assert.Contains("alice:" + API.SHA256("secret") + @":home\alice\", File.ReadAllLines(Tree.File(@"etc\.passwd")));
         foreach (string dir in Directory.GetDirectories(Tree.File(@"etc\skel")))
@@ -115,26 +132,24 @@ public class PanelTests : PanelTest
                 Assert.True(File.Exists(Tree.File(@"home\alice\" + Path.GetFileName(dir) + "\\" + Path.GetFileName(f))), f);
             }
         }
-        Assert.True(Ui.Until(() => Icons(accounts).Count == 3));
+        Assert.True(Ui.Until(() => Users(accounts).Count == 3));
     }
 
     [Fact]
     public void NewAccountOpenedByADoubleClickRewritesThatUserAndRefusesRoot()
     {
-        Window accounts = Open("Settings.Accounts");
-        Raise(Icon(accounts, "user1").b, "OnMouseDown", At(5, 5));
-        Raise(Icon(accounts, "user1").b, "OnDoubleClick", System.EventArgs.Empty);
-        Window w = K.Windows.Last();
-        TextBox name = w.Plugin.Controls.OfType<TextBox>().First();
-        Assert.Equal("user1", name.Text);
-        Assert.False(name.Enabled);
+        Control accounts = Plugin(Open("Settings.Accounts"));
+        Raise(Tap(accounts, "user1"), "OnDoubleClick", EventArgs.Empty);
+        Control w = Plugin(Last());
+        Assert.Equal("user1", w.Controls[0].Text);
+        Assert.False(w.Controls[0].Enabled);
         Type(w, null, "new");
         string[] passwd = File.ReadAllLines(Tree.File(@"etc\.passwd"));
         Assert.Equal(new[] { passwd[0], "user1:" + API.SHA256("new") + @":home\user1\" }, passwd);
 
-        Controls.NewAccount.u = "";
-        w = Open("Settings.NewAccount");
-        Type(w, "root", "x");
+        Raise(Tap(accounts, "root"), "OnDoubleClick", EventArgs.Empty);
+        w = Last();
+        Type(Plugin(w), null, "x");
         Assert.True(w.IsDisposed);
         Assert.Equal(passwd, File.ReadAllLines(Tree.File(@"etc\.passwd")));
         Assert.False(Directory.Exists(Tree.File(@"home\root")));
@@ -145,33 +160,33 @@ public class PanelTests : PanelTest
     {
         foreach (string name in new[] { "Display", "Keyboard", "Memory", "Password", "Power", "Sound" })
         {
-            Window w = Open("Settings." + name);
+            Control w = Open("Settings." + name);
             Assert.Equal(new Rectangle(50, 20, 240, 200), w.Bounds);
-            Assert.True(Ink(w.Plugin, 0, 40), name);
+            Assert.True(Ink(Plugin(w), 0, 40), name);
         }
     }
 
     [Fact]
     public void KMixOpensAtTheVolumeSetsTheBandsValueAndClosesOnItsMessage()
     {
-        FieldInfo thumb = typeof(Plugin.Settings.KMix).GetField("_Y", BindingFlags.NonPublic | BindingFlags.Instance);
-        OpenNETCF.Media.SystemSound.SetVolume(-1717986919);
-        Window w = Open("Settings.KMix");
+        FieldInfo thumb = typeof(global::Plugin.Settings.KMix).GetField("_Y", BindingFlags.NonPublic | BindingFlags.Instance);
         int band = new Bitmap(Tree.File(@"art\default\15.png")).Height / 6, half = new Bitmap(Tree.File(@"art\default\16.png")).Height / 2;
-        Assert.Equal(band * 3 - half, thumb.GetValue(w.Plugin));
+        OpenNETCF.Media.SystemSound.SetVolume(-1717986919);
+        Control w = Open("Settings.KMix");
+        Assert.Equal(band * 3 - half, thumb.GetValue(Plugin(w)));
 
-        Control track = w.Plugin.Controls[0];
+        Control track = Plugin(w).Controls[0];
         Raise(track, "OnMouseMove", At(5, 80));
-        Assert.Equal(80, thumb.GetValue(w.Plugin));
+        Assert.Equal(80, thumb.GetValue(Plugin(w)));
         Assert.Equal(858993459, OpenNETCF.Media.SystemSound.GetVolume());
         Raise(track, "OnMouseMove", At(5, track.Height - 1));
         Assert.Equal(858993459, OpenNETCF.Media.SystemSound.GetVolume());
 
-        K.Post("KMix:Dispose");
+        ((Kernel)Desk).Post("KMix:Dispose");
         Assert.True(Ui.Until(() => w.IsDisposed));
         w = Open("Settings.KMix");
-        Assert.Equal(band * 5 - half, thumb.GetValue(w.Plugin));
-        K.Post("*:Dispose");
+        Assert.Equal(band * 5 - half, thumb.GetValue(Plugin(w)));
+        ((Kernel)Desk).Post("*:Dispose");
         Assert.True(Ui.Until(() => w.IsDisposed));
     }
 
@@ -179,15 +194,14 @@ public class PanelTests : PanelTest
     public void RunStartsANameFoundInTheWindowsFolder()
     {
         Tracer(@"ce\Windows\hello.exe", "hello");
-        Window w = Open("Settings.Run");
-        TextBox name = w.Plugin.Controls.OfType<TextBox>().Single();
-        name.Text = "hello";
-        Raise(w.Plugin, "OnClick", System.EventArgs.Empty);
+        Control run = Plugin(Open("Settings.Run"));
+        run.Controls[0].Text = "hello";
+        Raise(run, "OnClick", EventArgs.Empty);
         Assert.Equal(new[] { "hello" }, Trace(1));
         using (Boxes boxes = new Boxes())
         {
-            name.Text = "nothere";
-            Raise(w.Plugin, "OnClick", System.EventArgs.Empty);
+            run.Controls[0].Text = "nothere";
+            Raise(run, "OnClick", EventArgs.Empty);
             Assert.Equal(new[] { "File not found" }, boxes.Seen);
         }
     }
@@ -197,8 +211,8 @@ public class PanelTests : PanelTest
     {
         Tracer(@"bin\shutdown.exe", "shutdown");
         Tracer(@"bin\reboot.exe", "reboot");
-        Window w = Open("Settings.ShutDown");
-        Control tabs = w.Plugin.Controls[0];
+        Control w = Open("Settings.ShutDown");
+        Control tabs = Plugin(w).Controls[0];
         int third = tabs.Width / 3;
         Raise(tabs, "OnMouseMove", At(5, 50));
         Assert.Equal(new[] { "shutdown" }, Trace(1));
@@ -223,16 +237,16 @@ public class PanelTests : PanelTest
         Assert.True(w.IsDisposed);
 
         w = Open("Settings.ShutDown");
-        Raise(w.Plugin, "OnClick", System.EventArgs.Empty);
+        Raise(Plugin(w), "OnClick", EventArgs.Empty);
         Assert.True(w.IsDisposed);
     }
 
     [Fact]
     public void SkinAppliesTheChosenSkinAndWallpaper()
     {
-        Window w = Open("Settings.Skin");
-        ComboBox list = w.Plugin.Controls.OfType<ComboBox>().Single();
-        Control picture = w.Plugin.Controls.OfType<PictureBox>().Single();
+        Control w = Open("Settings.Skin");
+        ComboBox list = (ComboBox)Plugin(w).Controls[0];
+        Control picture = Plugin(w).Controls[1];
         Assert.Equal(new[] { "default", "plain" }, list.Items.Cast<string>().OrderBy(s => s));
         list.SelectedItem = "plain";
         Raise(picture, "OnMouseDown", At(150, 10));
@@ -244,8 +258,8 @@ public class PanelTests : PanelTest
         string[] conf = File.ReadAllLines(Tree.File(@"art\plain.conf"));
         Assert.Contains(@"home=bg\wall2.png", conf);
         Assert.Contains(@"bar=bg\2.png", conf);
-        Assert.EndsWith(@"art\plain\", K.ArtPath);
-        Assert.Equal(@"bg\wall2.png", K.WPaper);
+        Assert.EndsWith(@"art\plain\", ((Kernel)Desk).ArtPath);
+        Assert.Equal(@"bg\wall2.png", ((Kernel)Desk).WPaper);
 
         Raise(picture, "OnMouseDown", At(260, 235));
         Assert.True(w.IsDisposed);
@@ -255,8 +269,7 @@ public class PanelTests : PanelTest
     public void TaskManListsTheRunningProcessesAfterAnotherPanel()
     {
         Open("Settings.About");
-        Window w = Open("Settings.TaskMan");
-        Assert.True(Ink(w.Plugin.Controls[0], 0, 20));
+        Assert.True(Ink(Plugin(Open("Settings.TaskMan")).Controls[0], 0, 20));
     }
 
     [Fact]

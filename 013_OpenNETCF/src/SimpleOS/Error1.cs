@@ -23,6 +23,10 @@ namespace SimpleOS {
 			ClientSize = new System.Drawing.Size(240,320);
 			Location = new Point(0,0);
 			WindowState = FormWindowState.Maximized;
+			// Maximizing takes a window manager; where there is none (an X server alone) the page
+			// is laid over the whole screen all the same.
+			StartPosition = FormStartPosition.Manual;
+			Bounds = Screen.PrimaryScreen.Bounds;
 			Paint +=new PaintEventHandler(M_Paint);
 			// A tap anywhere on the form ends the application.
 			MouseDown += new MouseEventHandler(M_Click);

@@ -41,6 +41,10 @@ namespace SimpleOS
             
 			WindowState = FormWindowState.Maximized;
             FormBorderStyle = FormBorderStyle.None;
+            // Maximizing takes a window manager; where there is none (an X server alone) the form,
+            // sized to the screen below, is placed over it all the same.
+            StartPosition = FormStartPosition.Manual;
+            Location = new Point(0, 0);
 			ControlBox = false;
             Menu = null;
 

@@ -77,7 +77,7 @@ namespace Plugin.FileManager
                     // The Bitmap is loaded on this thread, but the PictureBox is created through
                     // Invoke on the control's thread.
                     Invoke(fum);
-                    //mQue.Close();
+                    mQue.Close();
 
                 }
             }
