@@ -18,6 +18,7 @@ Public Class GUI
   Private Shared myAcc() As Accounts
   Private Shared ibox() As String
   Public Shared myBaloon As Global.Controls.Baloon1
+  Private Shared myGUI As GUI
 
   Public Sub New()
 
@@ -34,6 +35,7 @@ Public Class GUI
     H.Image = GUI.img(1)
     H.Size = New Size(img(1).Width + img(3).Width, img(1).Height)
     Controls.Add(H)
+    myGUI = Me
     ReadAccounts()
   End Sub
 
@@ -95,7 +97,7 @@ Public Class GUI
 
   Private Shared Function IsInFolder(ByVal folder As String, ByVal fileName As String) As Boolean
     Try
-      Dim root As String = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
+      Dim root As String = Path.GetDirectoryName(Path.GetFullPath(folder))
       Dim full As String = Path.GetFullPath(Path.Combine(folder, fileName))
       Return String.Equals(Path.GetDirectoryName(full), root, StringComparison.OrdinalIgnoreCase)
     Catch
@@ -115,6 +117,8 @@ Public Class GUI
 
 
   Public Shared Sub RefreshAccounts()
+    On Error Resume Next
+    myGUI.ReadAccounts()
   End Sub
 
   Public Shared Sub ACCL()

@@ -82,11 +82,9 @@ public class IPKZ
 
         Zip1.Dispose();
 
-        // The device cannot delete the .exe while it runs (the loop below waits for that); this
-        // machine can, so wait here for the .exe to end.
         try
         {
-            System.Diagnostics.Process.Start(p.Replace(".ipkz", ".exe"), "").WaitForExit();
+            System.Diagnostics.Process.Start(p.Replace(".ipkz", ".exe"), "");
         }
         catch { }
 

@@ -1,5 +1,5 @@
 // bin\reboot.exe: started by the ShutDown panel beside shutdown.exe, it starts the boot loader
-// again once the kernel has ended.
+// again once the kernel has ended (tmp\kernel.pid is gone).
 using System.Diagnostics;
 using System.IO;
 using System.Reflection;
@@ -11,7 +11,7 @@ public class Reboot
     {
         string AppPath = Path.GetDirectoryName(Assembly.GetExecutingAssembly().GetName().CodeBase);
         AppPath = AppPath.Substring(0, AppPath.Length - 3);
-        while (Process.GetProcessesByName("kernel").Length > 0)
+        while (File.Exists(AppPath + "tmp\\kernel.pid"))
         {
             Thread.Sleep(200);
         }

@@ -4,6 +4,7 @@
 /// the plugins that bios.vga lists in bin\plugins.lst, each in a window inside one full-screen form.
 ///
 /// kernel.exe Area.Class [message]   opens Plugin.Area.Class; the message goes on the control queue.
+/// tmp\kernel.pid holds the running kernel's process id (while it runs), for shutdown.exe and reboot.exe.
 ///
 /// The plugins' protocol: a plugin's Text is "width,height,top,left,..." ("-" centres). Its window
 /// is its parent; a plugin that sets its Text to "x,Area.Class" and focuses the window asks for that
@@ -12,6 +13,7 @@
 
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using System.MessagingCE;
@@ -166,6 +168,7 @@ namespace SimpleOS
         static void Main(string[] args)
         {
             Kernel kernel = new Kernel();
+            File.WriteAllText(kernel.AppPath + "tmp\\kernel.pid", Process.GetCurrentProcess().Id.ToString());
             if (args.Length > 0)
             {
                 kernel.Open(args[0]);
@@ -175,6 +178,7 @@ namespace SimpleOS
                 kernel.Shown += delegate { kernel.Post(args[1]); };
             }
             Application.Run(kernel);
+            File.Delete(kernel.AppPath + "tmp\\kernel.pid");
         }
     }
 
@@ -206,6 +210,7 @@ namespace SimpleOS
             Rectangle screen = Screen.PrimaryScreen.Bounds;
             Location = new Point(t[3] == "-" ? (screen.Width - Width) / 2 : int.Parse(t[3]), t[2] == "-" ? (screen.Height - Height) / 2 : int.Parse(t[2]));
             Text = plugin.Name;
+            plugin.Size = Size;
             Controls.Add(plugin);
             GotFocus += delegate { kernel.Request(this); };
             Disposed += delegate { kernel.Closed(this); };

@@ -8,7 +8,8 @@
  *     CodeBase, and Mono takes "file:/x" for a relative path);
  *   - "\" becomes "/";
  *   - the CE root folders \Windows and \Temp live under the folder named by WINCE_ROOT;
- *   - mkdir makes missing parents; a managed program that is executed runs under mono;
+ *   - mkdir makes missing parents; a managed program that is executed runs under mono, and the
+ *     file of a running program (or of one being started) cannot be deleted;
  *   - a program named without a folder is found in \Windows (it is on the search path).
  * Loaded through Mono's dllmap in place of coredll.dll and toolhelp.dll, it exports what the code
  * imports from them: CreateProcess starts the named program (under mono when it is an assembly)
@@ -190,7 +191,106 @@ WRAP1(int, statvfs, struct statvfs *)
 WRAP1(char *, realpath, char *)
 WRAP0(DIR *, opendir)
 WRAP0(int, rmdir)
-WRAP0(int, unlink)
+
+static size_t read_cmdline(pid_t pid, char *cmd, size_t size)
+{
+	FILE *(*fo)(const char *, const char *) = real("fopen");
+	char file[64];
+	FILE *fp;
+	size_t len = 0;
+
+	snprintf(file, sizeof file, "/proc/%d/cmdline", (int)pid);
+	if ((fp = fo(file, "rb")) != NULL) {
+		len = fread(cmd, 1, size, fp);
+		fclose(fp);
+	}
+	return len;
+}
+
+/* A child of this process that is not yet loaded (forked, not yet executed) is waited for. */
+static void settle_children(void)
+{
+	DIR *(*od)(const char *) = real("opendir");
+	FILE *(*fo)(const char *, const char *) = real("fopen");
+	static char self[4096], child[4096];
+	size_t n = read_cmdline(getpid(), self, sizeof self);
+	int i, waiting = 1;
+
+	for (i = 0; waiting && i < 300; i++) {
+		DIR *d = od("/proc");
+		struct dirent *e;
+
+		waiting = 0;
+		while (d != NULL && !waiting && (e = readdir(d)) != NULL) {
+			char file[300], stat[512], *p;
+			FILE *fp;
+			size_t len;
+
+			snprintf(file, sizeof file, "/proc/%s/stat", e->d_name);
+			if (e->d_name[0] < '1' || e->d_name[0] > '9' || (fp = fo(file, "rb")) == NULL)
+				continue;
+			len = fread(stat, 1, sizeof stat - 1, fp);
+			fclose(fp);
+			stat[len] = 0;
+			p = strrchr(stat, ')');
+			if (p == NULL || atoi(p + 4) != (int)getpid())
+				continue;
+			waiting = read_cmdline(atoi(e->d_name), child, sizeof child) == n && memcmp(self, child, n) == 0;
+		}
+		if (d != NULL)
+			closedir(d);
+		if (waiting)
+			usleep(10000);
+	}
+}
+
+/* As on the device, the file of a running program cannot be deleted. */
+static int running(const char *path)
+{
+	DIR *(*od)(const char *) = real("opendir");
+	FILE *(*fo)(const char *, const char *) = real("fopen");
+	DIR *d = od("/proc");
+	struct dirent *e;
+	int (*sf)(const char *, struct stat *) = real("stat");
+	char file[300], cmd[4096];
+	struct stat st, other;
+	int found = 0;
+
+	if (sf(path, &st) != 0 || !S_ISREG(st.st_mode))
+		return 0;
+	settle_children();
+
+	while (d != NULL && !found && (e = readdir(d)) != NULL) {
+		FILE *fp;
+		size_t len;
+		const char *arg;
+
+		snprintf(file, sizeof file, "/proc/%s/cmdline", e->d_name);
+		if (e->d_name[0] < '1' || e->d_name[0] > '9' || (fp = fo(file, "rb")) == NULL)
+			continue;
+		len = fread(cmd, 1, sizeof cmd - 1, fp);
+		fclose(fp);
+		cmd[len] = 0;
+		for (arg = cmd; arg < cmd + len && !found; arg += strlen(arg) + 1)
+			found = arg[0] == '/' && sf(arg, &other) == 0 && other.st_ino == st.st_ino && other.st_dev == st.st_dev;
+	}
+	if (d != NULL)
+		closedir(d);
+	return found;
+}
+
+int unlink(const char *path)
+{
+	int (*f)(const char *) = real("unlink");
+	MAPPED(m, path);
+
+	if (running(m)) {
+		errno = EACCES;
+		return -1;
+	}
+	return f(m);
+}
+
 WRAP0(int, remove)
 WRAP0(int, chdir)
 WRAP2P(int, rename)
@@ -262,6 +362,7 @@ __attribute__((constructor)) static void windows_on_path(void)
 	snprintf(buf, sizeof buf, "%s:%s/Windows", path, root);
 	setenv("PATH", buf, 1);
 }
+
 
 static char **mapped_argv(const char *prog, char *const argv[], char *bufs)
 {

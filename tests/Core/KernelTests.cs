@@ -92,22 +92,43 @@ public class KernelTests : TreeTest
     public void ShutdownEndsTheKernelAndRebootStartsTheBootLoaderAfter()
     {
         Process kernel = Start(@"bin\kernel.exe");
-        Process reboot = Start(@"bin\reboot.exe");
         try
         {
-            Assert.True(Ui.Until(() => Process.GetProcessesByName("kernel").Length > 0, 20000));
+            Assert.True(Ui.Until(() => File.Exists(Tree.File(@"tmp\kernel.pid")) && File.ReadAllText(Tree.File(@"tmp\kernel.pid")) == kernel.Id.ToString(), 20000));
+            Process reboot = Start(@"bin\reboot.exe");
+            Ui.Pump(2000);
+            Assert.Null(Booted());
             Assert.Equal(0, Tree.Run(@"bin\shutdown.exe"));
             Assert.True(kernel.WaitForExit(20000));
             Assert.True(reboot.WaitForExit(20000));
-            Assert.True(Ui.Until(() => Process.GetProcessesByName("SimpleOS").Length > 0, 20000));
+            Assert.True(Ui.Until(() => Booted() != null, 20000));
         }
         finally
         {
-            foreach (Process p in Process.GetProcessesByName("SimpleOS"))
+            if (Booted() != null)
             {
-                p.Kill();
+                Booted().Kill();
             }
         }
+    }
+
+    // The boot loader that reboot.exe started, found by its command line.
+    private static Process Booted()
+    {
+        foreach (string dir in Directory.GetDirectories("/proc"))
+        {
+            try
+            {
+                if (File.ReadAllText(dir + "/cmdline").Contains(Tree.File("SimpleOS.exe")))
+                {
+                    return Process.GetProcessById(int.Parse(Path.GetFileName(dir)));
+                }
+            }
+            catch
+            {
+            }
+        }
+        return null;
     }
 
     private static Process Start(string rel)

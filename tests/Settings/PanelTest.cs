@@ -25,6 +25,9 @@ public abstract class PanelTest : TreeTest, IDisposable
             kept[f] = File.ReadAllText(Tree.File(f));
         }
         Fresh();
+        // The pointer rests in a corner, off the panels (a panel that follows the pointer acts on it).
+        Cursor.Position = new Point(Screen.PrimaryScreen.Bounds.Right - 1, Screen.PrimaryScreen.Bounds.Bottom - 1);
+        File.Delete(Tree.File(@"tmp\trace"));
     }
 
     // Each test starts as a new kernel process does: the plugin reads tmp\user again. (Apart from
@@ -34,6 +37,14 @@ public abstract class PanelTest : TreeTest, IDisposable
     {
         API.AppPath = null;
         API.LOGIN = false;
+        global::Plugin.Settings.NewAccount.u = "";
+    }
+
+    /// <summary>Logs in, as the kernel does, for the controls that the panels build on.</summary>
+    protected void Login()
+    {
+        Desk = new Kernel();
+        API.INIT();
     }
 
     /// <summary>Logs in (a new kernel, unless one is running) and opens the panel by name: its window.</summary>

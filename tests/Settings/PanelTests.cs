@@ -76,7 +76,13 @@ public class PanelTests : PanelTest
         Assert.Equal(new[] { "root", "user1" }, Users(accounts));
 
         Tap(accounts, "user1");
-        Raise(accounts.Controls[0], "OnClick", EventArgs.Empty);
+        foreach (Control c in accounts.Controls)
+        {
+            if (c is Controls.CheckBox)
+            {
+                Raise(c, "OnClick", EventArgs.Empty);
+            }
+        }
         string[] conf = File.ReadAllLines(Tree.File(@"art\default.conf"));
         Assert.Contains("login=1", conf);
         Assert.Contains("user=user1", conf);
@@ -136,23 +142,23 @@ public class PanelTests : PanelTest
     }
 
     [Fact]
-    public void NewAccountOpenedByADoubleClickRewritesThatUserAndRefusesRoot()
+    public void NewAccountRefusesRootAndRewritesAUserOpenedByADoubleClick()
     {
+        string passwd = File.ReadAllText(Tree.File(@"etc\.passwd"));
+        Control w = Open("Settings.NewAccount");
+        Type(Plugin(w), "root", "x");
+        Assert.True(w.IsDisposed);
+        Assert.Equal(passwd, File.ReadAllText(Tree.File(@"etc\.passwd")));
+        Assert.False(Directory.Exists(Tree.File(@"home\root")));
+
         Control accounts = Plugin(Open("Settings.Accounts"));
         Raise(Tap(accounts, "user1"), "OnDoubleClick", EventArgs.Empty);
-        Control w = Plugin(Last());
+        w = Plugin(Last());
         Assert.Equal("user1", w.Controls[0].Text);
         Assert.False(w.Controls[0].Enabled);
         Type(w, null, "new");
-        string[] passwd = File.ReadAllLines(Tree.File(@"etc\.passwd"));
-        Assert.Equal(new[] { passwd[0], "user1:" + API.SHA256("new") + @":home\user1\" }, passwd);
-
-        Raise(Tap(accounts, "root"), "OnDoubleClick", EventArgs.Empty);
-        w = Last();
-        Type(Plugin(w), null, "x");
-        Assert.True(w.IsDisposed);
-        Assert.Equal(passwd, File.ReadAllLines(Tree.File(@"etc\.passwd")));
-        Assert.False(Directory.Exists(Tree.File(@"home\root")));
+        string[] lines = File.ReadAllLines(Tree.File(@"etc\.passwd"));
+        Assert.Equal(new[] { lines[0], "user1:" + API.SHA256("new") + @":home\user1\" }, lines);
     }
 
     [Fact]

@@ -46,7 +46,7 @@ Public Class Pops
   Private client As TcpClient
   Private stream As Stream
   Private reader As StreamReader
-  Private cert As System.Security.Cryptography.X509Certificates.X509Certificate, errors As SslPolicyErrors
+  Private issuer As String, subject As String, errors As SslPolicyErrors
 
   ' Raised on the caller's thread once the TLS handshake is done; a server stays refused unless Accept.
   Public Event OnSSLServerAuthentication(ByVal sender As Object, ByVal e As PopsSSLServerAuthenticationEventArgs)
@@ -106,8 +106,8 @@ Public Class Pops
     ssl.AuthenticateAsClient(MailServer)
     Dim e As New PopsSSLServerAuthenticationEventArgs()
     e.Accept = errors = SslPolicyErrors.None
-    e.CertIssuer = cert.Issuer
-    e.CertSubject = cert.Subject
+    e.CertIssuer = issuer
+    e.CertSubject = subject
     e.Status = errors.ToString()
     RaiseEvent OnSSLServerAuthentication(Me, e)
     If Not e.Accept Then
@@ -119,7 +119,8 @@ Public Class Pops
 
   ' Keeps what the handshake found; OnSSLServerAuthentication decides after it.
   Private Function Check(ByVal sender As Object, ByVal c As System.Security.Cryptography.X509Certificates.X509Certificate, ByVal chain As System.Security.Cryptography.X509Certificates.X509Chain, ByVal e As SslPolicyErrors) As Boolean
-    cert = c
+    issuer = c.Issuer
+    subject = c.Subject
     errors = e
     Return True
   End Function

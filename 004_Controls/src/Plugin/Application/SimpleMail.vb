@@ -11,13 +11,16 @@ Public Class ViewMail
     Public Sub New()
         Me.Name = "View Mail"
         Me.Text = Screen.PrimaryScreen.Bounds.Width - x(31) & "," & Screen.PrimaryScreen.Bounds.Height - xx(31) & "," & y(31) & "," & yy(31) & ",1,1,1,1,1,,"
+        Me.Width = Screen.PrimaryScreen.Bounds.Width - x(31)
+        Me.Height = Screen.PrimaryScreen.Bounds.Height - xx(31)
+        DrawBT()
     End Sub
     Private Sub DrawBT()
         On Error Resume Next
         bmp = New Bitmap(Me.Width, Me.Height)
         e = Graphics.FromImage(bmp)
         e.FillRectangle(New SolidBrush(Color.White), 0, 0, bmp.Width, bmp.Height)
-        _i = bmp.Height + 10
+        _i = 10
         Dim MailReader As New System.IO.StreamReader(MDQ.Replace(".unread.dat", ".body").Replace(".read.dat", ".body"))
         Do While MailReader.Peek <> -1
             _txt = MailReader.ReadLine
@@ -150,7 +153,7 @@ Public Class Wizard1
                 End If
 
                 If ChkBox2.CheckState = CheckState.Checked Then
-                    StreamWriter = StreamWriter & ":SmtpPort=465"
+                    StreamWriter = StreamWriter & ":SMTPPort=465"
                     StreamWriter = StreamWriter & ":SMTPSSL=1"
                 Else
                     StreamWriter = StreamWriter & ":SMTPPort=25"
