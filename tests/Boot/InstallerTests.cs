@@ -4,8 +4,8 @@ using System.IO;
 using System.Linq;
 using Xunit;
 
-/// <summary>The installers 003 (MenuSync), 005 (SimpleZip) and 014 (SimpleOS), each run as a
-/// program of the tree.</summary>
+/// <summary>The installers 003 (MenuSync), 005 (SimpleZip), 014 (SimpleOS) and the plugins' 007
+/// (ImageViewer), 012 (SimpleMail) and 015 (WiFi), each run as a program of the tree.</summary>
 public class InstallerTests : TreeTest
 {
     private static string LastQueued()
@@ -82,6 +82,35 @@ public class InstallerTests : TreeTest
         {
             File.Move(Tree.File(@"bin\bios.vga.aside"), Tree.File(@"bin\bios.vga"));
         }
+    }
+
+    [Theory]
+    [InlineData("ImageViewer", @"usr\ImageViewer\1010.png", "ScreenCapture.ln", @"app\1104.png")]
+    [InlineData("WiFi", @"usr\WiFi\5.gif", "WiFi.ln", @"app\2\6680.png")]
+    [InlineData("SimpleMail", @"bin\nsoftware.IPWorksSSLCF.Pops.dll", "SimpleMail.ln", @"app\3\592.2.png")]
+    public void APluginsInstallerPutsItsPackageInPlaceListsItAndQueuesItself(string name, string file, string link, string icon)
+    {
+        const string apps = @"\menu\ARMV4I\Built-in Apps\";
+        string[] placed = { @"bin\" + name + ".sos", @"usr\" + name + ".conf", file, @"bin\nsoftware.IPWorksSSLCF.Smtps.dll", @"bin\" + name + ".install",
+            @"etc\skel" + apps + link, "root" + apps + link, @"home\user1" + apps + link, @"art\default\" + icon, @"art\plain\" + icon };
+        foreach (string f in placed)
+        {
+            File.Delete(Tree.File(f));
+        }
+        Assert.Equal(0, Tree.Run(@"bin\" + name + ".ipkg"));
+        Assert.Equal(name, System.Reflection.AssemblyName.GetAssemblyName(Tree.File(@"bin\" + name + ".sos")).Name);
+        Assert.StartsWith("font0=", File.ReadAllText(Tree.File(@"usr\" + name + ".conf")));
+        Assert.True(File.Exists(Tree.File(file)));
+        foreach (string home in new[] { "root", @"home\user1" })
+        {
+            Assert.True(File.Exists(Tree.File(home + apps + link)), home);
+        }
+        foreach (string skin in new[] { "default", "plain" })
+        {
+            Assert.True(File.Exists(Tree.File(@"art\" + skin + @"\" + icon)), skin);
+        }
+        Assert.Contains(Tree.File("bin/" + name + ".sos"), Device.List(@"bin\" + name + ".install"));
+        Assert.Equal(Tree.File("bin/" + name + ".ipkg"), LastQueued());
     }
 
     [Fact]
