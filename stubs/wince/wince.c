@@ -97,33 +97,22 @@ static int mkparents(const char *path)
 	return 0;
 }
 
-int open(const char *path, int flags, ...)
-{
-	int (*f)(const char *, int, ...) = real("open");
-	mode_t mode = 0;
-	va_list ap;
-	MAPPED(m, path);
+#define WRAPOPEN(name) \
+	int name(const char *path, int flags, ...) \
+	{ \
+		int (*f)(const char *, int, ...) = real(#name); \
+		mode_t mode = 0; \
+		va_list ap; \
+		MAPPED(m, path); \
+		va_start(ap, flags); \
+		if (flags & (O_CREAT | O_TMPFILE)) \
+			mode = va_arg(ap, int); \
+		va_end(ap); \
+		return f(m, flags, mode); \
+	}
 
-	va_start(ap, flags);
-	if (flags & (O_CREAT | O_TMPFILE))
-		mode = va_arg(ap, int);
-	va_end(ap);
-	return f(m, flags, mode);
-}
-
-int open64(const char *path, int flags, ...)
-{
-	int (*f)(const char *, int, ...) = real("open64");
-	mode_t mode = 0;
-	va_list ap;
-	MAPPED(m, path);
-
-	va_start(ap, flags);
-	if (flags & (O_CREAT | O_TMPFILE))
-		mode = va_arg(ap, int);
-	va_end(ap);
-	return f(m, flags, mode);
-}
+WRAPOPEN(open)
+WRAPOPEN(open64)
 
 int __open_2(const char *path, int flags)
 {
@@ -248,11 +237,10 @@ static void settle_children(void)
 static int running(const char *path)
 {
 	DIR *(*od)(const char *) = real("opendir");
-	FILE *(*fo)(const char *, const char *) = real("fopen");
 	DIR *d = od("/proc");
 	struct dirent *e;
 	int (*sf)(const char *, struct stat *) = real("stat");
-	char file[300], cmd[4096];
+	char cmd[4096];
 	struct stat st, other;
 	int found = 0;
 
@@ -261,15 +249,12 @@ static int running(const char *path)
 	settle_children();
 
 	while (d != NULL && !found && (e = readdir(d)) != NULL) {
-		FILE *fp;
 		size_t len;
 		const char *arg;
 
-		snprintf(file, sizeof file, "/proc/%s/cmdline", e->d_name);
-		if (e->d_name[0] < '1' || e->d_name[0] > '9' || (fp = fo(file, "rb")) == NULL)
+		if (e->d_name[0] < '1' || e->d_name[0] > '9')
 			continue;
-		len = fread(cmd, 1, sizeof cmd - 1, fp);
-		fclose(fp);
+		len = read_cmdline(atoi(e->d_name), cmd, sizeof cmd - 1);
 		cmd[len] = 0;
 		for (arg = cmd; arg < cmd + len && !found; arg += strlen(arg) + 1)
 			found = arg[0] == '/' && sf(arg, &other) == 0 && other.st_ino == st.st_ino && other.st_dev == st.st_dev;
@@ -366,7 +351,7 @@ __attribute__((constructor)) static void windows_on_path(void)
 
 static char **mapped_argv(const char *prog, char *const argv[], char *bufs)
 {
-	int n = 0, i, j = 0;
+	int n = 0, i = 1, j = 0;
 	char **v;
 
 	while (argv != NULL && argv[n] != NULL)
@@ -375,10 +360,8 @@ static char **mapped_argv(const char *prog, char *const argv[], char *bufs)
 	if (is_assembly(prog)) {
 		v[j++] = "mono";
 		v[j++] = (char *)prog;
-		i = 1;
 	} else {
 		v[j++] = n > 0 ? argv[0] : (char *)prog;
-		i = 1;
 	}
 	for (; i < n; i++) {
 		const char *m = map(argv[i], bufs);
@@ -415,11 +398,9 @@ int execv(const char *path, char *const argv[])
 int execvp(const char *file, char *const argv[])
 {
 	int (*fp)(const char *, char *const[], char *const[]) = real("execvpe");
-	char buf[MAPMAX];
 
 	if (strchr(file, '/') != NULL || strchr(file, '\\') != NULL || strstr(file, "file:") != NULL)
 		return execve(file, argv, environ);
-	(void)buf;
 	return fp(file, argv, environ);
 }
 
@@ -507,15 +488,9 @@ static void process_name(int pid, char *name, size_t size)
 	const char *base, *arg;
 	FILE *(*fo)(const char *, const char *) = real("fopen");
 	FILE *fp;
-	size_t len = 0;
+	size_t len = read_cmdline(pid, cmd, sizeof cmd - 1);
 
 	name[0] = 0;
-	snprintf(path, sizeof path, "/proc/%d/cmdline", pid);
-	fp = fo(path, "rb");
-	if (fp != NULL) {
-		len = fread(cmd, 1, sizeof cmd - 1, fp);
-		fclose(fp);
-	}
 	cmd[len] = 0;
 	base = strrchr(cmd, '/') ? strrchr(cmd, '/') + 1 : cmd;
 	if (len > 0 && strncmp(base, "mono", 4) == 0) {
