@@ -12,6 +12,7 @@ mkdir -p "$BUILD_DIR/wince"
 
 # The device stand-in (stubs/wince).
 gcc -shared -fPIC -O2 -Wall -Wno-array-parameter -o "$BUILD_DIR/wince/libwince.so" "$here/stubs/wince/wince.c" -ldl
+mcs -nologo -r:System.Windows.Forms -out:"$BUILD_DIR/wince/loader.exe" "$here/stubs/wince/loader.cs"
 sed "s|@LIB@|$BUILD_DIR/wince/libwince.so|" "$here/stubs/wince/wince.config" > "$BUILD_DIR/wince/wince.config"
 
 if [ -n "$PROJECTS" ]; then
@@ -42,7 +43,7 @@ done
 for p in MessagingCE OpenNETCF OpenNETCF.Net ZipForge; do
 	for f in "$B/$p"/*.dll; do put "$f" "$OUT/bin/"; done
 done
-for f in SimpleOS.exe bin/Settings.sos; do cp "$BUILD_DIR/wince/wince.config" "$OUT/$f.config"; done
+for f in SimpleOS.exe bin/Settings.sos bin/OpenNETCF.dll; do cp "$BUILD_DIR/wince/wince.config" "$OUT/$f.config"; done
 
 # First start of the device: the installers put their packages in place, the scanner lists the plugins.
 for f in SimpleOS.ipkg MenuSync.ipkg SimpleZip.ipkg ImageViewer.ipkg SimpleMail.ipkg WiFi.ipkg; do

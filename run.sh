@@ -6,5 +6,7 @@ here=$(cd "$(dirname "$0")" && pwd)
 BUILD_DIR=${BUILD_DIR:-$here/build}
 tree=${TREE:-$here/out}
 if [ "$1" = --runner ]; then prog=$2; shift 2; else prog=$tree/$1; shift; fi
+# The device starts its boot loader (the exe at the tree's root) as WinCE: through the stand-in's loader.
+if [ "$(dirname "$prog")" = "$tree" ]; then set -- "$prog" "$@"; prog=$BUILD_DIR/wince/loader.exe; fi
 exec xvfb-run -a -s "-screen 0 480x640x24" env WINCE_ROOT="$tree/ce" MONO_IOMAP=all \
 	LD_PRELOAD="$BUILD_DIR/wince/libwince.so" mono --debug "$prog" "$@"

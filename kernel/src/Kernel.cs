@@ -42,21 +42,26 @@ namespace SimpleOS
             BackgroundImageLayout = ImageLayout.Stretch;
             Text = "SimpleOS";
             Controls.Add(sink);
+            // The stylus rests lifted until the person taps: the pointer waits in a corner, off the plugins.
+            Cursor.Position = new Point(Bounds.Right - 1, Bounds.Bottom - 1);
             Login();
         }
 
         /// <summary>
         /// Writes tmp\user for the auto-login user of a skin (login=1, user=), else root: the user,
-        /// the home folder, the art folder of the skin in the user's desktop.conf, and its wallpaper.
+        /// the home folder, the art folder of the skin in the user's desktop.conf (else of the skin
+        /// that logged the user in), and its wallpaper.
         /// </summary>
         public void Login()
         {
             User = "root";
+            string login = "";
             foreach (string conf in Directory.GetFiles(AppPath + "art\\", "*.conf"))
             {
                 if (ReadFromINI(conf, "login") == "1" && ReadFromINI(conf, "user") != "")
                 {
                     User = ReadFromINI(conf, "user");
+                    login = Path.GetFileNameWithoutExtension(conf);
                     break;
                 }
             }
@@ -70,6 +75,10 @@ namespace SimpleOS
                 }
             }
             string skin = ReadFromINI(HomeDir + "desktop.conf", "Skin").Replace(".conf", "");
+            if (skin == "")
+            {
+                skin = login;
+            }
             ArtPath = AppPath + "art\\" + skin + "\\";
             WPaper = ReadFromINI(AppPath + "art\\" + skin + ".conf", "home");
             File.WriteAllLines(AppPath + "tmp\\user", new string[] { User, HomeDir, ArtPath, WPaper });

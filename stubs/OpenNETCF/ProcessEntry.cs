@@ -1,11 +1,28 @@
-// Stand-in for OpenNETCF.ToolHelp.ProcessEntry of the outside OpenNETCF library: the running
-// processes of this machine, through System.Diagnostics.Process.
-using System.Diagnostics;
+// Stand-in for OpenNETCF.ToolHelp.ProcessEntry of the outside OpenNETCF library: the device's
+// running processes, through toolhelp.dll (the device stand-in, stubs/wince, names them).
+using System;
+using System.Collections.Generic;
+using System.Runtime.InteropServices;
+using System.Text;
 
 namespace OpenNETCF.ToolHelp
 {
     public class ProcessEntry
     {
+        [DllImport("toolhelp.dll")]
+        private static extern IntPtr CreateToolhelp32Snapshot(uint flags, uint processid);
+        [DllImport("toolhelp.dll")]
+        private static extern int CloseToolhelp32Snapshot(IntPtr handle);
+        [DllImport("toolhelp.dll")]
+        private static extern int Process32First(IntPtr handle, byte[] pe);
+        [DllImport("toolhelp.dll")]
+        private static extern int Process32Next(IntPtr handle, byte[] pe);
+
+        private const uint TH32CS_SNAPPROCESS = 2;
+        // PROCESSENTRY32: its size first, the program's file name (UTF-16, MAX_PATH) at 36.
+        private const int Size = 564;
+        private const int ExeFileOffset = 36;
+
         private string exeFile;
 
         private ProcessEntry(string exeFile)
@@ -21,13 +38,17 @@ namespace OpenNETCF.ToolHelp
 
         public static ProcessEntry[] GetProcesses()
         {
-            Process[] procs = Process.GetProcesses();
-            ProcessEntry[] entries = new ProcessEntry[procs.Length];
-            for (int i = 0; i < procs.Length; i++)
+            List<ProcessEntry> entries = new List<ProcessEntry>();
+            IntPtr snapshot = CreateToolhelp32Snapshot(TH32CS_SNAPPROCESS, 0);
+            byte[] pe = new byte[Size];
+            BitConverter.GetBytes(Size).CopyTo(pe, 0);
+            for (int more = Process32First(snapshot, pe); more == 1; more = Process32Next(snapshot, pe))
             {
-                entries[i] = new ProcessEntry(procs[i].ProcessName);
+                string name = Encoding.Unicode.GetString(pe, ExeFileOffset, Size - ExeFileOffset - 8);
+                entries.Add(new ProcessEntry(name.Substring(0, name.IndexOf('\0'))));
             }
-            return entries;
+            CloseToolhelp32Snapshot(snapshot);
+            return entries.ToArray();
         }
     }
 }

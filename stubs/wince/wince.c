@@ -10,12 +10,16 @@
  *   - the CE root folders \Windows and \Temp live under the folder named by WINCE_ROOT;
  *   - mkdir makes missing parents; a managed program that is executed runs under mono, and the
  *     file of a running program (or of one being started) cannot be deleted;
- *   - a program named without a folder is found in \Windows (it is on the search path).
+ *   - a program named without a folder is found in \Windows (it is on the search path; mono is
+ *     given the path of an assembly found there);
+ *   - the boot loader (the assembly at the tree's root, above WINCE_ROOT) is started through the
+ *     stand-in's loader (loader.cs, built as loader.exe beside this library), which reports WinCE.
  * Loaded through Mono's dllmap in place of coredll.dll and toolhelp.dll, it exports what the code
  * imports from them: CreateProcess starts the named program (under mono when it is an assembly)
- * and fails for what is not there; the toolhelp calls list this machine's processes, a mono
- * process by its assembly's file name; KernelIoControl, SetCleanRebootFlag and
- * GwesPowerOffSystem report on stderr what the device would do.
+ * and fails for what is not there; the toolhelp calls list the device's processes (those running
+ * with the stand-in on this tree's WINCE_ROOT), a mono process by its assembly's file name;
+ * KernelIoControl, SetCleanRebootFlag and GwesPowerOffSystem report on stderr what the device
+ * would do.
  */
 #define _GNU_SOURCE
 #include <dirent.h>
@@ -181,16 +185,17 @@ WRAP1(char *, realpath, char *)
 WRAP0(DIR *, opendir)
 WRAP0(int, rmdir)
 
-static size_t read_cmdline(pid_t pid, char *cmd, size_t size)
+/* Reads /proc/<pid>/<what> (cmdline, environ: strings each ended by a NUL) into buf. */
+static size_t read_proc(pid_t pid, const char *what, char *buf, size_t size)
 {
 	FILE *(*fo)(const char *, const char *) = real("fopen");
 	char file[64];
 	FILE *fp;
 	size_t len = 0;
 
-	snprintf(file, sizeof file, "/proc/%d/cmdline", (int)pid);
+	snprintf(file, sizeof file, "/proc/%d/%s", (int)pid, what);
 	if ((fp = fo(file, "rb")) != NULL) {
-		len = fread(cmd, 1, size, fp);
+		len = fread(buf, 1, size, fp);
 		fclose(fp);
 	}
 	return len;
@@ -202,7 +207,7 @@ static void settle_children(void)
 	DIR *(*od)(const char *) = real("opendir");
 	FILE *(*fo)(const char *, const char *) = real("fopen");
 	static char self[4096], child[4096];
-	size_t n = read_cmdline(getpid(), self, sizeof self);
+	size_t n = read_proc(getpid(), "cmdline", self, sizeof self);
 	int i, waiting = 1;
 
 	for (i = 0; waiting && i < 300; i++) {
@@ -224,7 +229,7 @@ static void settle_children(void)
 			p = strrchr(stat, ')');
 			if (p == NULL || atoi(p + 4) != (int)getpid())
 				continue;
-			waiting = read_cmdline(atoi(e->d_name), child, sizeof child) == n && memcmp(self, child, n) == 0;
+			waiting = read_proc(atoi(e->d_name), "cmdline", child, sizeof child) == n && memcmp(self, child, n) == 0;
 		}
 		if (d != NULL)
 			closedir(d);
@@ -254,7 +259,7 @@ static int running(const char *path)
 
 		if (e->d_name[0] < '1' || e->d_name[0] > '9')
 			continue;
-		len = read_cmdline(atoi(e->d_name), cmd, sizeof cmd - 1);
+		len = read_proc(atoi(e->d_name), "cmdline", cmd, sizeof cmd - 1);
 		cmd[len] = 0;
 		for (arg = cmd; arg < cmd + len && !found; arg += strlen(arg) + 1)
 			found = arg[0] == '/' && sf(arg, &other) == 0 && other.st_ino == st.st_ino && other.st_dev == st.st_dev;
@@ -348,6 +353,60 @@ __attribute__((constructor)) static void windows_on_path(void)
 	setenv("PATH", buf, 1);
 }
 
+/* The stand-in's loader, loader.exe beside this library: it starts a program as the device does. */
+static const char *loader(void)
+{
+	static char path[MAPMAX];
+	Dl_info info;
+
+	if (path[0] == 0 && dladdr((void *)loader, &info) != 0 && strrchr(info.dli_fname, '/') != NULL)
+		snprintf(path, sizeof path, "%.*s/loader.exe", (int)(strrchr(info.dli_fname, '/') - info.dli_fname), info.dli_fname);
+	return path;
+}
+
+/* Whether prog is the boot loader: the assembly at the tree's root (the folder above WINCE_ROOT). */
+static int is_boot_loader(const char *prog)
+{
+	char *(*rp)(const char *, char *) = real("realpath");
+	const char *root = getenv("WINCE_ROOT");
+	char file[PATH_MAX], tree[PATH_MAX], up[MAPMAX];
+
+	if (root == NULL || rp(prog, file) == NULL || !is_assembly(file))
+		return 0;
+	*strrchr(file, '/') = 0;
+	snprintf(up, sizeof up, "%s/..", root);
+	return rp(up, tree) != NULL && strcmp(file, tree) == 0;
+}
+
+/* A mono command line runs its assembly as the device starts it: a bare name that is not in the
+ * current folder is the program in \Windows, and the boot loader runs through the loader. */
+static char *const *as_device(char *const argv[])
+{
+	const char *base = strrchr(argv[0], '/') ? strrchr(argv[0], '/') + 1 : argv[0];
+	const char *root = getenv("WINCE_ROOT");
+	int (*ac)(const char *, int) = real("access");
+	char **v, windows[MAPMAX];
+	int i = 1, n;
+
+	if (strncmp(base, "mono", 4) != 0)
+		return argv;
+	while (argv[i] != NULL && argv[i][0] == '-')
+		i++;
+	if (argv[i] == NULL)
+		return argv;
+	for (n = i; argv[n] != NULL; n++)
+		;
+	v = calloc(n + 2, sizeof *v);
+	memcpy(v, argv, (n + 1) * sizeof *v);
+	snprintf(windows, sizeof windows, "%s/Windows/%s", root ? root : "", v[i]);
+	if (root != NULL && strchr(v[i], '/') == NULL && ac(v[i], F_OK) != 0 && ac(windows, F_OK) == 0)
+		v[i] = strdup(windows);
+	if (is_boot_loader(v[i]) && loader()[0] != 0) {
+		memmove(v + i + 1, v + i, (n - i + 1) * sizeof *v);
+		v[i] = (char *)loader();
+	}
+	return v;
+}
 
 static char **mapped_argv(const char *prog, char *const argv[], char *bufs)
 {
@@ -386,8 +445,8 @@ int execve(const char *path, char *const argv[], char *const envp[])
 	char **v = mapped_argv(m, argv, buf);
 
 	if (strcmp(v[0], "mono") == 0 && v[1] == m)
-		return fp("mono", v, envp);
-	return f(m, v, envp);
+		return fp("mono", as_device(v), envp);
+	return f(m, as_device(v), envp);
 }
 
 int execv(const char *path, char *const argv[])
@@ -401,7 +460,7 @@ int execvp(const char *file, char *const argv[])
 
 	if (strchr(file, '/') != NULL || strchr(file, '\\') != NULL || strstr(file, "file:") != NULL)
 		return execve(file, argv, environ);
-	return fp(file, argv, environ);
+	return fp(file, as_device(argv), environ);
 }
 
 /* ---- coredll.dll ---- */
@@ -437,7 +496,7 @@ int CreateProcess(const char *image, const char *cmdline, void *pa, void *ta, in
 		return 0;
 	if (pid == 0) {
 		int (*fp)(const char *, char *const[], char *const[]) = real("execvpe");
-		fp(argv[0], argv, environ);
+		fp(argv[0], as_device(argv), environ);
 		_exit(127);
 	}
 	if (pi != NULL)
@@ -488,14 +547,14 @@ static void process_name(int pid, char *name, size_t size)
 	const char *base, *arg;
 	FILE *(*fo)(const char *, const char *) = real("fopen");
 	FILE *fp;
-	size_t len = read_cmdline(pid, cmd, sizeof cmd - 1);
+	size_t len = read_proc(pid, "cmdline", cmd, sizeof cmd - 1);
 
 	name[0] = 0;
 	cmd[len] = 0;
 	base = strrchr(cmd, '/') ? strrchr(cmd, '/') + 1 : cmd;
 	if (len > 0 && strncmp(base, "mono", 4) == 0) {
 		for (arg = cmd + strlen(cmd) + 1; arg < cmd + len; arg += strlen(arg) + 1) {
-			if (arg[0] == '-')
+			if (arg[0] == '-' || strcmp(arg, loader()) == 0)
 				continue;
 			base = strrchr(arg, '/') ? strrchr(arg, '/') + 1 : arg;
 			snprintf(name, size, "%s", base);
@@ -510,6 +569,22 @@ static void process_name(int pid, char *name, size_t size)
 		fclose(fp);
 		name[strcspn(name, "\n")] = 0;
 	}
+}
+
+/* The device's processes: those that run with the stand-in on this tree (its WINCE_ROOT). */
+static int on_device(int pid)
+{
+	static char env[1 << 16];
+	char want[MAPMAX];
+	const char *var;
+	size_t len = read_proc(pid, "environ", env, sizeof env - 1);
+
+	env[len] = 0;
+	snprintf(want, sizeof want, "WINCE_ROOT=%s", getenv("WINCE_ROOT") ? getenv("WINCE_ROOT") : "");
+	for (var = env; var < env + len; var += strlen(var) + 1)
+		if (strcmp(var, want) == 0)
+			return 1;
+	return 0;
 }
 
 intptr_t CreateToolhelp32Snapshot(unsigned flags, unsigned pid)
@@ -530,7 +605,7 @@ intptr_t CreateToolhelp32Snapshot(unsigned flags, unsigned pid)
 		char *end;
 		long p = strtol(e->d_name, &end, 10);
 
-		if (*end != 0 || p <= 0)
+		if (*end != 0 || p <= 0 || !on_device((int)p))
 			continue;
 		process_name((int)p, s->name[s->count], sizeof s->name[0]);
 		if (s->name[s->count][0] == 0)

@@ -1,6 +1,7 @@
 // What the settings tests share: a kernel that opens the panels by name, the files the panels
 // change put back after each test, and a person's input raised as WinForms raises it.
 using System;
+using System.CodeDom.Compiler;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
@@ -8,7 +9,9 @@ using System.Reflection;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
+using Microsoft.CSharp;
 using SimpleOS;
+using Xunit;
 
 public abstract class PanelTest : TreeTest, IDisposable
 {
@@ -25,15 +28,13 @@ public abstract class PanelTest : TreeTest, IDisposable
             kept[f] = File.ReadAllText(Tree.File(f));
         }
         Fresh();
-        // The pointer rests in a corner, off the panels (a panel that follows the pointer acts on it).
-        Cursor.Position = new Point(Screen.PrimaryScreen.Bounds.Right - 1, Screen.PrimaryScreen.Bounds.Bottom - 1);
         File.Delete(Tree.File(@"tmp\trace"));
     }
 
     // Each test starts as a new kernel process does: the plugin reads tmp\user again. (Apart from
     // the constructor, which runs before the tree's assemblies can be found.)
     [MethodImpl(MethodImplOptions.NoInlining)]
-    private static void Fresh()
+    protected static void Fresh()
     {
         API.AppPath = null;
         API.LOGIN = false;
@@ -116,11 +117,12 @@ public abstract class PanelTest : TreeTest, IDisposable
         return false;
     }
 
-    /// <summary>Puts a program at rel that writes its name into tmp\trace when it runs.</summary>
+    /// <summary>Puts a .NET program at rel that writes its name into tmp\trace when it runs.</summary>
     protected static void Tracer(string rel, string name)
     {
-        File.WriteAllText(Tree.File(rel), "#!/bin/sh\necho " + name + " >> '" + Tree.File(@"tmp\trace") + "'\n");
-        chmod(Tree.File(rel), 493);
+        CompilerParameters program = new CompilerParameters { GenerateExecutable = true, OutputAssembly = Tree.File(rel) };
+        string main = "System.IO.File.AppendAllText(@\"" + Tree.File(@"tmp\trace") + "\", \"" + name + "\\n\");";
+        Assert.False(new CSharpCodeProvider().CompileAssemblyFromSource(program, "class T { static void Main() { " + main + " } }").Errors.HasErrors);
     }
 
     protected static string[] Trace(int lines)
@@ -150,8 +152,6 @@ public abstract class PanelTest : TreeTest, IDisposable
         return File.ReadAllText(f);
     }
 
-    [DllImport("libc")]
-    private static extern int chmod(string path, int mode);
     [DllImport("libc")]
     private static extern int dup(int fd);
     [DllImport("libc")]

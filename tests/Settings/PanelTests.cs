@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Diagnostics;
 using System.Drawing;
 using System.IO;
 using System.Linq;
@@ -139,6 +140,22 @@ public class PanelTests : PanelTest
             }
         }
         Assert.True(Ui.Until(() => Users(accounts).Count == 3));
+
+        // Set to auto login, the new user (no desktop.conf yet) is logged in with the skin that logs it in.
+        Tap(accounts, "alice");
+        foreach (Control c in accounts.Controls)
+        {
+            if (c is Controls.CheckBox)
+            {
+                Raise(c, "OnClick", EventArgs.Empty);
+            }
+        }
+        Desk.Dispose();
+        Fresh();
+        Open("Settings.Skin");
+        string[] user = File.ReadAllLines(Tree.File(@"tmp\user"));
+        Assert.Equal("alice", user[0]);
+        Assert.EndsWith(@"art\default\", user[2]);
     }
 
     [Fact]
@@ -272,10 +289,42 @@ public class PanelTests : PanelTest
     }
 
     [Fact]
-    public void TaskManListsTheRunningProcessesAfterAnotherPanel()
+    public void TaskManListsTheDevicesProgramsAfterAnotherPanel()
     {
-        Open("Settings.About");
-        Assert.True(Ink(Plugin(Open("Settings.TaskMan")).Controls[0], 0, 20));
+        Process kernel = Process.Start(new ProcessStartInfo("mono", "\"" + Tree.File(@"bin\kernel.exe") + "\"") { UseShellExecute = false });
+        try
+        {
+            Assert.True(Ui.Until(() => File.Exists(Tree.File(@"tmp\kernel.pid")), 20000));
+            Open("Settings.About");
+            Control list = Plugin(Open("Settings.TaskMan")).Controls[0];
+            Assert.True(Ink(list, 0, 20));
+            Assert.True(Lists(list, "kernel.exe"));
+        }
+        finally
+        {
+            kernel.Kill();
+            File.Delete(Tree.File(@"tmp\kernel.pid"));
+        }
+    }
+
+    // Whether a row of TaskMan's list (20 pixels each) reads name, drawn as TaskMan draws it.
+    private static bool Lists(Control list, string name)
+    {
+        Bitmap shown = (Bitmap)((Image[])list.GetType().GetField("Im", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(list))[0];
+        using (Bitmap row = new Bitmap(shown.Width, 20))
+        using (Graphics g = Graphics.FromImage(row))
+        {
+            g.FillRectangle(Brushes.White, 0, 0, row.Width, row.Height);
+            g.DrawString(name, API.FontSize[0], API.C_Black, 10, 0);
+            for (int top = 0; top + row.Height <= shown.Height; top += row.Height)
+            {
+                if (Enumerable.Range(0, row.Width * row.Height).All(p => shown.GetPixel(p % row.Width, top + p / row.Width) == row.GetPixel(p % row.Width, p / row.Width)))
+                {
+                    return true;
+                }
+            }
+        }
+        return false;
     }
 
     [Fact]

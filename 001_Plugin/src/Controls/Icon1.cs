@@ -112,6 +112,7 @@ namespace Controls
         }
         private void b_MouseMove(object sender, MouseEventArgs e)
         {
+            if (e.Button != MouseButtons.Left) return;
             this.Location = new Point(MousePosition.X - this._x, MousePosition.Y - this._y);
         }
         

@@ -27,7 +27,7 @@ namespace Controls
             Scroller.Image = Image[1];
             this.Controls.Add(Scroller);
 
-            Scroller.Paint += new PaintEventHandler(Me_Paint);
+            Paint += new PaintEventHandler(Me_Paint);
             Scroller.MouseDown += new MouseEventHandler(Scroller_MouseDown);
             Scroller.MouseMove += new MouseEventHandler(Scroller_MouseMove);
             MouseMove += new MouseEventHandler(Scroll1_MouseMove);
@@ -46,7 +46,7 @@ namespace Controls
 
         public void Scroller_MouseMove(object sender, MouseEventArgs e)
         {
-
+            if (e.Button != MouseButtons.Left) return;
 
             TY = MousePosition.Y - VscrollY - API.LocationY - TopCutOff;
             if (TY >= Image[2].Height && TY <= Height - (Image[1].Height + Image[3].Height))
