@@ -53,14 +53,14 @@ TREE=$OUT "$here/run.sh" bin/bios.vga </dev/null
 echo "layout: $OUT"
 [ "${1:-all}" = layout ] && exit 0
 
-# The tests: each test project runs against its own copy of the tree.
+# The tests: each test project runs against its own copy of the tree, under a folder whose name holds a dot.
 status=0
 results=()
 for proj in ${TESTS:-"$here"/tests/*/*.csproj "$here"/tests/*/*.vbproj}; do
 	name=$(basename "${proj%.*}")
 	dotnet build "$proj" -nologo -v q -clp:ErrorsOnly
 	runner=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net4*/ | tail -1)
-	export SIMPLEOS_TREE=$BUILD_DIR/testtree/$name
+	export SIMPLEOS_TREE=$BUILD_DIR/test.tree/$name
 	rm -rf "$SIMPLEOS_TREE"; mkdir -p "$(dirname "$SIMPLEOS_TREE")"; cp -r "$OUT" "$SIMPLEOS_TREE"
 	TREE=$SIMPLEOS_TREE "$here/run.sh" --runner "$runner/xunit.console.exe" "$B/$name/$name.dll" -parallel none -noshadow -xml "$BUILD_DIR/$name.xml" || status=1
 	results+=("$BUILD_DIR/$name.xml")

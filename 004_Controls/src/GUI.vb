@@ -155,7 +155,7 @@ Public Class GUI
 
     For i = 0 To ibox.Length - 1
       ReDim Preserve myAcc(i)
-      myAcc(i) = New Accounts(CInt(ibox(i).Substring(ibox(i).IndexOf(".") - 1, 1)))
+      myAcc(i) = New Accounts(CInt(ibox(i).Substring(ibox(i).LastIndexOf(".") - 1, 1)))
       _z = myAcc(i).Height * i + xx(7)
 
       myAcc(i).Location = New Point(0, _z)

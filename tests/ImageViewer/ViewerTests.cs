@@ -15,7 +15,6 @@ public class ViewerTests : TreeTest, IDisposable
 
     private void Open()
     {
-        Cursor.Position = new Point(1, 1);
         SimpleOS.Kernel k = new SimpleOS.Kernel();
         kernel = k;
         viewer = k.Open("FileManager.ImageViewer").Plugin;
@@ -28,11 +27,16 @@ public class ViewerTests : TreeTest, IDisposable
         ((SimpleOS.Kernel)kernel).Post(message);
     }
 
+    // A true-colour (24-bit) picture, as photos are, blue all over.
     private static string Picture(int width, int height)
     {
         string f = Path.GetTempFileName() + ".png";
-        using (Bitmap b = new Bitmap(width, height))
+        using (Bitmap b = new Bitmap(width, height, PixelFormat.Format24bppRgb))
         {
+            using (Graphics g = Graphics.FromImage(b))
+            {
+                g.Clear(Color.Blue);
+            }
             b.Save(f, ImageFormat.Png);
         }
         return f;
@@ -80,6 +84,15 @@ public class ViewerTests : TreeTest, IDisposable
     {
         PictureBox pic = OpenPicture();
         Assert.Equal(Centred(200, 100), pic.Bounds);
+        // The picture shows on the screen, not only its place.
+        using (Bitmap shot = new Bitmap(pic.Width, pic.Height))
+        {
+            using (Graphics g = Graphics.FromImage(shot))
+            {
+                g.CopyFromScreen(pic.PointToScreen(Point.Empty), Point.Empty, pic.Size);
+            }
+            Assert.Equal(Color.Blue.ToArgb(), shot.GetPixel(100, 50).ToArgb());
+        }
     }
 
     [Fact]

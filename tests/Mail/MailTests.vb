@@ -69,6 +69,46 @@ Public Class MailTests
         Return CType(c.GetType().GetField("_" & name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(c), T)
     End Function
 
+    ' A person typing into a field of c: the field takes the focus, then each key goes to the control that has the focus.
+    Private Function Typing(ByVal c As Control, ByVal name As String, ByVal text As String) As IEnumerable(Of Action)
+        Return {New Action(Sub() Field(Of TextBox)(c, name).Focus())}.Concat(text.Select(Function(ch) New Action(Sub() Key(c.TopLevelControl, ch))))
+    End Function
+
+    ' A key (WM_CHAR) to the control in c that has the focus.
+    Private Sub Key(ByVal c As Control, ByVal ch As Char)
+        If c.Focused Then
+            GetType(Control).GetMethod("WndProc", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, {Message.Create(c.Handle, &H102, New IntPtr(AscW(ch)), IntPtr.Zero)})
+        Else
+            For Each d As Control In c.Controls
+                Key(d, ch)
+            Next
+        End If
+    End Sub
+
+    ' Takes a person's steps one a timer tick, so the program works in its own message loop between them (a
+    ' window that never idles would keep a pump from returning).
+    Private Sub Act(ByVal ParamArray steps As IEnumerable(Of Action)())
+        Dim todo As New Queue(Of Action)(steps.SelectMany(Function(s) s))
+        Dim failure As Exception = Nothing
+        Using t As New System.Windows.Forms.Timer()
+            t.Interval = 50
+            AddHandler t.Tick,
+                Sub()
+                    t.Stop()
+                    Try
+                        todo.Dequeue()()
+                    Catch e As Exception
+                        failure = e
+                        todo.Clear()
+                    End Try
+                    If todo.Count > 0 Then t.Start()
+                End Sub
+            t.Start()
+            Assert.True(Until(Function() todo.Count = 0, 30000))
+        End Using
+        If failure IsNot Nothing Then Throw failure
+    End Sub
+
     ' Pixels darker than mid-grey in a part of a picture (text; the blue row frame is not).
     Private Function Dark(ByVal img As Image, ByVal r As Rectangle) As Integer
         Dim b As New Bitmap(img)
@@ -106,20 +146,21 @@ Public Class MailTests
             Tap(wizard, Spot(3))
             ' Back on the first page left it there: its Next gave the notice.
             Assert.StartsWith("SimpleMail is in ""beta"" stage. [only receiving mail works]", b.Seen.Single())
-            Field(Of TextBox)(wizard, "TextBox1").Text = "127.0.0.1"
-            Field(Of TextBox)(wizard, "TextBox2").Text = "127.0.0.1"
-            Tap(wizard, Spot(3))
-            Field(Of TextBox)(wizard, "TextBox3").Text = "u1"
-            Field(Of TextBox)(wizard, "TextBox4").Text = "pw1"
-            Tap(wizard, Spot(3))
-            Field(Of CheckBox)(wizard, "ChkBox2").Checked = True
-            Tap(wizard, Spot(3))
-            Tap(wizard, Spot(3))
+            ' The pages with fields are typed into while the wizard runs; it paints a page as it shows, not on and on.
+            Dim paints As Integer
+            AddHandler wizard.Paint, Sub() paints += 1
+            Dim nextPage As Action = Sub() Tap(wizard, Spot(3))
+            Act(Typing(wizard, "TextBox1", "127.0.0.1"), Typing(wizard, "TextBox2", "smtp.example.org"), {nextPage},
+                Typing(wizard, "TextBox3", "u1"), Typing(wizard, "TextBox4", "pw1"), {nextPage},
+                Typing(wizard, "TextBox5", "u2"), Typing(wizard, "TextBox6", "pw2"),
+                {Sub() Field(Of CheckBox)(wizard, "ChkBox2").Checked = True, nextPage, nextPage})
+            Assert.InRange(paints, 1, 20)
         End Using
         Assert.True(w.IsDisposed)
         Dim conf As String() = IO.File.ReadAllLines(Path.Combine(Home, "account0.conf"))
         Assert.Subset(New HashSet(Of String)(conf), New HashSet(Of String)({"POPServer=127.0.0.1", "POPPort=110", "POPSSL=0",
-            "POPUsername=u1", "POPPassword=pw1", "SMTPServer=127.0.0.1", "SMTPPort=465", "SMTPSSL=1"}))
+            "POPUsername=u1", "POPPassword=pw1", "SMTPServer=smtp.example.org", "SMTPPort=465", "SMTPSSL=1",
+            "SMTPUsername=u2", "SMTPPassword=pw2"}))
         Assert.All({"inbox0", "outbox0", "sent0", "trash0"}, Sub(d) Assert.True(Directory.Exists(Path.Combine(Home, d))))
         Using k2 As Kernel = CType(Start(), Kernel)
             Assert.Single(Parts(MailWindow(k2), "Accounts"))

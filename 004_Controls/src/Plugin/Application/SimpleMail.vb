@@ -41,6 +41,7 @@ End Class
 Public Class Wizard1
     Inherits System.Windows.Forms.Control
     Dim CTAB As Integer = 1
+    Dim PTAB As Integer
     Dim STR As String
     Private WithEvents ComboBox1 As ComboBox
     Private WithEvents TextBox1 As TextBox
@@ -198,23 +199,28 @@ Public Class Wizard1
     Private Sub aEd_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         On Error Resume Next
         e.Graphics.DrawImage(img(0), 0, 0)
-        Me.Controls.Remove(TextBox1)
-        Me.Controls.Remove(TextBox2)
+        ' The fields are removed and added only when the page changes: doing it on every paint paints again, endlessly.
+        Dim NewPage As Boolean = CTAB <> PTAB
+        PTAB = CTAB
+        If NewPage Then
+            Me.Controls.Remove(TextBox1)
+            Me.Controls.Remove(TextBox2)
 
-        Me.Controls.Remove(TextBox3)
-        Me.Controls.Remove(TextBox4)
+            Me.Controls.Remove(TextBox3)
+            Me.Controls.Remove(TextBox4)
 
-        Me.Controls.Remove(TextBox5)
-        Me.Controls.Remove(TextBox6)
+            Me.Controls.Remove(TextBox5)
+            Me.Controls.Remove(TextBox6)
 
-        Me.Controls.Remove(ChkBox1)
-        Me.Controls.Remove(ChkBox2)
+            Me.Controls.Remove(ChkBox1)
+            Me.Controls.Remove(ChkBox2)
+        End If
 
         If CTAB = 1 Then
-            Me.Controls.Add(ComboBox1)
+            If NewPage Then Me.Controls.Add(ComboBox1)
             e.Graphics.DrawString("Choose Mail Provider", FontSize(2), drawBrush, xx(1), y(1))
         ElseIf CTAB = 2 Then
-            Me.Controls.Remove(ComboBox1)
+            If NewPage Then Me.Controls.Remove(ComboBox1)
             If STR = "Gmail" Or STR = "Ryerson" Then
                 e.Graphics.DrawString("Username:", FontSize(1), drawBrush, MX(0), y(1) * 3)
                 e.Graphics.DrawString("Password:", FontSize(1), drawBrush, MX(0), y(1) * 5)
@@ -224,8 +230,8 @@ Public Class Wizard1
                 e.Graphics.DrawString("SMTP :", FontSize(1), drawBrush, MX(0), y(1) * 5)
                 e.Graphics.DrawString("Mail Server Information", FontSize(2), drawBrush, xx(1), y(1))
             End If
-            Me.Controls.Add(TextBox1)
-            Me.Controls.Add(TextBox2)
+            If NewPage Then Me.Controls.Add(TextBox1)
+            If NewPage Then Me.Controls.Add(TextBox2)
         ElseIf CTAB = 3 Then
             If STR = "Gmail" Or STR = "Ryerson" Then
                 e.Graphics.DrawString("Finished", FontSize(2), drawBrush, xx(1), y(1))
@@ -233,9 +239,9 @@ Public Class Wizard1
                 e.Graphics.DrawString("Username:", FontSize(1), drawBrush, MX(0), y(1) * 3)
                 e.Graphics.DrawString("Password:", FontSize(1), drawBrush, MX(0), y(1) * 5)
                 e.Graphics.DrawString("POP Server Setup", FontSize(2), drawBrush, xx(1), y(1))
-                Me.Controls.Add(TextBox3)
-                Me.Controls.Add(TextBox4)
-                Me.Controls.Add(ChkBox1)
+                If NewPage Then Me.Controls.Add(TextBox3)
+                If NewPage Then Me.Controls.Add(TextBox4)
+                If NewPage Then Me.Controls.Add(ChkBox1)
             End If
         ElseIf CTAB = 4 Then
             If STR = "Gmail" Or STR = "Ryerson" Then
@@ -243,9 +249,9 @@ Public Class Wizard1
                 e.Graphics.DrawString("Username:", FontSize(1), drawBrush, MX(0), y(1) * 3)
                 e.Graphics.DrawString("Password:", FontSize(1), drawBrush, MX(0), y(1) * 5)
                 e.Graphics.DrawString("SMTP Server Setup", FontSize(2), drawBrush, xx(1), y(1))
-                Me.Controls.Add(TextBox5)
-                Me.Controls.Add(TextBox6)
-                Me.Controls.Add(ChkBox2)
+                If NewPage Then Me.Controls.Add(TextBox5)
+                If NewPage Then Me.Controls.Add(TextBox6)
+                If NewPage Then Me.Controls.Add(ChkBox2)
             End If
         ElseIf CTAB = 5 Then
             e.Graphics.DrawString("Finished", FontSize(2), drawBrush, xx(1), y(1))

@@ -71,7 +71,8 @@ namespace Plugin.FileManager
                 if (msg_out[0] == "59F")
                 {
                     CORE._txt = msg_out[1];
-                    Image[1] = new Bitmap(CORE._txt);
+                    using (Bitmap bmp = new Bitmap(CORE._txt))
+                        Image[1] = new Bitmap(bmp);
                     
                     FormUpdate fum = new FormUpdate(OpenImg);
                     // The Bitmap is loaded on this thread, but the PictureBox is created through
@@ -129,6 +130,7 @@ namespace Plugin.FileManager
 
         private void Pic2_MouseMove(object sender, MouseEventArgs e)
         {
+            if (e.Button != MouseButtons.Left) return;
             Pic2.Location = new Point(MousePosition.X - CORE._X, MousePosition.Y - CORE._Y);
         }
 
