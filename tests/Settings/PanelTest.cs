@@ -5,6 +5,7 @@ using System.CodeDom.Compiler;
 using System.Collections.Generic;
 using System.Drawing;
 using System.IO;
+using System.Linq;
 using System.Reflection;
 using System.Runtime.CompilerServices;
 using System.Runtime.InteropServices;
@@ -28,7 +29,10 @@ public abstract class PanelTest : TreeTest, IDisposable
             kept[f] = File.ReadAllText(Tree.File(f));
         }
         Fresh();
-        File.Delete(Tree.File(@"tmp\trace"));
+        if (Directory.Exists(Tree.File(@"tmp\trace")))
+        {
+            Directory.Delete(Tree.File(@"tmp\trace"), true);
+        }
     }
 
     // Each test starts as a new kernel process does: the plugin reads tmp\user again. (Apart from
@@ -117,19 +121,22 @@ public abstract class PanelTest : TreeTest, IDisposable
         return false;
     }
 
-    /// <summary>Puts a .NET program at rel that writes its name into tmp\trace when it runs.</summary>
+    /// <summary>Puts a .NET program at rel that leaves its name in tmp\trace (name.pid) when it runs.</summary>
     protected static void Tracer(string rel, string name)
     {
-        CompilerParameters program = new CompilerParameters { GenerateExecutable = true, OutputAssembly = Tree.File(rel) };
-        string main = "System.IO.File.AppendAllText(@\"" + Tree.File(@"tmp\trace") + "\", \"" + name + "\\n\");";
+        CompilerParameters program = new CompilerParameters(new[] { "System.dll" }, Tree.File(rel)) { GenerateExecutable = true };
+        string main = "string dir = @\"" + Tree.File(@"tmp\trace") + "\"; System.IO.Directory.CreateDirectory(dir); "
+            + "System.IO.File.Create(dir + \"/" + name + ".\" + System.Diagnostics.Process.GetCurrentProcess().Id).Close();";
         Assert.False(new CSharpCodeProvider().CompileAssemblyFromSource(program, "class T { static void Main() { " + main + " } }").Errors.HasErrors);
     }
 
-    protected static string[] Trace(int lines)
+    /// <summary>The names the tracers left, once there are at least count of them (or the time is up).</summary>
+    protected static string[] Trace(int count)
     {
-        string f = Tree.File(@"tmp\trace");
-        Ui.Until(() => File.Exists(f) && File.ReadAllLines(f).Length >= lines, 10000);
-        return File.Exists(f) ? File.ReadAllLines(f) : new string[0];
+        string dir = Tree.File(@"tmp\trace");
+        Func<string[]> names = () => Directory.Exists(dir) ? Directory.GetFiles(dir).Select(Path.GetFileNameWithoutExtension).ToArray() : new string[0];
+        Ui.Until(() => names().Length >= count, 10000);
+        return names();
     }
 
     /// <summary>What the device stand-in reports on stderr while a runs.</summary>
