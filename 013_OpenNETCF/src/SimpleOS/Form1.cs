@@ -136,6 +136,7 @@ namespace SimpleOS
                 {
                     Error1 dlg = new Error1();
                     dlg.ShowDialog();
+                    System.Windows.Forms.Application.Exit();
                 }
                 else
                 {
