@@ -1407,11 +1407,12 @@ namespace nsoftware.core
 		{
 				byte[] block;
 
-				// Keys longer than one block are first hashed; the result is returned as it is,
-				// without padding to 64 bytes, so it is shorter than the block that b() reads.
+				// Keys longer than one block are first hashed, and the hash is padded with zero
+				// bytes up to the 64-byte block that b() reads.
 				if (key.Length > (64))
 				 {
 					block = digest.i(key);
+					Array.Resize(ref block, (64));
 				}
 				else
 				 {
@@ -1686,7 +1687,7 @@ namespace nsoftware.core
 					return content;
 				}
 
-				if ((tag | 32) == (0))
+				if ((tag & 32) == (0))
 				 {
 					throw new ips62c24b0(446);
 				}

@@ -521,7 +521,7 @@ namespace nsoftware.core
         fixed (char* pSubject = &suject[0])
         {
           // The subject stays empty if the name cannot be converted.
-          if (ips62c24a2.CertNameToStr(pvSSLCert->a, ref pvSSLCert->d->g, 536870915u, pSubject, 2000) != 0)
+          if (ips62c24a2.CertNameToStr(pvSSLCert->a, ref pvSSLCert->d->g, 536870915u, pSubject, 1001) != 0)
           {
             strCertSubject = new String(pSubject);
           }
@@ -1320,14 +1320,14 @@ namespace nsoftware.core
             try 
             {
               // The status line starts "HTTP/x.y ", so byte 9 is the first digit of the status
-              // code. Only a 2xx code completes the tunnel and a 4xx code fails it. A status line
+              // code. Only a 2xx code completes the tunnel and any other code fails it. A status line
               // shorter than 10 bytes throws, and the catch below reports that as a firewall error
               // too.
               if (_bFirewallStatusLine[9] == (byte) '2')
               {
                 completeConnection();
               }
-              else if (_bFirewallStatusLine[9] == (byte) '4')
+              else
               {
                 throw new ips62c24an(118, ips62c24a.k(ips62c24a.k(ips62c24a.d("Firewall error. "), ips62c24p.ad(_bFirewallStatusLine)), ips62c24a.d(".")));
               }
