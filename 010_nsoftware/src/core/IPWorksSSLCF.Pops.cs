@@ -1774,6 +1774,7 @@ namespace nsoftware.core
 				else
 				 {
 					length = lengthByte;
+					indefinite = false;
 				}
 		}
 
