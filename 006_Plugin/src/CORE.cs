@@ -196,7 +196,7 @@ internal static class CORE
 					// The array grows by one slot per line, so after reading N lines it holds N+1
 					// entries with the file name in slot 0.
 					StreamReader = (string[]) Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(StreamReader, new string[i + 1]);
-	                StreamReader[i] = String.Concat(StreamReader[i], OneLine);
+	                StreamReader[i] = OneLine;
 
 					i++;
 				}

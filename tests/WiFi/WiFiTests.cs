@@ -137,6 +137,23 @@ public class WiFiTests : TreeTest
     }
 
     [Fact]
+    public void AConfWithoutFontLinesOpensThePanelsAtTheSizesItSets()
+    {
+        // The conf is written and the panels' cache of conf lines emptied, as before a kernel starts.
+        string conf = Tree.File(@"usr\WiFi.conf");
+        string shipped = File.ReadAllText(conf);
+        File.WriteAllText(conf, "xy0=0,300,0,300\r\nxy1=30,0,24,0\r\n");
+        typeof(WiFi).Assembly.GetType("CORE").GetField("StreamReader").SetValue(null, new string[1]);
+        Kernel k = new Kernel();
+        Control scan = OpenWiFi(k);
+        Assert.Equal(new Size(300, 300), scan.Parent.Size);
+        Assert.Equal(new Size(300, 300), scan.Size);
+        Assert.Equal(24, Z);
+        Close(k);
+        File.WriteAllText(conf, shipped);
+    }
+
+    [Fact]
     public void NetworkIPShowsEachAdaptersAddressTheLoopbacksAmongThem()
     {
         Kernel k = new Kernel();
