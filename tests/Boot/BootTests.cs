@@ -118,6 +118,39 @@ public class BootTests : TreeTest
     }
 
     [Fact]
+    public void SplashPicksAmongMoreThanTenPictures()
+    {
+        string[] extra = Enumerable.Range(1, 9).Select(n => Tree.File(@"bin\splash\extra" + n + ".art")).ToArray();
+        Assert.True(Directory.GetFiles(Tree.File(@"bin\splash")).Length + extra.Length > 10);
+        // The installers' uninstall list stays for a boot that runs them again.
+        string list = Tree.File(@"bin\ipkg.uninstall");
+        File.Move(list, list + ".aside");
+        try
+        {
+            foreach (string f in extra)
+            {
+                File.Copy(Tree.File(@"bin\splash\cat.art"), f);
+            }
+            Device.OnUiThread(() =>
+            {
+                using (Form1 boot = new Form1())
+                {
+                    Assert.NotNull(boot.Controls.OfType<PictureBox>().Single().Image);
+                }
+            });
+        }
+        finally
+        {
+            Device.KillAll();
+            File.Move(list + ".aside", list);
+            foreach (string f in extra)
+            {
+                File.Delete(f);
+            }
+        }
+    }
+
+    [Fact]
     public void WithoutTheCompactFrameworkSetupComesFirstThenError1()
     {
         string aside = Marker + ".aside";

@@ -53,10 +53,13 @@ namespace SimpleOS {
 			Font font_1 = new Font("Tahoma",8F, FontStyle.Regular);
 			Font font_2 = new Font("Tahoma",8F, FontStyle.Bold);
 			SolidBrush solidBrush_silver = new SolidBrush(Color.Silver);
+			SolidBrush solidBrush_red = new SolidBrush(Color.Red);
+			SolidBrush solidBrush_lightgreen = new SolidBrush(Color.LightGreen);
+			SolidBrush solidBrush_yellow = new SolidBrush(Color.Yellow);
 			e.Graphics.DrawString("kernel panic ! > @ address: FA54CFF", font_1, solidBrush_silver, 5, 10);
-			e.Graphics.DrawString("Error:", font_1, new SolidBrush(Color.Red), 5, 30);
+			e.Graphics.DrawString("Error:", font_1, solidBrush_red, 5, 30);
 			e.Graphics.DrawString("SimpleOS could not install Compact Framework\non you PocketPC model.", font_1, solidBrush_silver, 5, 45);
-			e.Graphics.DrawString("Solution:", font_1, new SolidBrush(Color.LightGreen), 5, 80);
+			e.Graphics.DrawString("Solution:", font_1, solidBrush_lightgreen, 5, 80);
 			// An OS major version of 5 or higher gets the wm armv4i package; anything lower gets
 			// the ppc armv4 one.
 			if (Environment.OSVersion.Version.Major >= 5)
@@ -67,8 +70,9 @@ namespace SimpleOS {
 			{
 				e.Graphics.DrawString("Run /cf/NETCFv2.ppc.armv4.cab", font_2, solidBrush_silver, 5, 95);
 			}
-			e.Graphics.DrawString("Fix:", font_1, new SolidBrush(Color.Yellow), 5, 120);
+			e.Graphics.DrawString("Fix:", font_1, solidBrush_yellow, 5, 120);
 			e.Graphics.DrawString("Please report this error with your PDA model\nto community forum:\n\ncommunity.example/forum", font_1, solidBrush_silver, 5, 135);
+			font_1.Dispose(); font_2.Dispose(); solidBrush_silver.Dispose(); solidBrush_red.Dispose(); solidBrush_lightgreen.Dispose(); solidBrush_yellow.Dispose();
 		}
 
 	}

@@ -211,13 +211,12 @@ namespace SimpleOS
             DirectoryInfo d = new DirectoryInfo(apppath+"splash\\");
             
             int i = 0;
-            string[] myFiles = new string[10];
+            string[] myFiles = new string[d.GetFiles().Length];
             foreach (FileInfo fi in d.GetFiles())
             {
                myFiles[i]=fi.Name;
                 i++;
             }
-            i = i + 1;
 
 
             Random myRandom = new Random();
@@ -260,16 +259,20 @@ namespace SimpleOS
         {
             Font f = new Font("Arial", 8, FontStyle.Regular);
             SolidBrush b = new SolidBrush(Color.FromArgb(64, 64, 64));
+            Font f6 = new Font("Arial", 6, FontStyle.Regular);
+            SolidBrush white = new SolidBrush(Color.White);
+            SolidBrush red = new SolidBrush(Color.Red);
 
-            e.Graphics.DrawString("v 2.0.79", new Font("Arial", 6, FontStyle.Regular), new SolidBrush(Color.White), Screen.PrimaryScreen.Bounds.Width - 38, 5);
+            e.Graphics.DrawString("v 2.0.79", f6, white, Screen.PrimaryScreen.Bounds.Width - 38, 5);
             if (File.Exists(apppath + "SimpleOS.ipkz"))
             {
-                e.Graphics.DrawString("Running SimpleOS first time ... be patient", f, new SolidBrush(Color.Red), 20, Screen.PrimaryScreen.Bounds.Height - 20);
+                e.Graphics.DrawString("Running SimpleOS first time ... be patient", f, red, 20, Screen.PrimaryScreen.Bounds.Height - 20);
             }
             else
             {
                 e.Graphics.DrawString("Developed by: galviZo Design Studios", f, b, 30, Screen.PrimaryScreen.Bounds.Height - 20);
             }
+            f.Dispose(); b.Dispose(); f6.Dispose(); white.Dispose(); red.Dispose();
         }
 
 		/// <summary>
@@ -307,6 +310,7 @@ namespace SimpleOS
                         if (AllofIt.Substring(0, AllofIt.IndexOf("=")) == Value)
                         {
                             strValue = AllofIt.Replace(Value + "=", "");
+                            strmread.Close();
                             return strValue;
                         }
                     }

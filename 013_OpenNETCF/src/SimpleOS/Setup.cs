@@ -57,10 +57,12 @@ namespace SimpleOS {
 			Font font_1 = new Font("Tahoma",8F, FontStyle.Regular);
 			Font font_2 = new Font("Tahoma",8F, FontStyle.Bold);
 			SolidBrush solidBrush_silver = new SolidBrush(Color.Silver);
+			SolidBrush solidBrush_yellow = new SolidBrush(Color.Yellow);
+			SolidBrush solidBrush_lightgreen = new SolidBrush(Color.LightGreen);
 			e.Graphics.DrawString("SimpleOS setup", font_2, solidBrush_silver, 5, 10);
-			e.Graphics.DrawString("Missing:", font_1, new SolidBrush(Color.Yellow), 5, 30);
+			e.Graphics.DrawString("Missing:", font_1, solidBrush_yellow, 5, 30);
 			e.Graphics.DrawString("SimpleOS needs Compact Framework 2.0,\nwhich is not on your PocketPC yet.", font_1, solidBrush_silver, 5, 45);
-			e.Graphics.DrawString("Install:", font_1, new SolidBrush(Color.LightGreen), 5, 80);
+			e.Graphics.DrawString("Install:", font_1, solidBrush_lightgreen, 5, 80);
 			// The same choice of package as Form1 makes: an OS major version of 5 or higher gets
 			// the wm armv4i one, anything lower the ppc armv4 one.
 			if (Environment.OSVersion.Version.Major >= 5)
@@ -72,6 +74,7 @@ namespace SimpleOS {
 				e.Graphics.DrawString("/cf/NETCFv2.ppc.armv4.cab", font_2, solidBrush_silver, 5, 95);
 			}
 			e.Graphics.DrawString("Tap the screen to install it. When it is done,\nstart SimpleOS again.", font_1, solidBrush_silver, 5, 120);
+			font_1.Dispose(); font_2.Dispose(); solidBrush_silver.Dispose(); solidBrush_yellow.Dispose(); solidBrush_lightgreen.Dispose();
 		}
 
 	}
