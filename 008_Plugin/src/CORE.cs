@@ -83,7 +83,7 @@ internal class CORE
 
             // Replaces the two fonts set by INIT. A font key that is absent or malformed leaves
             // its slot null.
-            FontSize = new Font[4];
+            FontSize = new Font[5];
 
             for (i = 0; i <= 4; i++)
             {
@@ -211,10 +211,12 @@ internal class CORE
         // delete leaves the original untouched.
         if (System.IO.File.Exists(File))
         {
+            StreamReader Str = null;
+            StreamWriter Stw = null;
             try
             {
-                StreamReader Str = System.IO.File.OpenText(File);
-                StreamWriter Stw = System.IO.File.CreateText(File + ".tmp");
+                Str = System.IO.File.OpenText(File);
+                Stw = System.IO.File.CreateText(File + ".tmp");
 
                 string A;
                 while (Str.Peek() != -1)
@@ -247,6 +249,8 @@ internal class CORE
             }
             catch
             {
+                if (Str != null) Str.Close();
+                if (Stw != null) Stw.Close();
                 System.IO.File.Delete(File + ".tmp");
             }
         }
