@@ -72,9 +72,8 @@ public class API
 					res = res.Replace("ipkg." + VGA + ".", "");
 					res = res.Replace("ipkg.", "");
 
-					FileStream streamWriter = new FileStream(AppPath + path + res, FileMode.Create);
-					streamWriter.Write(bytestr, 0, bytestr.Length);
-					streamWriter.Close();
+					using (FileStream streamWriter = new FileStream(AppPath + path + res, FileMode.Create))
+						streamWriter.Write(bytestr, 0, bytestr.Length);
 				}
 			}
 			objWriter.WriteLine(AppPath + path + res);
@@ -90,13 +89,13 @@ public class API
 		Stream reading = Assembly.GetExecutingAssembly().GetManifestResourceStream(res);
 		byte[] bytestr = new byte[reading.Length+1];
 		reading.Read(bytestr, 0, (int)reading.Length);
+		reading.Close();
 
 		res = res.Replace("ipkg."+VGA+".", "");
 		res = res.Replace("ipkg.", "");
 
-		FileStream streamWriter = new FileStream(path + res, FileMode.Create);
-		streamWriter.Write(bytestr, 0, bytestr.Length-1);
-		streamWriter.Close();
+		using (FileStream streamWriter = new FileStream(path + res, FileMode.Create))
+			streamWriter.Write(bytestr, 0, bytestr.Length-1);
 	}
 	#endregion
 

@@ -57,9 +57,8 @@ public class API
 					// "VGA." would be left in the name.
 					res = res.Replace("ipkg." + VGA + ".", "");
 					res = res.Replace("ipkg.", "");
-					FileStream fStream = new FileStream(AppPath + path + res, FileMode.Create);
-					fStream.Write(bytes, 0, bytes.Length);
-					fStream.Close();
+					using (FileStream fStream = new FileStream(AppPath + path + res, FileMode.Create))
+						fStream.Write(bytes, 0, bytes.Length);
 				}
 			}
 			// The path is logged even when the resource is missing and nothing was written.
@@ -78,11 +77,11 @@ public class API
 		// One extra byte is allocated and then left out of the write.
 		byte[] bytes = new byte[stream.Length + 1];
 		stream.Read(bytes, 0, (int)stream.Length);		
+		stream.Close();
 		res = res.Replace("ipkg." + VGA + ".", "");
 		res = res.Replace("ipkg.", "");		
-		FileStream fStream = new FileStream(path + res, FileMode.Create);
-		fStream.Write(bytes, 0, bytes.Length - 1);
-		fStream.Close();
+		using (FileStream fStream = new FileStream(path + res, FileMode.Create))
+			fStream.Write(bytes, 0, bytes.Length - 1);
 	}
 
 	public static void SyncMenu(string rs)

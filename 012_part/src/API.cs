@@ -41,9 +41,8 @@ public class API{
 				if(replace != ""){res = res.Replace("ipkg." + VGA + replace,"");res = res.Replace("ipkg." + replace , "");}
 				res = res.Replace("ipkg." + VGA + ".", "");
 				res = res.Replace("ipkg.", "");
-				FileStream fs = new FileStream(AppPath + path + res, FileMode.Create);
-				fs.Write(bl,0,bl.Length);
-				fs.Close();
+				using(FileStream fs = new FileStream(AppPath + path + res, FileMode.Create))
+					fs.Write(bl,0,bl.Length);
 			}
 		}
 		// Logs the target path even when the resource is absent, so the log can list files never
@@ -57,11 +56,11 @@ public class API{
     // Buffer is one byte longer than the stream and only Length bytes are written back.
     byte[] bl = new byte[st.Length + 1];
     st.Read(bl,0,(int)st.Length);
+    st.Close();
     res = res.Replace("ipkg." + VGA + ".", "");
     res = res.Replace("ipkg.", "");
-    FileStream fs = new FileStream(path + res, FileMode.Create);
-	fs.Write(bl,0,bl.Length - 1);
-	fs.Close();
+    using(FileStream fs = new FileStream(path + res, FileMode.Create))
+      fs.Write(bl,0,bl.Length - 1);
   }
   public static void SyncMenu(string rs){
   	try{
