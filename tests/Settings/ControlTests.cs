@@ -1,22 +1,39 @@
 using System.Collections.Generic;
 using System.Drawing;
+using System.Reflection;
 using System.Windows.Forms;
 using Xunit;
 
 public class ControlTests : PanelTest
 {
     [Fact]
-    public void Cursor2TurnsThroughItsEightFrames()
+    public void Cursor2TurnsThroughItsEightFramesAndPaintsThemAfterAnotherPanelOpens()
     {
         Login();
         Controls.Cursor2 cursor = new Controls.Cursor2();
+        FieldInfo frame = typeof(Controls.Cursor2).GetField("n", BindingFlags.NonPublic | BindingFlags.Instance);
+        Open("Settings.About");
         HashSet<int> frames = new HashSet<int>();
         for (int i = 0; i < 8; i++)
         {
             cursor.RotateImg();
-            frames.Add(API._i);
+            frames.Add((int)frame.GetValue(cursor));
+            cursor.DrawToBitmap(new Bitmap(cursor.Width, cursor.Height), new Rectangle(0, 0, cursor.Width, cursor.Height));
         }
         Assert.Equal(8, frames.Count);
+    }
+
+    [Fact]
+    public void Scroll2PaintsItsTrackUnderTheThumb()
+    {
+        Login();
+        Controls.Scroll2 scroll = new Controls.Scroll2(0);
+        scroll.Resize1(100, 200, 0);
+        using (Bitmap b = new Bitmap(scroll.Width, scroll.Height))
+        {
+            scroll.DrawToBitmap(b, new Rectangle(0, 0, b.Width, b.Height));
+            Assert.Equal(Color.White.ToArgb(), b.GetPixel(5, 30).ToArgb());
+        }
     }
 
     [Fact]

@@ -95,6 +95,16 @@ public class PanelTests : PanelTest
     }
 
     [Fact]
+    public void AccountsDeletesAUserWhoseHomeIsMissing()
+    {
+        File.AppendAllText(Tree.File(@"etc\.passwd"), "bob:x:home\\bob\\\n");
+        Control accounts = Plugin(Open("Settings.Accounts"));
+        Delete(accounts, "bob");
+        Assert.DoesNotContain(File.ReadAllLines(Tree.File(@"etc\.passwd")), l => l.StartsWith("bob:"));
+        Assert.Equal(new[] { "root", "user1" }, Users(accounts));
+    }
+
+    [Fact]
     public void AccountsRefusesToDeleteRootOrTheLoggedInUser()
     {
         string passwd = File.ReadAllText(Tree.File(@"etc\.passwd"));
@@ -159,7 +169,7 @@ public class PanelTests : PanelTest
     }
 
     [Fact]
-    public void NewAccountRefusesRootAndRewritesAUserOpenedByADoubleClick()
+    public void NewAccountRefusesRootOrNoNameAndRewritesAUserOpenedByADoubleClick()
     {
         string passwd = File.ReadAllText(Tree.File(@"etc\.passwd"));
         Control w = Open("Settings.NewAccount");
@@ -167,6 +177,9 @@ public class PanelTests : PanelTest
         Assert.True(w.IsDisposed);
         Assert.Equal(passwd, File.ReadAllText(Tree.File(@"etc\.passwd")));
         Assert.False(Directory.Exists(Tree.File(@"home\root")));
+        Type(Plugin(Open("Settings.NewAccount")), "", "x");
+        Assert.Equal(passwd, File.ReadAllText(Tree.File(@"etc\.passwd")));
+        Assert.False(Directory.Exists(Tree.File(@"home\.trash")));
 
         Control accounts = Plugin(Open("Settings.Accounts"));
         Raise(Tap(accounts, "user1"), "OnDoubleClick", EventArgs.Empty);
@@ -237,22 +250,28 @@ public class PanelTests : PanelTest
         Control w = Open("Settings.ShutDown");
         Control tabs = Plugin(w).Controls[0];
         int third = tabs.Width / 3;
-        Raise(tabs, "OnMouseMove", At(5, 50));
+        // The pointer passing over the second tab and its buttons, with no button held, does nothing.
+        Assert.Equal("", Stderr(delegate
+        {
+            Raise(tabs, "OnMouseMove", new MouseEventArgs(MouseButtons.None, 0, tabs.Width - 5, 5, 0));
+            Raise(tabs, "OnMouseMove", new MouseEventArgs(MouseButtons.None, 0, third + 5, 50, 0));
+        }));
+        Raise(tabs, "OnMouseDown", At(5, 50));
         Assert.Equal(new[] { "shutdown" }, Trace(1));
         using (Boxes boxes = new Boxes())
         {
-            Raise(tabs, "OnMouseMove", At(third + 5, 50));
+            Raise(tabs, "OnMouseDown", At(third + 5, 50));
             Assert.Equal(new[] { "Cannot Lock" }, boxes.Seen);
         }
-        Raise(tabs, "OnMouseMove", At(third * 2 + 5, 50));
+        Raise(tabs, "OnMouseDown", At(third * 2 + 5, 50));
         Assert.Equal(new[] { "reboot", "shutdown", "shutdown" }, Trace(3).OrderBy(l => l));
 
-        Raise(tabs, "OnMouseMove", At(tabs.Width - 5, 5));
+        Raise(tabs, "OnMouseDown", At(tabs.Width - 5, 5));
         string said = Stderr(delegate
         {
-            Raise(tabs, "OnMouseMove", At(third + 5, 50));
-            Raise(tabs, "OnMouseMove", At(third * 2 + 5, 50));
-            Raise(tabs, "OnMouseMove", At(5, 50));
+            Raise(tabs, "OnMouseDown", At(third + 5, 50));
+            Raise(tabs, "OnMouseDown", At(third * 2 + 5, 50));
+            Raise(tabs, "OnMouseDown", At(5, 50));
         });
         Assert.Contains("SetCleanRebootFlag", said);
         Assert.Equal(2, said.Split('\n').Count(l => l.Contains("IOCTL_HAL_REBOOT")));
@@ -286,6 +305,17 @@ public class PanelTests : PanelTest
 
         Raise(picture, "OnMouseDown", At(260, 235));
         Assert.True(w.IsDisposed);
+    }
+
+    [Fact]
+    public void SkinAppliesANewSkinWithItsOwnWallpaperWhenItsWallpapersWereNotShown()
+    {
+        string plain = File.ReadAllText(Tree.File(@"art\plain.conf"));
+        Control w = Open("Settings.Skin");
+        ((ComboBox)Plugin(w).Controls[0]).SelectedItem = "plain";
+        Raise(Plugin(w).Controls[1], "OnMouseDown", At(190, 235));
+        Assert.Contains("Skin=plain.conf", File.ReadAllLines(Tree.File(@"root\desktop.conf")));
+        Assert.Equal(plain, File.ReadAllText(Tree.File(@"art\plain.conf")));
     }
 
     [Fact]
@@ -328,7 +358,7 @@ public class PanelTests : PanelTest
     }
 
     [Fact]
-    public void SaveToINIRewritesAPresentKeyAndCreatesAMissingFile()
+    public void SaveToINIRewritesAPresentKeyAddsAMissingOneAndCreatesAMissingFile()
     {
         string f = Tree.File(@"tmp\a.conf");
         File.Delete(f);
@@ -336,6 +366,9 @@ public class PanelTests : PanelTest
         Assert.Equal(new[] { "a=1", "b=2" }, File.ReadAllLines(f));
         API.SaveToINI(f, "b=3");
         Assert.Equal(new[] { "a=1", "b=3" }, File.ReadAllLines(f));
+        File.AppendAllText(f, "\n");
+        API.SaveToINI(f, "c=4:a=2");
+        Assert.Equal(new[] { "a=2", "b=3", "", "c=4" }, File.ReadAllLines(f));
     }
 
     [Fact]

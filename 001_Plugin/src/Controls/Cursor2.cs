@@ -5,14 +5,15 @@ namespace Controls
     public class Cursor2 : Control
     {
         private Image[] Image = new Image[8];
+        private int n;
         public Cursor2()
         {
 
-            for (API._i = 0; API._i <= 7; API._i++)
+            for (n = 0; n <= 7; n++)
             {
-                Image[API._i] = new Bitmap(API.ArtPath + "ico\\cursor2." + API._i + ".gif");
+                Image[n] = new Bitmap(API.ArtPath + "ico\\cursor2." + n + ".gif");
             }
-            API._i = 0;
+            n = 0;
             Width = Image[0].Width;
             Height = Image[0].Height;
             Paint += new PaintEventHandler(M_Paint);
@@ -20,16 +21,16 @@ namespace Controls
         }
         public void RotateImg()
         {
-            if (API._i == 7)
+            if (n == 7)
             {
-                API._i = -1;
+                n = -1;
             }
             Invalidate();
-            API._i++;
+            n++;
         }
         private void M_Paint(object sender, PaintEventArgs e)
         {
-            e.Graphics.DrawImage(Image[API._i], 0, 0);
+            e.Graphics.DrawImage(Image[n], 0, 0);
 
         }
     }

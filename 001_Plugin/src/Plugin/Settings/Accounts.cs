@@ -83,9 +83,9 @@ namespace Plugin.Settings
 			if(input[0] == cuser)
 			{ 
 				// Removes the user's home folder recursively before the line is dropped from
-				// passwd.
-				Directory.Delete(API.AppPath + input[2], true);
-				ico[API.IconArray].Dispose();
+				// passwd. A home folder that is missing or cannot be removed does not stop the deletion.
+				try {Directory.Delete(API.AppPath + input[2], true); }catch {}
+				foreach(Controls.Icon1 i in ico){if(i != null && i.FullText() == cuser){i.Dispose();}}
 				API._z = 0;
 			}else{API._z = 1;}
 			
@@ -207,7 +207,7 @@ namespace Plugin.Settings
 	/// </summary>
 	private void M_Paint(object sender,PaintEventArgs e)
     	{
-	     	e.Graphics.DrawString("Auto Login [" + cuser.ToUpper() + "]", API.FontSize[1], new SolidBrush(Color.Black), 30, 5);
+	     	e.Graphics.DrawString("Auto Login [" + cuser.ToUpper() + "]", API.FontSize[1], API.C_Black, 30, 5);
 
 		//// DELETE & ADD USER
 		e.Graphics.DrawImage(img[0] ,(int)(Width - (img[0].Width * 1.8)) ,5);

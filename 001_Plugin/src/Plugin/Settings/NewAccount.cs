@@ -64,8 +64,8 @@ namespace Plugin.Settings
 
    private void NewAccount_Paint(object sender, PaintEventArgs e)
    {
-          e.Graphics.DrawString("Username:", API.FontSize[1], new SolidBrush(Color.Black), 20, Height/ 8);
-    	  e.Graphics.DrawString("Password:", API.FontSize[1], new SolidBrush(Color.Black), 20, Height / 2);
+          e.Graphics.DrawString("Username:", API.FontSize[1], API.C_Black, 20, Height/ 8);
+    	  e.Graphics.DrawString("Password:", API.FontSize[1], API.C_Black, 20, Height / 2);
 
    }
 ///
@@ -74,8 +74,8 @@ namespace Plugin.Settings
 
    private void ADDUser()
    {    
-	// The root account is never created or rewritten here.
-	if(TBox[0].Text == "root"){return;}
+	// The root account, and an account with no name, are never created or rewritten here.
+	if(TBox[0].Text == "root" | TBox[0].Text == ""){return;}
 
  Directory.CreateDirectory(API.AppPath + "home\\" + TBox[0].Text);
  Directory.CreateDirectory(API.AppPath + "home\\" + TBox[0].Text + "\\.trash");

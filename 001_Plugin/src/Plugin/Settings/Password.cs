@@ -12,7 +12,7 @@ namespace Plugin.Settings
             API.INIT();
             this.Width = 240;
             this.Height = 200;
-            this.Name = "Power";
+            this.Name = "Password";
 
             base.Text = this.Width + "," + this.Height + ",20,50,1,0,0,0,1,,";
 
@@ -23,6 +23,7 @@ namespace Plugin.Settings
             SolidBrush mybrush = new SolidBrush(Color.Black);
             Font elFont = new Font("Tahoma", 8, FontStyle.Regular);
             e.Graphics.DrawString("Module not installed", elFont, mybrush, 15, 10);
+            mybrush.Dispose(); elFont.Dispose();
         }
     }
 }

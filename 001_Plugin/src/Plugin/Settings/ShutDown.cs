@@ -46,7 +46,7 @@ namespace Plugin.Settings
 
             Paint += new PaintEventHandler(M_Paint);
             Click += new EventHandler(M_Click);
-            b.MouseMove += new MouseEventHandler(M_MouseMove);
+            b.MouseDown += new MouseEventHandler(M_MouseMove);
         }
         private void M_MouseMove(object sender, MouseEventArgs e)
         {

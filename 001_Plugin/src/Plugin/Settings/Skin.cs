@@ -90,15 +90,15 @@ namespace Plugin.Settings
 			foreach (FileInfo fi in di.GetFiles()){if(fi.Name.IndexOf(".conf") != -1){Dbox.Items.Add(fi.Name.Replace(".conf", ""));}}			
 			
 			// The skin preview is drawn first, then the frame image is drawn over it.
-			e.DrawImage(new Bitmap(API.AppPath + "art\\" + TMP_img + ".gif"),10, 50);
+			using(Bitmap preview = new Bitmap(API.AppPath + "art\\" + TMP_img + ".gif")){e.DrawImage(preview,10, 50);}
 			e.DrawImage(img[0],new Rectangle(0, 0, img[0].Width ,img[0].Height),0,0,img[0].Width ,img[0].Height,GraphicsUnit.Pixel,API.m_mattr);
 		}else if(TAB == 2)
 		{
 			DirectoryInfo di = new DirectoryInfo(API.AppPath + "art\\" + TMP_img + "\\bg"); 
-			// With no wallpaper chosen, the first file name is taken, even one too short to be
-			// listed.
-			foreach (FileInfo fi in di.GetFiles()){if(fi.Name.Length > 5 ){Dbox.Items.Add(fi.Name);}if(TMP_bg == ""){TMP_bg = fi.Name;}}
+			// With no wallpaper chosen, the first listed file name is taken.
+			foreach (FileInfo fi in di.GetFiles()){if(fi.Name.Length > 5 ){Dbox.Items.Add(fi.Name);if(TMP_bg == ""){TMP_bg = fi.Name;}}}
 			
+			if(img[2] != null){img[2].Dispose();}
 			img[2] = new Bitmap(API.AppPath + "art\\" + TMP_img + "\\bg\\" + TMP_bg);
 
 			e.DrawImage(img[2],new Rectangle(API.x[5], API.xx[5], API.y[5] ,API.yy[5]),0,0,img[2].Width ,img[2].Height,GraphicsUnit.Pixel,API.m_mattr);
@@ -114,7 +114,8 @@ namespace Plugin.Settings
 		if(API.XYTopology(e.X, e.Y, 1) == true)
 		{
    		         // Apply. This writes the skin choice to the user's desktop.conf and the wallpaper
-   		         // into the skin's own .conf.
+   		         // into the skin's own .conf. A new skin whose wallpapers were not shown keeps its own.
+   		         if(TMP_bg == ""){TMP_bg = API.ReadFromINI(API.AppPath + "art\\" + TMP_img + ".conf", "home").Replace("bg\\","");}
    		         API.SaveToINI(API.HomeDir + "desktop.conf", "Skin=" + TMP_img + ".conf");
                          API.SaveToINI(API.AppPath + "art\\" + TMP_img + ".conf", "home=bg\\" + TMP_bg);
 		         // The bar image uses the last five characters of the wallpaper name, so names

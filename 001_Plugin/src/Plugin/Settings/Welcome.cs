@@ -47,7 +47,7 @@ public class Welcome : Control
 		this.Controls.Add(PictureBox1);
 		
 		// Rendered once into a bitmap. Paint only copies it.
-		Image2 = DrawBT();
+		Image2 = DrawBT(); Image1.Dispose();
 		PictureBox1.Paint += new PaintEventHandler(M_Paint);		
 		
 		PictureBox1.MouseDown += new MouseEventHandler(M_Click);

@@ -77,6 +77,7 @@ public class API
     public static void ReadXY(string app)
     {
         tty = new StreamReader(ArtPath + app);
+        API._z = 0;
         while (tty.EndOfStream != true)
         {
             tty.ReadLine();
@@ -214,6 +215,7 @@ public class API
         string sText;
         StreamReader sr;
         StreamWriter sw;
+        bool[] found = new bool[split.Length];
         if (System.IO.File.Exists(File))
         {
             try
@@ -230,9 +232,10 @@ public class API
                     {
                         for (API._i = 0; API._i <= split.Length - 1; API._i++)
                         {
-                            if (sText.Substring(0, sText.IndexOf("=")) == split[API._i].Substring(0, split[API._i].IndexOf("=")))
+                            if (sText.Split('=')[0] == split[API._i].Split('=')[0])
                             {
                                 sw.WriteLine(split[API._i]);
+                                found[API._i] = true;
                                 API._z = 0;
                                 break;
                             }
@@ -247,6 +250,13 @@ public class API
 
 
 
+                }
+                for (API._i = 0; API._i <= split.Length - 1; API._i++)
+                {
+                    if (!found[API._i])
+                    {
+                        sw.WriteLine(split[API._i]);
+                    }
                 }
                 sr.Close();
                 sw.Close();
@@ -309,6 +319,7 @@ namespace Plugin.Settings
             SolidBrush mybrush = new SolidBrush(Color.Black);
             Font elFont = new Font("Tahoma", 8, FontStyle.Regular);
             e.Graphics.DrawString("Module not installed", elFont, mybrush, 15, 10);
+            mybrush.Dispose(); elFont.Dispose();
         }
     }
 }

@@ -28,7 +28,7 @@ public class Sound : Control
 	Width = 240;
 	Height = 200;
 	
-	this.Name = "Power";
+	this.Name = "Sound";
 	
 	// Fixed size 240x200 at top 20, left 50.
 	Text = (Width + "," + Height + "," + "20,50,1,0,0,0,1,,");
@@ -38,9 +38,10 @@ public class Sound : Control
    private void M_Paint(object sender,PaintEventArgs e)
     {
 	Font _ff; SolidBrush _brush = new SolidBrush(Color.Black);
-		 // Font and brush are created on each paint.
+		 // Font and brush are created on each paint, and disposed after it.
 		 _ff = new Font("Tahoma", 8, FontStyle.Regular);
 		  e.Graphics.DrawString("Module not installed", _ff, _brush, 15 ,10);					
+		  _ff.Dispose(); _brush.Dispose();
 
 	}   
 
