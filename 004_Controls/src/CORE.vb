@@ -218,8 +218,8 @@ Module CORE
                     For x = 0 To v.Length
 
                         ' A line is replaced when its key matches a pair's key. Pairs with keys
-                        ' not already in the file are not added here.
-                        If a(c).Substring(0, a(c).IndexOf("=")) = v(x).Substring(0, v(x).IndexOf("=")) Then
+                        ' not already in the file are not added here, nor pairs with no "=".
+                        If a(c).Split("=")(0) & "=" = v(x).Substring(0, v(x).IndexOf("=") + 1) Then
                             a(c) = v(x)
                         End If
 
@@ -241,6 +241,8 @@ Module CORE
 
         ' Clears the pending pairs so the next call does not write them again.
         StreamWriter = ""
+        ' Empties ReadFromINI's cache, so it reads the saved lines.
+        ReDim StreamReader(0)
 
     End Sub
     Public StreamWriter As String

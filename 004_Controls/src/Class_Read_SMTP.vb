@@ -65,6 +65,8 @@ Class Inbox
         Dim MS As StreamReader
         ' Only *.dat files in the inbox folder of the current account (GUI.index) are listed.
         box = Directory.GetFileSystemEntries(HomeDir & "mail\inbox" & GUI.index & "\", "*.dat")
+        ' A row for each file: ReDim Preserve cannot add rows, as it changes only the last dimension.
+        ReDim Mail(box.Length, 5)
         _i = 0
         For n As Object = 0 To box.Length - 1
             MS = New StreamReader(box(n))
@@ -83,7 +85,6 @@ Class Inbox
             Mail(n, 5) = MS.ReadLine
             MS.Close()
             _i += 1
-            ReDim Preserve Mail(_i, 5)
         Next
     End Sub
     Private Sub M_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles IBox.DoubleClick
@@ -107,9 +108,9 @@ Class Inbox
         TM.Enabled = True
         ' The old row's frame is erased in white before _row changes.
         Call DrawBT_Select(Color.White)
-        ' "/" divides as Double and the Integer assignment rounds rather than truncates. With a
-        ' pitch of 20, e.Y = 34 gives 1.5, which becomes row 2.
-        _row = (e.Y - 4) / y(17)
+        ' "\" divides whole numbers and drops the remainder: with a pitch of 20, e.Y = 4 to 23 is
+        ' row 0 and e.Y = 34 is row 1.
+        _row = (e.Y - 4) \ y(17)
         Call DrawBT_Select(Color.Blue)
         Dim _Y_ As Integer
         GUI.myBaloon.Dispose()
@@ -125,6 +126,7 @@ Class Inbox
         Else
             d = 2016
         End If
+        GUI.myBaloon.Dispose()
         GUI.myBaloon = New Controls.Baloon1(Mail(_row, 2) & vbNewLine & "Description ...", d)
         Me.Parent.Controls.Add(GUI.myBaloon)
         If Parent.Location.X < 0 Then

@@ -71,27 +71,29 @@ Public Class GUI
     Dim total As Object = POPControl.MessageCount
     Plugin.Application.Status.Log.Text &= "Total Messages:" & total & "...wait" & vbCrLf
     Dim LastSubject As Object
-    For RecievedMessage As Object = 1 To POPControl.MessageCount
-      POPControl.MessageNumber = RecievedMessage
-      POPControl.RetrieveHeaders()
-      If IsInFolder(HomeDir & "mail\inbox" & x & "\", POPControl.MessageUID & ".body") AndAlso Not (File.Exists(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".unread.dat") Or File.Exists(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".read.dat")) Then
-        Plugin.Application.Status.Log.Text &= "Recieving Message: " & RecievedMessage & vbCrLf
-        POPControl.Retrieve()
-        Dim Reader As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".unread.dat")
-        Dim Writer As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".body")
-        Reader.WriteLine(POPControl.MessageFrom)
-        Reader.WriteLine(POPControl.MessageSubject.Replace(vbCrLf, ""))
-        Reader.WriteLine(POPControl.MessageReplyTo.Replace(vbCrLf, ""))
-        Reader.WriteLine("0")
-        Reader.WriteLine(POPControl.MessageHeaders)
-        Reader.Close()
-        Writer.WriteLine(POPControl.MessageText)
-        Writer.Close()
-        LastSubject = POPControl.MessageSubject
-      End If
-    Next RecievedMessage
-
-    POPControl.Disconnect()
+    Try
+      For RecievedMessage As Object = 1 To POPControl.MessageCount
+        POPControl.MessageNumber = RecievedMessage
+        POPControl.RetrieveHeaders()
+        If IsInFolder(HomeDir & "mail\inbox" & x & "\", POPControl.MessageUID & ".body") AndAlso Not (File.Exists(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".unread.dat") Or File.Exists(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".read.dat")) Then
+          Plugin.Application.Status.Log.Text &= "Recieving Message: " & RecievedMessage & vbCrLf
+          POPControl.Retrieve()
+          Dim Reader As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".unread.dat")
+          Dim Writer As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".body")
+          Reader.WriteLine(POPControl.MessageFrom)
+          Reader.WriteLine(POPControl.MessageSubject.Replace(vbCrLf, ""))
+          Reader.WriteLine(POPControl.MessageReplyTo.Replace(vbCrLf, ""))
+          Reader.WriteLine("0")
+          Reader.WriteLine(POPControl.MessageHeaders)
+          Reader.Close()
+          Writer.WriteLine(POPControl.MessageText)
+          Writer.Close()
+          LastSubject = POPControl.MessageSubject
+        End If
+      Next RecievedMessage
+    Finally
+      POPControl.Disconnect()
+    End Try
     Plugin.Application.Status.Log.Text &= "Done." & vbCrLf
   End Sub
 
@@ -155,7 +157,7 @@ Public Class GUI
 
     For i = 0 To ibox.Length - 1
       ReDim Preserve myAcc(i)
-      myAcc(i) = New Accounts(CInt(ibox(i).Substring(ibox(i).LastIndexOf(".") - 1, 1)))
+      myAcc(i) = New Accounts(CInt(Path.GetFileNameWithoutExtension(ibox(i)).Substring(7)))
       _z = myAcc(i).Height * i + xx(7)
 
       myAcc(i).Location = New Point(0, _z)
@@ -223,6 +225,10 @@ Public Class GUI
     End If
     If XYTopology(e.X, e.Y, 39) Then
       API.ACC = ibox.Length
+      ' After a deletion the count can name an account in use: the next free number is taken.
+      Do While File.Exists(HomeDir & "mail\account" & API.ACC & ".conf")
+        API.ACC = CInt(API.ACC) + 1
+      Loop
       API.parent = False
       SendCallBack("x,Application.Wizard1")
       Exit Sub

@@ -240,7 +240,8 @@ Public Class MailTests
             Dim box As PictureBox = Parts(g, "Inbox").Single().Controls.OfType(Of PictureBox)().Single()
             Dim row As New Rectangle(0, 0, 300, 20)
             Dim bold As Integer = Dark(box.Image, row)
-            Tap(box, New Point(50, 10))
+            ' Low in the first row (rows are 20 high from 4): the tap picks that row.
+            Tap(box, New Point(50, 20))
             Assert.Same(g, GUI.myBaloon.Parent)
             Raise(box, "OnDoubleClick", EventArgs.Empty)
             Dim view As Control = k.Windows.Last().Plugin
@@ -251,6 +252,51 @@ Public Class MailTests
             Assert.True(IO.File.Exists(Path.Combine(Home, "inbox0/U1.read.dat")))
             Assert.InRange(Dark(box.Image, row), 1, bold - 1)
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheInboxListsEveryStoredMessage()
+        Account(0, server.Plain, "0")
+        For i As Integer = 1 To 22
+            IO.File.WriteAllLines(Path.Combine(Home, "inbox0/U" & i & ".unread.dat"), {"Ann <ann@example.org>", "Message " & i})
+        Next
+        Using k As Kernel = CType(Start(), Kernel)
+            Dim box As PictureBox = Parts(MailWindow(k), "Inbox").Single().Controls.OfType(Of PictureBox)().Single()
+            Assert.InRange(Dark(box.Image, New Rectangle(0, 4 + 21 * 20, 300, 20)), 1, 3000)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WhatIsSavedToAnAccountIsReadBack()
+        Account(0, server.Plain, "0")
+        Dim core As Type = GetType(GUI).Assembly.GetType("CORE"), conf As String = Path.Combine(Home, "account0.conf")
+        Dim name As Func(Of Object) = Function() core.GetMethod("ReadFromINI").Invoke(Nothing, {conf, "Name"})
+        Assert.Equal("Test0", name())
+        core.GetMethod("SaveToINI").Invoke(Nothing, {conf, "Name=Home"})
+        Assert.Equal("Home", name())
+    End Sub
+
+    <Fact>
+    Public Sub AnAddedAccountTakesANumberNotInUseAndKeepsWhatWasTyped()
+        ' Account 0 was deleted; 2 and 10 are left.
+        Account(2, server.Plain, "0")
+        Account(10, server.Plain, "0")
+        Using k As Kernel = CType(Start(), Kernel), b As New Boxes()
+            Dim g As Control = MailWindow(k)
+            Assert.Equal({"10", "2"}, Parts(g, "Accounts").Select(Function(a) CStr(CObj(a).GetArray())).OrderBy(Function(n) n))
+            Tap(Bar(g), Spot(39))
+            Dim wizard As Control = k.Windows.Last().Plugin
+            Field(Of ComboBox)(wizard, "ComboBox1").SelectedIndex = 2
+            Field(Of TextBox)(wizard, "TextBox1").Text = "127.0.0.1"
+            Field(Of TextBox)(wizard, "TextBox2").Text = "smtp.example.org:587"
+            For i As Integer = 1 To 5
+                Tap(wizard, Spot(3))
+            Next
+            Assert.Equal({"10", "2", "3"}, Parts(g, "Accounts").Select(Function(a) CStr(CObj(a).GetArray())).OrderBy(Function(n) n))
+        End Using
+        Assert.Contains("Name=Test2", IO.File.ReadAllLines(Path.Combine(Home, "account2.conf")))
+        Assert.Subset(New HashSet(Of String)(IO.File.ReadAllLines(Path.Combine(Home, "account3.conf"))),
+            New HashSet(Of String)({"Name=Inbox3", "POPServer=127.0.0.1", "POPPort=110", "SMTPPort=25"}))
     End Sub
 
     <Fact>

@@ -40,6 +40,10 @@ Public Class Baloon1 : Inherits Control
         Me.Dispose()
     End Sub
 
+    Private Sub Baloon1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Disposed
+        Image1.Dispose()
+    End Sub
+
     Private Sub Baloon1_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
 
         e.Graphics.DrawImage(Image1, New Rectangle(0, 0, Image1.Width, Image1.Height), 0, 0, Image1.Width, Image1.Height, GraphicsUnit.Pixel, m_mattr)

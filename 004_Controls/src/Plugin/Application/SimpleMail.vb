@@ -22,7 +22,8 @@ Public Class ViewMail
         e.FillRectangle(New SolidBrush(Color.White), 0, 0, bmp.Width, bmp.Height)
         _i = 10
         Dim MailReader As New System.IO.StreamReader(MDQ.Replace(".unread.dat", ".body").Replace(".read.dat", ".body"))
-        Do While MailReader.Peek <> -1
+        ' With no body to read, the loop is passed by: On Error Resume Next would go on into it, endlessly.
+        Do While MailReader IsNot Nothing AndAlso MailReader.Peek <> -1
             _txt = MailReader.ReadLine
             e.DrawString(_txt, FontSize(0), C_Black, 10, _i)
             _i = _i + 8
