@@ -22,10 +22,10 @@ public class BIOS {
 
 	    string[] flist = Directory.GetFileSystemEntries(AppPath, @"bin\*.sos");
 		System.Reflection.Assembly asmInfo;
-		StreamWriter puller = File.AppendText(AppPath + @"bin\plugins.lst");
+		StreamWriter listWriter = File.AppendText(AppPath + @"bin\plugins.lst");
 		for (int q = 0; q <= flist.Length - 1; q++) {
 			try {
-			asmInfo = System.Reflection.Assembly.LoadFrom(flist[q].ToString());
+			asmInfo = System.Reflection.Assembly.LoadFrom(flist[q]);
 			
 			foreach (Type T in asmInfo.GetTypes()) {
 				if(T.IsPublic && (T.Attributes & TypeAttributes.Abstract) != TypeAttributes.Abstract) {
@@ -34,7 +34,7 @@ public class BIOS {
 						// occurrence removed.
 						int i = T.FullName.IndexOf("Plugin.");
 						if (i != -1) {
-							puller.WriteLine(T.FullName.Replace("Plugin.", "") + ":" + Path.GetFileName(flist[q]));
+							listWriter.WriteLine(T.FullName.Replace("Plugin.", "") + ":" + Path.GetFileName(flist[q]));
 						}
 					} catch {}
 				}
@@ -42,11 +42,11 @@ public class BIOS {
 			} catch {
 				// A library that fails to load or enumerate is reported but skipped, so scanning
 				// continues.
-				MessageBox.Show("Error Loading Plugins - " + flist[q].ToString());
+				MessageBox.Show("Error Loading Plugins - " + flist[q]);
 			}
 
 		}
-		puller.Close();
+		listWriter.Close();
 		#endregion
 	}
 }
