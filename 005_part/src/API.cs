@@ -104,16 +104,16 @@ public class API
 
 	public static void SyncMenu(string rs) {
 		try {
-			DirectoryInfo aa = new DirectoryInfo(AppPath + "etc" + Path.DirectorySeparatorChar + "skel" + Path.DirectorySeparatorChar + "menu" + Path.DirectorySeparatorChar);
-			foreach (DirectoryInfo dirinfo in aa.GetDirectories()) {
+			DirectoryInfo dir = new DirectoryInfo(AppPath + "etc" + Path.DirectorySeparatorChar + "skel" + Path.DirectorySeparatorChar + "menu" + Path.DirectorySeparatorChar);
+			foreach (DirectoryInfo dirinfo in dir.GetDirectories()) {
 				// Each theme's Built-in Apps folder gets the entry before the skeleton is copied
 				// out, so profiles receive the new file.
 				SaveEResource("ipkg."+VGA+"."+rs, "etc"+Path.DirectorySeparatorChar+"skel"+Path.DirectorySeparatorChar+"menu" + Path.DirectorySeparatorChar + dirinfo.Name + Path.DirectorySeparatorChar + "Built-in Apps" + Path.DirectorySeparatorChar, 0, ".menu.");
 			}
 			Synconize(AppPath + "etc"+Path.DirectorySeparatorChar+"skel"+Path.DirectorySeparatorChar+"menu"+Path.DirectorySeparatorChar, AppPath + "root" + Path.DirectorySeparatorChar+"menu"+Path.DirectorySeparatorChar);
 
-			aa = new DirectoryInfo(AppPath + "home"+Path.DirectorySeparatorChar);
-			foreach (DirectoryInfo dirinfo in aa.GetDirectories()) {
+			dir = new DirectoryInfo(AppPath + "home"+Path.DirectorySeparatorChar);
+			foreach (DirectoryInfo dirinfo in dir.GetDirectories()) {
 				Synconize(AppPath + "etc"+Path.DirectorySeparatorChar+"skel"+Path.DirectorySeparatorChar+"menu"+Path.DirectorySeparatorChar, AppPath + "home"+Path.DirectorySeparatorChar + dirinfo.Name + Path.DirectorySeparatorChar + "menu"+Path.DirectorySeparatorChar);
 			}
 		}
@@ -121,8 +121,8 @@ public class API
 	}
 
 	public static void SyncResource(string s, string p, string r) {
-		DirectoryInfo aa = new DirectoryInfo(AppPath + "art"+Path.DirectorySeparatorChar);
-		foreach (DirectoryInfo dirinfo in aa.GetDirectories()) {
+		DirectoryInfo dir = new DirectoryInfo(AppPath + "art"+Path.DirectorySeparatorChar);
+		foreach (DirectoryInfo dirinfo in dir.GetDirectories()) {
 			SaveEResource(s, "art"+Path.DirectorySeparatorChar+dirinfo.Name+p, 0, r);
 		}
 	}
@@ -130,8 +130,8 @@ public class API
 	#region synconize
 	public static void Synconize(string p1, string p2) {
 		try {
-			DirectoryInfo aa = new DirectoryInfo(p1);
-			foreach (DirectoryInfo dirinfo in aa.GetDirectories()) {
+			DirectoryInfo dir = new DirectoryInfo(p1);
+			foreach (DirectoryInfo dirinfo in dir.GetDirectories()) {
 				// Creates the target folder before files are copied into it, at every depth.
 				Directory.CreateDirectory(p2 + dirinfo.Name);
 				SynconizeDIR(p1, dirinfo.Name, p2);
@@ -141,8 +141,8 @@ public class API
 	}
 
 	public static void SynconizeDIR(string p1, string d, string p2) {
-		DirectoryInfo aa = new DirectoryInfo(p1 + d + Path.DirectorySeparatorChar);
-		foreach (DirectoryInfo dirinfo in aa.GetDirectories()) {
+		DirectoryInfo dir = new DirectoryInfo(p1 + d + Path.DirectorySeparatorChar);
+		foreach (DirectoryInfo dirinfo in dir.GetDirectories()) {
 			Directory.CreateDirectory(p2 + d + Path.DirectorySeparatorChar + dirinfo.Name);
 			SynconizeDIR(p1, d + Path.DirectorySeparatorChar + dirinfo.Name, p2);
 			SyncronizeFILE(p1, d + Path.DirectorySeparatorChar + dirinfo.Name, p2);
@@ -150,8 +150,8 @@ public class API
 	}
 	public static void SyncronizeFILE(string p1, string f, string p2) {
 		try {
-			DirectoryInfo aa = new DirectoryInfo(p1 + f + Path.DirectorySeparatorChar);
-			foreach (FileInfo fileinfo in aa.GetFiles()) {
+			DirectoryInfo dir = new DirectoryInfo(p1 + f + Path.DirectorySeparatorChar);
+			foreach (FileInfo fileinfo in dir.GetFiles()) {
 				// Existing files are never overwritten, so a user's own menu edits survive a
 				// reinstall.
 				if (!File.Exists(p2 + f + Path.DirectorySeparatorChar + fileinfo.Name))
