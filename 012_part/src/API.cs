@@ -33,16 +33,16 @@ public class API{
 		{
 			if(st != null)
 			{
-				byte[] bl = new byte[st.Length];
+				byte[] data = new byte[st.Length];
 				st.Position = 0;
-				st.Read(bl,0,(int)st.Length);
+				st.Read(data,0,(int)st.Length);
 				// Strips a caller prefix first, e.g. "ipkg.VGA.app.2.592.png" with ".app.2."
 				// becomes "592.png".
 				if(replace != ""){res = res.Replace("ipkg." + VGA + replace,"");res = res.Replace("ipkg." + replace , "");}
 				res = res.Replace("ipkg." + VGA + ".", "");
 				res = res.Replace("ipkg.", "");
 				using(FileStream fs = new FileStream(AppPath + path + res, FileMode.Create))
-					fs.Write(bl,0,bl.Length);
+					fs.Write(data,0,data.Length);
 			}
 		}
 		// Logs the target path even when the resource is absent, so the log can list files never
@@ -54,13 +54,13 @@ public class API{
   	if(param == 0){System.IO.Directory.CreateDirectory(path);}
     Stream st = Assembly.GetExecutingAssembly().GetManifestResourceStream(res);
     // Buffer is one byte longer than the stream and only Length bytes are written back.
-    byte[] bl = new byte[st.Length + 1];
-    st.Read(bl,0,(int)st.Length);
+    byte[] data = new byte[st.Length + 1];
+    st.Read(data,0,(int)st.Length);
     st.Close();
     res = res.Replace("ipkg." + VGA + ".", "");
     res = res.Replace("ipkg.", "");
     using(FileStream fs = new FileStream(path + res, FileMode.Create))
-      fs.Write(bl,0,bl.Length - 1);
+      fs.Write(data,0,data.Length - 1);
   }
   public static void SyncMenu(string rs){
   	try{
