@@ -43,7 +43,7 @@ public class IPKZ
         Zip1.Active = false;
         Zip1.BaseDir = @"";
         Zip1.CompressionLevel = ComponentAce.Compression.Archiver.CompressionLevel.clDefault;
-        Zip1.CompressionMode = System.Convert.ToByte(1);
+        Zip1.CompressionMode = 1;
         Zip1.ExtractCorruptedFiles = false;
         Zip1.InMemory = false;
         Zip1.OpenCorruptedArchives = true;
@@ -64,17 +64,17 @@ public class IPKZ
             Zip1.BaseDir = e;
         }
         ComponentAce.Compression.Archiver.ArchiveItem item = new ComponentAce.Compression.Archiver.ArchiveItem();
-        StreamWriter file3 = System.IO.File.AppendText(p.Replace(".ipkz", ".install"));
+        StreamWriter installList = System.IO.File.AppendText(p.Replace(".ipkz", ".install"));
 
         if (Zip1.FindFirst("*.*", ref item))
         {
             do
             {
-                file3.WriteLine(Zip1.BaseDir + item.StoredPath + "\\" + item.FileName);
+                installList.WriteLine(Zip1.BaseDir + item.StoredPath + "\\" + item.FileName);
             }
             while (Zip1.FindNext(ref item));
         }
-        file3.Close();
+        installList.Close();
 
         Zip1.ExtractFiles("*.*");
 
