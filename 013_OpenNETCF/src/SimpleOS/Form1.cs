@@ -73,7 +73,7 @@ namespace SimpleOS
             
 
 
-            if (File.Exists("\\Windows\\"+"MSCOREE2_0"+".dll")) 
+            if (File.Exists("\\Windows\\MSCOREE2_0.dll")) 
             {
                 string[] files = Directory.GetFileSystemEntries(apppath, "*.uninstall");
 
@@ -497,9 +497,9 @@ namespace ToolHelp
 			}
 			public PROCESSENTRY32(byte[] aData)
 			{
-				dwSize = GetUInt(aData, 0);
-				cntUsage = GetUInt(aData, 4);
-				th32ProcessID = GetUInt(aData, 8);
+				dwSize = GetUInt(aData, SizeOffset);
+				cntUsage = GetUInt(aData, UsageOffset);
+				th32ProcessID = GetUInt(aData, ProcessIDOffset);
 				th32DefaultHeapID = GetUInt(aData, DefaultHeapIDOffset);
 				th32ModuleID = GetUInt(aData, ModuleIDOffset);
 				cntThreads = GetUInt(aData, ThreadsOffset);
@@ -530,8 +530,7 @@ namespace ToolHelp
 			}
 			private static string GetString(byte[] aData,int Offset, int Length)
 			{
-				string returnValue = System.Text.Encoding.Unicode.GetString(aData, Offset, Length);
-				return returnValue;
+				return System.Text.Encoding.Unicode.GetString(aData, Offset, Length);
 			}
 			private static void SetString(byte[] aData, int Offset, string Value)
 			{
@@ -541,7 +540,7 @@ namespace ToolHelp
 			public byte[] ToByteArray()
 			{
 				byte[] aData = new byte[Process.PROCESSENTRY32.Size];
-				Process.PROCESSENTRY32.SetUInt(aData, 0, Process.PROCESSENTRY32.Size);
+				Process.PROCESSENTRY32.SetUInt(aData, SizeOffset, Process.PROCESSENTRY32.Size);
 
 				return aData;
 			}

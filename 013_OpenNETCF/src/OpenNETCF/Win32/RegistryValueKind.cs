@@ -7,10 +7,10 @@ namespace OpenNETCF.Win32
 	/// </summary>
 	internal enum RootKeys : uint
 	{
-		ClassesRoot = (uint)0x80000000,
-		CurrentUser = (uint)0x80000001,
-		LocalMachine= (uint)0x80000002,
-		Users       = (uint)0x80000003,
+		ClassesRoot = 0x80000000,
+		CurrentUser = 0x80000001,
+		LocalMachine= 0x80000002,
+		Users       = 0x80000003,
 	}
 	public enum RegistryValueKind
 	{
