@@ -98,9 +98,9 @@ catch{}
     {
             try{
 
-            StreamWriter objWriter2 = System.IO.File.AppendText(AppPath + "bin\\ipkg.uninstall");
-		objWriter2.WriteLine(AppPath + "bin\\"+Install.TName+".ipkg");
-		objWriter2.Close();
+            StreamWriter uninstallWriter = System.IO.File.AppendText(AppPath + "bin\\ipkg.uninstall");
+		uninstallWriter.WriteLine(AppPath + "bin\\"+Install.TName+".ipkg");
+		uninstallWriter.Close();
 	}
 	catch{}
 
