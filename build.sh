@@ -25,7 +25,7 @@ fi
 B=$BUILD_DIR/bin
 rm -rf "$OUT"
 mkdir -p "$OUT/bin" "$OUT/ce/Windows" "$OUT/ce/Temp"
-cp -r "$here/014_part/tree/." "$OUT/"
+cp -r "$here/SimpleOS.Install/tree/." "$OUT/"
 touch "$OUT/ce/Windows/MSCOREE2_0.dll"
 put() { # put FILE DEST
 	if [ -f "$1" ]; then cp "$1" "$2"; else echo "layout: not built: $1" >&2; fi

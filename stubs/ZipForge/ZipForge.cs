@@ -1,4 +1,4 @@
-// Stand-in for ComponentAce's ZipForge.NET: only the members the extractor (009_part, IPKZ.cs)
+// Stand-in for ComponentAce's ZipForge.NET: only the members the extractor (IPKZ/IPKZ.cs)
 // uses, handing the real work on to System.IO.Compression. Paths are built as the device builds
 // them (BaseDir + StoredPath + "\" + FileName); the device stand-in maps them onto this machine.
 using System;
