@@ -27,9 +27,9 @@ public class API
 	public static void Remove()
 	{
 		try{
-			StreamWriter objWriter2 = File.AppendText(AppPath + @"bin\ipkg.uninstall");
-			objWriter2.WriteLine(AppPath + @"bin\" + Install.TName + ".ipkg");
-			objWriter2.Close();
+			StreamWriter uninstallList = File.AppendText(AppPath + @"bin\ipkg.uninstall");
+			uninstallList.WriteLine(AppPath + @"bin\" + Install.TName + ".ipkg");
+			uninstallList.Close();
 		}catch{}
 		try{objWriter.Close();}catch{}
 	}
