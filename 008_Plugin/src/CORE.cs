@@ -92,7 +92,7 @@ internal class CORE
                     // Expected form: font<i>=name,size,style. Commas or colons separate the
                     // fields, and only a style of 1 gives bold.
                     string[] f = ReadFromINI(app, "font" + i).Split(dchar1);
-                    FontSize[i] = new Font(f[0], float.Parse(f[1]), GetFontStyle(int.Parse(f[2]))); ;
+                    FontSize[i] = new Font(f[0], float.Parse(f[1]), GetFontStyle(int.Parse(f[2])));
                 }
                 catch { }
             }

@@ -67,7 +67,6 @@ namespace Plugin.FileManager
                 // Bytes are decoded with the system's default ANSI code page.
                 s = System.Text.Encoding.Default.GetString(b, 0, b.GetLength(0));
                 msg_out = s.Split(delim);
-                ;
                 if (msg_out[0] == "59F")
                 {
                     CORE._txt = msg_out[1];
