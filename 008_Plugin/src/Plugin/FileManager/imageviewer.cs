@@ -73,10 +73,9 @@ namespace Plugin.FileManager
                     using (Bitmap bmp = new Bitmap(CORE._txt))
                         Image[1] = new Bitmap(bmp);
                     
-                    FormUpdate fum = new FormUpdate(OpenImg);
                     // The Bitmap is loaded on this thread, but the PictureBox is created through
                     // Invoke on the control's thread.
-                    Invoke(fum);
+                    Invoke(new FormUpdate(OpenImg));
                     mQue.Close();
 
                 }
