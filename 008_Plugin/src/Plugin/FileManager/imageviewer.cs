@@ -67,17 +67,15 @@ namespace Plugin.FileManager
                 // Bytes are decoded with the system's default ANSI code page.
                 s = System.Text.Encoding.Default.GetString(b, 0, b.GetLength(0));
                 msg_out = s.Split(delim);
-                ;
                 if (msg_out[0] == "59F")
                 {
                     CORE._txt = msg_out[1];
                     using (Bitmap bmp = new Bitmap(CORE._txt))
                         Image[1] = new Bitmap(bmp);
                     
-                    FormUpdate fum = new FormUpdate(OpenImg);
                     // The Bitmap is loaded on this thread, but the PictureBox is created through
                     // Invoke on the control's thread.
-                    Invoke(fum);
+                    Invoke(new FormUpdate(OpenImg));
                     mQue.Close();
 
                 }
