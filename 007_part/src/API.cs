@@ -27,9 +27,9 @@ public class API
 	public static void Remove()
 	{
 		try{
-			StreamWriter uninstallList = File.AppendText(AppPath + @"bin\ipkg.uninstall");
-			uninstallList.WriteLine(AppPath + @"bin\" + Install.TName + ".ipkg");
-			uninstallList.Close();
+			StreamWriter uninstallWriter = File.AppendText(AppPath + @"bin\ipkg.uninstall");
+			uninstallWriter.WriteLine(AppPath + @"bin\" + Install.TName + ".ipkg");
+			uninstallWriter.Close();
 		}catch{}
 		try{objWriter.Close();}catch{}
 	}
