@@ -6,7 +6,7 @@ using nsoftware.core.j2cs;
 
 namespace nsoftware.core
 {
-  internal class ips62c24b1 : ips62c24cc, ips62c24bk, ips62c24v, ips62c24at, ips62c24a0, ips62c24c
+  internal class SecureSocket : ips62c24cc, ips62c24bk, ips62c24v, ips62c24at, ips62c24a0, ips62c24c
   {
     private const int stateIdle = 0;
     private const int stateConnecting = 1;
@@ -126,7 +126,7 @@ namespace nsoftware.core
     internal ips62c24a bufferRemote = ips62c24bf.d;
     private ips62c24b _parentControl = null;
 
-    public ips62c24b1(Object parentObj, Socket socket, Object callerObj) : base(callerObj)
+    public SecureSocket(Object parentObj, Socket socket, Object callerObj) : base(callerObj)
     {
       if (parentObj is ips62c24b) 
       {
