@@ -11,7 +11,7 @@ namespace nsoftware.core
 	///   <br/>The POP (Post Office Protocol) is the most common way for email clients on the Internet to obtain messages.
 	///   <br/>The component supports authentication using APOP, plain-text passwords, and CRAM-MD5. It supports retrieving, deleting, and traversing messages on the server.
 	/// </remarks>
-	internal class ips62c24af : ips62c24aj
+	internal class PopClient : ips62c24aj
 	{
 		private int currentAction = 0;
 		private int parseState = 0;
@@ -46,7 +46,7 @@ namespace nsoftware.core
 		/// <remarks>
 		///   The first argument receives the component's events when it is a listener.
 		/// </remarks>
-		public ips62c24af(object owner, object context) : base(owner, context)
+		public PopClient(object owner, object context) : base(owner, context)
 		{
 				if ((owner is ips62c24ae))
 				 {
@@ -205,7 +205,7 @@ namespace nsoftware.core
 		/// <returns>The converted date.</returns>
 		public j2cs.ips62c24a ak(j2cs.ips62c24a dateString)
 		{
-				j2cs.ips62c24a converted = ips62c24b5.a(dateString);
+				j2cs.ips62c24a converted = DateConverter.a(dateString);
 
 				return converted;
 		}
@@ -1365,7 +1365,7 @@ namespace nsoftware.core
 	/// Keyed hashing over a 64-byte block; key must be at least 64 bytes long, as made by a(), or
 	/// the loops below index past its end.
 	/// </summary>
-	internal class ips62c24a6
+	internal class Hmac
 	{
 		internal static byte[] b(ips62c24e digest, byte[] key, byte[] data)
 		{
@@ -1426,7 +1426,7 @@ namespace nsoftware.core
 		}
 	}
 
-	internal class ips62c24b5
+	internal class DateConverter
 	{
 		public static j2cs.ips62c24a lg = j2cs.ips62c24a.d("MM/dd/yyyy HH:mm:ss");
 		public static string[] b = new String[]{"ddd, d MMM yy HH:mm:ss zzz", "ddd, d MMM yyyy HH:mm:ss zzz", "d MMM yy HH:mm:ss zzz", "d MMM yyyy HH:mm:ss zzz", "ddd, d MMM yy HH:mm:ss zz", "ddd, d MMM yyyy HH:mm:ss zz", "ddd, d MMM yy HH:mm:ss zzz", "ddd, d MMM yyyy HH:mm:ss zzz", "ddd, d MMM yy HH:mm:ss z", "ddd, d MMM yyyy HH:mm:ss z", "ddd, dd MMM yyyy HH:mm:ss 'GMT'", "dddd, MMMM dd, yyyy h:mm:ss tt", "dddd, MMMM dd yyyy h:mm tt", "R", "s", "U", "u", "G", "g", "F", "f"};
@@ -1458,12 +1458,12 @@ namespace nsoftware.core
 	/// <summary>
 	/// Keyed hash using MD5; the key is turned into its block once, when the object is built.
 	/// </summary>
-	internal class ips62c24cl : ips62c24a6
+	internal class HmacMd5 : Hmac
 	{
 		internal byte[] a;
 		internal ips62c24e b;
 
-		internal ips62c24cl(byte[] key)
+		internal HmacMd5(byte[] key)
 		{
 				try
 				 {
@@ -1474,18 +1474,18 @@ namespace nsoftware.core
 					throw new ips62c24l(error);
 				}
 
-				a = ips62c24a6.a(b, key);
+				a = Hmac.a(b, key);
 		}
 
 		public byte[] c(byte[] data)
 		{
-				byte[] result = ips62c24a6.b(b, a, data);
+				byte[] result = Hmac.b(b, a, data);
 
 				return result;
 		}
 	}
 
-	internal class ips62c24a8
+	internal class BerReader
 	{
 		private byte[] buffer;
 		private int position = 0;
@@ -1499,9 +1499,9 @@ namespace nsoftware.core
 		private bool endOfContents = false;
 		private int ownerTag = 0;
 
-		private ips62c24a8 parent = null;
+		private BerReader parent = null;
 
-		internal ips62c24a8(byte[] data, int tagValue, ips62c24a8 outer)
+		internal BerReader(byte[] data, int tagValue, BerReader outer)
 		{
 				buffer = data;
 				ownerTag = tagValue;
@@ -1510,7 +1510,7 @@ namespace nsoftware.core
 				parent = outer;
 		}
 
-		internal ips62c24a8(byte[] data)
+		internal BerReader(byte[] data)
 		{
 				buffer = data;
 				limit = data.Length;
@@ -1628,11 +1628,11 @@ namespace nsoftware.core
 				return content;
 		}
 
-		internal ips62c24a8 j()
+		internal BerReader j()
 		{
 				m();
 
-				ips62c24a8 child = new ips62c24a8(buffer, tag, this);
+				BerReader child = new BerReader(buffer, tag, this);
 				child.position = position;
 
 				// With a definite length the child may read only up to the end of this element;
@@ -1642,7 +1642,7 @@ namespace nsoftware.core
 				 {
 					child.limit = position + length;
 				}
-				ips62c24a8 result = child;
+				BerReader result = child;
 
 				return result;
 		}
@@ -1697,7 +1697,7 @@ namespace nsoftware.core
 				// segments.
 				position = position - 2;
 
-				ips62c24a8 child = j();
+				BerReader child = j();
 				ips62c24u collected = new ips62c24u();
 
 				// An indefinite-length string arrives as a run of segments up to end-of-contents;
