@@ -229,7 +229,7 @@ namespace nsoftware.core
 				 {
 					// Any other reply means the server refused the secure switch; the error is
 					// recorded, not thrown here.
-					s(new ips62c24bc(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), ips62c24p.z(response)), j2cs.ips62c24a.d("."))));
+					s(new PopError(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), ips62c24p.z(response)), j2cs.ips62c24a.d("."))));
 				}
 				return false;
 		}
@@ -249,7 +249,7 @@ namespace nsoftware.core
 				// 171 holding the server's text.
 				if (!base.f.j("+"))
 				 {
-					throw new ips62c24bc(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), base.f), j2cs.ips62c24a.d(".")));
+					throw new PopError(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), base.f), j2cs.ips62c24a.d(".")));
 				}
 		}
 
@@ -354,7 +354,7 @@ namespace nsoftware.core
 					 {
 						if (currentAction != 0)
 						 {
-							throw new ips62c24bc(174);
+							throw new PopError(174);
 						}
 						this.bn();
 						currentAction = action;
@@ -584,7 +584,7 @@ namespace nsoftware.core
 
 				if (start == -1)
 				 {
-					throw new ips62c24bc(10000);
+					throw new PopError(10000);
 				}
 
 				j2cs.ips62c24a timestamp = j2cs.ips62c24a.d(base.f.m(start));
@@ -1085,7 +1085,7 @@ namespace nsoftware.core
 				}
 				else
 				 {
-					this.p(new ips62c24bc(172));
+					this.p(new PopError(172));
 				}
 		}
 
@@ -1099,7 +1099,7 @@ namespace nsoftware.core
 					}
 					else
 					 {
-						this.p(new ips62c24bc(172));
+						this.p(new PopError(172));
 					}
 				}
 		}
@@ -1581,7 +1581,7 @@ namespace nsoftware.core
 				// buffer; afterwards the reader works on that content alone, starting at offset 0.
 				if (position + length > buffer.Length)
 				 {
-					throw new ips62c24b0(447);
+					throw new CodecException(447);
 				}
 
 				byte[] content = new byte[length];
@@ -1602,7 +1602,7 @@ namespace nsoftware.core
 				// pad byte; anything wider does not fit 32 bits.
 				if (length > (5) || (length == (5) && first != (0)))
 				 {
-					throw new ips62c24b0(446);
+					throw new CodecException(446);
 				}
 
 				// A set top bit makes the value negative, so the shifts start from all ones to
@@ -1651,7 +1651,7 @@ namespace nsoftware.core
 		{
 				if (!d())
 				 {
-					throw new ips62c24b0(446);
+					throw new CodecException(446);
 				}
 
 				// An element of indefinite length ends in two end-of-contents bytes, which are
@@ -1676,7 +1676,7 @@ namespace nsoftware.core
 				 {
 					if (position + length > buffer.Length)
 					 {
-						throw new ips62c24b0(447);
+						throw new CodecException(447);
 					}
 
 					content = new byte[length];
@@ -1689,7 +1689,7 @@ namespace nsoftware.core
 
 				if ((tag & 32) == (0))
 				 {
-					throw new ips62c24b0(446);
+					throw new CodecException(446);
 				}
 
 				// Stepping back two bytes puts the reader on the tag and length of this element
@@ -1725,7 +1725,7 @@ namespace nsoftware.core
 				// tags only.
 				if ((tag & 31) == 31)
 				 {
-					throw new ips62c24b0(305);
+					throw new CodecException(305);
 				}
 
 				l();
@@ -1759,7 +1759,7 @@ namespace nsoftware.core
 					// int.
 					if (lengthByte > 4)
 					 {
-						throw new ips62c24b0(446);
+						throw new CodecException(446);
 					}
 
 					length = 0;
@@ -1788,7 +1788,7 @@ namespace nsoftware.core
 				}
 				else
 				 {
-					throw new ips62c24b0(447);
+					throw new CodecException(447);
 				}
 
 				return value;
@@ -1804,7 +1804,7 @@ namespace nsoftware.core
 				}
 				else
 				 {
-					throw new ips62c24b0(447);
+					throw new CodecException(447);
 				}
 
 				return value;
