@@ -205,9 +205,7 @@ namespace nsoftware.core
 		/// <returns>The converted date.</returns>
 		public j2cs.ips62c24a ak(j2cs.ips62c24a dateString)
 		{
-				j2cs.ips62c24a converted = DateConverter.a(dateString);
-
-				return converted;
+				return DateConverter.a(dateString);
 		}
 
 		internal override bool h(byte[] response, bool endOfLine, byte[][] reply)
@@ -321,9 +319,7 @@ namespace nsoftware.core
 		/// </remarks>
 		public bool by()
 		{
-				bool idle = currentAction == 0;
-
-				return idle;
+				return currentAction == 0;
 		}
 
 		/// <summary>
@@ -389,8 +385,7 @@ namespace nsoftware.core
 								}
 							}
 
-							int authMode = base.k;
-							switch (authMode)
+							switch (base.k)
 							 {
 								case 0:
 								this.ag(j2cs.ips62c24a.k(j2cs.ips62c24a.d("USER "), user));
@@ -598,15 +593,12 @@ namespace nsoftware.core
 			   	hasher.a5(8);
 			   	hasher.bu();
 
-				j2cs.ips62c24a digest = new j2cs.ips62c24a(hasher.bw());
-				return digest;
+				return new j2cs.ips62c24a(hasher.bw());
 		}
 
 		public j2cs.ips62c24a ca()
 		{
-				j2cs.ips62c24a value = this.a3();
-
-				return value;
+				return this.a3();
 		}
 
 		public void ah(j2cs.ips62c24a value)
@@ -625,9 +617,7 @@ namespace nsoftware.core
 		/// </returns>
 		public int b1()
 		{
-				int port = this.dc();
-
-				return port;
+				return this.dc();
 		}
 
 		/// <summary>
@@ -655,9 +645,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a cc()
 		{
-				j2cs.ips62c24a value = this.user;
-
-				return value;
+				return this.user;
 		}
 
 		/// <summary>
@@ -687,9 +675,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a b0()
 		{
-				j2cs.ips62c24a value = this.password;
-
-				return value;
+				return this.password;
 		}
 
 		/// <summary>
@@ -760,9 +746,7 @@ namespace nsoftware.core
 				 {
 				}
 
-				int count = this.messageCount;
-
-				return count;
+				return this.messageCount;
 		}
 
 		/// <summary>
@@ -784,9 +768,7 @@ namespace nsoftware.core
 				 {
 				}
 
-				int size = this.totalSize;
-
-				return size;
+				return this.totalSize;
 		}
 
 		/// <summary>
@@ -800,9 +782,7 @@ namespace nsoftware.core
 		/// </returns>
 		public int b8()
 		{
-				int number = this.messageNumber;
-
-				return number;
+				return this.messageNumber;
 		}
 
 		/// <summary>
@@ -882,9 +862,7 @@ namespace nsoftware.core
 		/// </returns>
 		public int bx()
 		{
-				int lines = this.maxLines;
-
-				return lines;
+				return this.maxLines;
 		}
 
 		/// <summary>
@@ -984,9 +962,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a b7()
 		{
-				j2cs.ips62c24a value = ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("subject")));
-
-				return value;
+				return ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("subject")));
 		}
 
 		/// <summary>
@@ -1000,9 +976,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a ch()
 		{
-				j2cs.ips62c24a value = ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("from")));
-
-				return value;
+				return ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("from")));
 		}
 
 		/// <summary>
@@ -1016,9 +990,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a bz()
 		{
-				j2cs.ips62c24a value = ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("date"));
-
-				return value;
+				return ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("date"));
 		}
 
 		/// <summary>
@@ -1032,9 +1004,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a cg()
 		{
-				j2cs.ips62c24a value = ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("cc"));
-
-				return value;
+				return ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("cc"));
 		}
 
 		/// <summary>
@@ -1048,9 +1018,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a bt()
 		{
-				j2cs.ips62c24a value = ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("reply-to")));
-
-				return value;
+				return ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("reply-to")));
 		}
 
 		/// <summary>
@@ -1064,9 +1032,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a ci()
 		{
-				j2cs.ips62c24a value = ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("to"));
-
-				return value;
+				return ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("to"));
 		}
 
 		public override void i(j2cs.ips62c24a name, int code, j2cs.ips62c24a detail, j2cs.ips62c24a extra)
@@ -1398,9 +1364,7 @@ namespace nsoftware.core
 				j2cs.ips62c24f.b(outerPad, (0), outerInput, (0), (64));
 				j2cs.ips62c24f.b(innerHash, (0), outerInput, (64), innerHash.Length);
 
-				byte[] result = digest.i(outerInput);
-
-				return result;
+				return digest.i(outerInput);
 		}
 
 		internal static byte[] a(ips62c24e digest, byte[] key)
@@ -1420,9 +1384,7 @@ namespace nsoftware.core
 					block = new byte[(64)];
 					j2cs.ips62c24f.b(key, (0), block, (0), key.Length);
 				}
-				byte[] result = block;
-
-				return result;
+				return block;
 		}
 	}
 
@@ -1479,9 +1441,7 @@ namespace nsoftware.core
 
 		public byte[] c(byte[] data)
 		{
-				byte[] result = Hmac.b(b, a, data);
-
-				return result;
+				return Hmac.b(b, a, data);
 		}
 	}
 
@@ -1518,9 +1478,7 @@ namespace nsoftware.core
 
 		internal bool d()
 		{
-				bool atEnd = !g();
-
-				return atEnd;
+				return !g();
 		}
 
 		internal bool g()
@@ -1615,17 +1573,13 @@ namespace nsoftware.core
 				 {
 					value = value << (8) | f();
 				}
-				long result = value & (0xffffffffL);
-
-				return result;
+				return value & (0xffffffffL);
 		}
 
 		internal byte[] b(int index)
 		{
 				c(index);
-				byte[] content = i();
-
-				return content;
+				return i();
 		}
 
 		internal BerReader j()
@@ -1642,9 +1596,7 @@ namespace nsoftware.core
 				 {
 					child.limit = position + length;
 				}
-				BerReader result = child;
-
-				return result;
+				return child;
 		}
 
 		internal void k()
@@ -1711,9 +1663,7 @@ namespace nsoftware.core
 				// position past the whole element.
 				child.k();
 
-				byte[] result = collected.y();
-
-				return result;
+				return collected.y();
 		}
 
 

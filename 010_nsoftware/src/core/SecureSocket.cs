@@ -1960,8 +1960,7 @@ namespace nsoftware.core
 
     internal virtual bool h(byte[] data, bool delimited, byte[][] reOpenSendData)
     {
-      bool connected = true;
-      return connected;
+      return true;
     }
 
     private bool startSSL(bool blocking)
