@@ -25,8 +25,8 @@ namespace nsoftware.core
 
 		private j2cs.ips62c24a lastHeader = j2cs.ips62c24a.d("");
 
-		protected internal static byte[] a = ips62c24p.b(j2cs.ips62c24a.d("+"));
-		protected internal static byte[] b = ips62c24p.b(j2cs.ips62c24a.k(j2cs.ips62c24a.d("STLS"), ips62c24bf.g));
+		protected internal static byte[] positiveReply = ips62c24p.b(j2cs.ips62c24a.d("+"));
+		protected internal static byte[] startTlsCommand = ips62c24p.b(j2cs.ips62c24a.k(j2cs.ips62c24a.d("STLS"), ips62c24bf.g));
 
 		private int maxLines;
 		private int charCount;
@@ -212,7 +212,7 @@ namespace nsoftware.core
 		{
 				// A reply starting with "+" is taken as the go-ahead for STARTTLS, and only once
 				// per connection; the flag is cleared before each new connection.
-				if (ips62c24u.j(response, a) == 0)
+				if (ips62c24u.j(response, positiveReply) == 0)
 				 {
 					if (startTlsSent)
 					 {
@@ -221,7 +221,7 @@ namespace nsoftware.core
 						return true;
 					}
 				    startTlsSent = true;
-				    reply[0] = b;
+				    reply[0] = startTlsCommand;
 				}
 				else
 				 {
@@ -1422,26 +1422,26 @@ namespace nsoftware.core
 	/// </summary>
 	internal class HmacMd5 : Hmac
 	{
-		internal byte[] a;
-		internal ips62c24e b;
+		internal byte[] keyBlock;
+		internal ips62c24e digest;
 
 		internal HmacMd5(byte[] key)
 		{
 				try
 				 {
-					b = ips62c24e.a("MD5");
+					digest = ips62c24e.a("MD5");
 				}
 				catch (Exception error)
 				 {
 					throw new ips62c24l(error);
 				}
 
-				a = Hmac.a(b, key);
+				keyBlock = Hmac.a(digest, key);
 		}
 
 		public byte[] c(byte[] data)
 		{
-				return Hmac.b(b, a, data);
+				return Hmac.b(digest, keyBlock, data);
 		}
 	}
 
