@@ -1328,12 +1328,12 @@ namespace nsoftware.core
 	}
 
 	/// <summary>
-	/// Keyed hashing over a 64-byte block; key must be at least 64 bytes long, as made by a(), or
-	/// the loops below index past its end.
+	/// Keyed hashing over a 64-byte block; key must be at least 64 bytes long, as made by
+	/// MakeKeyBlock(), or the loops below index past its end.
 	/// </summary>
 	internal class Hmac
 	{
-		internal static byte[] b(ips62c24e digest, byte[] key, byte[] data)
+		internal static byte[] Compute(ips62c24e digest, byte[] key, byte[] data)
 		{
 				byte[] innerPad = new byte[(64)];
 				int innerIndex;
@@ -1367,12 +1367,12 @@ namespace nsoftware.core
 				return digest.i(outerInput);
 		}
 
-		internal static byte[] a(ips62c24e digest, byte[] key)
+		internal static byte[] MakeKeyBlock(ips62c24e digest, byte[] key)
 		{
 				byte[] block;
 
 				// Keys longer than one block are first hashed, and the hash is padded with zero
-				// bytes up to the 64-byte block that b() reads.
+				// bytes up to the 64-byte block that Compute() reads.
 				if (key.Length > (64))
 				 {
 					block = digest.i(key);
@@ -1436,12 +1436,12 @@ namespace nsoftware.core
 					throw new ips62c24l(error);
 				}
 
-				keyBlock = Hmac.a(digest, key);
+				keyBlock = Hmac.MakeKeyBlock(digest, key);
 		}
 
 		public byte[] c(byte[] data)
 		{
-				return Hmac.b(digest, keyBlock, data);
+				return Hmac.Compute(digest, keyBlock, data);
 		}
 	}
 
