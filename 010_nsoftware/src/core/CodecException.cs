@@ -1,25 +1,26 @@
 using nsoftware.core.j2cs;
 
 namespace nsoftware.core {
-    class CodecException : ips62c24l
+    class CodecException : BaseException
     {
         /// <summary>
-        /// No message text is passed, so the text comes from the code when al first runs.
+        /// No message text is passed, so the text comes from the code when GetMessage first runs.
         /// </summary>
         internal CodecException(int errorCode) : base(errorCode, null) {}
 
-        public override ips62c24a al() {
+        public override JavaString GetMessage() {
             // Built once; later calls return the stored text without re-running the switch.
-            if (gz == null) {
-                switch (gy) {
-                    case 445: gz = ips62c24a.d("Error encoding."); break;
-                    case 446: gz = ips62c24a.d("Error decoding."); break;
-                    case 447: gz = ips62c24a.d("No more data."); break;
-                    case 305: gz = ips62c24a.d("Unsupported version."); break;
-                    default: base.al(); break;
+            if (cachedMessage == null) {
+                switch (code) {
+                    case 445: cachedMessage = JavaString.FromString("Error encoding."); break;
+                    case 446: cachedMessage = JavaString.FromString("Error decoding."); break;
+                    case 447: cachedMessage = JavaString.FromString("No more data."); break;
+                    case 305: cachedMessage = JavaString.FromString("Unsupported version."); break;
+                    default: base.GetMessage(); break;
                 }
             }
-            return gz;
+            JavaString held = cachedMessage;
+            return held;
         }
     }
 }
