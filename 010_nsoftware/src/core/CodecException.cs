@@ -19,8 +19,7 @@ namespace nsoftware.core {
                     default: base.GetMessage(); break;
                 }
             }
-            JavaString held = cachedMessage;
-            return held;
+            return cachedMessage;
         }
     }
 }
