@@ -11,7 +11,7 @@ namespace nsoftware.core
 	///   <br/>The POP (Post Office Protocol) is the most common way for email clients on the Internet to obtain messages.
 	///   <br/>The component supports authentication using APOP, plain-text passwords, and CRAM-MD5. It supports retrieving, deleting, and traversing messages on the server.
 	/// </remarks>
-	internal class ips62c24af : ips62c24aj
+	internal class PopClient : ips62c24aj
 	{
 		private int currentAction = 0;
 		private int parseState = 0;
@@ -25,8 +25,8 @@ namespace nsoftware.core
 
 		private j2cs.ips62c24a lastHeader = j2cs.ips62c24a.d("");
 
-		protected internal static byte[] a = ips62c24p.b(j2cs.ips62c24a.d("+"));
-		protected internal static byte[] b = ips62c24p.b(j2cs.ips62c24a.k(j2cs.ips62c24a.d("STLS"), ips62c24bf.g));
+		protected internal static byte[] positiveReply = ips62c24p.b(j2cs.ips62c24a.d("+"));
+		protected internal static byte[] startTlsCommand = ips62c24p.b(j2cs.ips62c24a.k(j2cs.ips62c24a.d("STLS"), ips62c24bf.g));
 
 		private int maxLines;
 		private int charCount;
@@ -46,7 +46,7 @@ namespace nsoftware.core
 		/// <remarks>
 		///   The first argument receives the component's events when it is a listener.
 		/// </remarks>
-		public ips62c24af(object owner, object context) : base(owner, context)
+		public PopClient(object owner, object context) : base(owner, context)
 		{
 				if ((owner is ips62c24ae))
 				 {
@@ -205,16 +205,14 @@ namespace nsoftware.core
 		/// <returns>The converted date.</returns>
 		public j2cs.ips62c24a ak(j2cs.ips62c24a dateString)
 		{
-				j2cs.ips62c24a converted = ips62c24b5.a(dateString);
-
-				return converted;
+				return DateConverter.a(dateString);
 		}
 
 		internal override bool h(byte[] response, bool endOfLine, byte[][] reply)
 		{
 				// A reply starting with "+" is taken as the go-ahead for STARTTLS, and only once
 				// per connection; the flag is cleared before each new connection.
-				if (ips62c24u.j(response, a) == 0)
+				if (ips62c24u.j(response, positiveReply) == 0)
 				 {
 					if (startTlsSent)
 					 {
@@ -223,13 +221,13 @@ namespace nsoftware.core
 						return true;
 					}
 				    startTlsSent = true;
-				    reply[0] = b;
+				    reply[0] = startTlsCommand;
 				}
 				else
 				 {
 					// Any other reply means the server refused the secure switch; the error is
 					// recorded, not thrown here.
-					s(new ips62c24bc(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), ips62c24p.z(response)), j2cs.ips62c24a.d("."))));
+					s(new PopError(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), ips62c24p.z(response)), j2cs.ips62c24a.d("."))));
 				}
 				return false;
 		}
@@ -249,7 +247,7 @@ namespace nsoftware.core
 				// 171 holding the server's text.
 				if (!base.f.j("+"))
 				 {
-					throw new ips62c24bc(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), base.f), j2cs.ips62c24a.d(".")));
+					throw new PopError(171, j2cs.ips62c24a.k(j2cs.ips62c24a.k(j2cs.ips62c24a.d("POP protocol error. "), base.f), j2cs.ips62c24a.d(".")));
 				}
 		}
 
@@ -321,9 +319,7 @@ namespace nsoftware.core
 		/// </remarks>
 		public bool by()
 		{
-				bool idle = currentAction == 0;
-
-				return idle;
+				return currentAction == 0;
 		}
 
 		/// <summary>
@@ -354,7 +350,7 @@ namespace nsoftware.core
 					 {
 						if (currentAction != 0)
 						 {
-							throw new ips62c24bc(174);
+							throw new PopError(174);
 						}
 						this.bn();
 						currentAction = action;
@@ -389,8 +385,7 @@ namespace nsoftware.core
 								}
 							}
 
-							int authMode = base.k;
-							switch (authMode)
+							switch (base.k)
 							 {
 								case 0:
 								this.ag(j2cs.ips62c24a.k(j2cs.ips62c24a.d("USER "), user));
@@ -584,7 +579,7 @@ namespace nsoftware.core
 
 				if (start == -1)
 				 {
-					throw new ips62c24bc(10000);
+					throw new PopError(10000);
 				}
 
 				j2cs.ips62c24a timestamp = j2cs.ips62c24a.d(base.f.m(start));
@@ -598,15 +593,12 @@ namespace nsoftware.core
 			   	hasher.a5(8);
 			   	hasher.bu();
 
-				j2cs.ips62c24a digest = new j2cs.ips62c24a(hasher.bw());
-				return digest;
+				return new j2cs.ips62c24a(hasher.bw());
 		}
 
 		public j2cs.ips62c24a ca()
 		{
-				j2cs.ips62c24a value = this.a3();
-
-				return value;
+				return this.a3();
 		}
 
 		public void ah(j2cs.ips62c24a value)
@@ -625,9 +617,7 @@ namespace nsoftware.core
 		/// </returns>
 		public int b1()
 		{
-				int port = this.dc();
-
-				return port;
+				return this.dc();
 		}
 
 		/// <summary>
@@ -655,9 +645,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a cc()
 		{
-				j2cs.ips62c24a value = this.user;
-
-				return value;
+				return this.user;
 		}
 
 		/// <summary>
@@ -687,9 +675,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a b0()
 		{
-				j2cs.ips62c24a value = this.password;
-
-				return value;
+				return this.password;
 		}
 
 		/// <summary>
@@ -760,9 +746,7 @@ namespace nsoftware.core
 				 {
 				}
 
-				int count = this.messageCount;
-
-				return count;
+				return this.messageCount;
 		}
 
 		/// <summary>
@@ -784,9 +768,7 @@ namespace nsoftware.core
 				 {
 				}
 
-				int size = this.totalSize;
-
-				return size;
+				return this.totalSize;
 		}
 
 		/// <summary>
@@ -800,9 +782,7 @@ namespace nsoftware.core
 		/// </returns>
 		public int b8()
 		{
-				int number = this.messageNumber;
-
-				return number;
+				return this.messageNumber;
 		}
 
 		/// <summary>
@@ -882,9 +862,7 @@ namespace nsoftware.core
 		/// </returns>
 		public int bx()
 		{
-				int lines = this.maxLines;
-
-				return lines;
+				return this.maxLines;
 		}
 
 		/// <summary>
@@ -984,9 +962,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a b7()
 		{
-				j2cs.ips62c24a value = ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("subject")));
-
-				return value;
+				return ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("subject")));
 		}
 
 		/// <summary>
@@ -1000,9 +976,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a ch()
 		{
-				j2cs.ips62c24a value = ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("from")));
-
-				return value;
+				return ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("from")));
 		}
 
 		/// <summary>
@@ -1016,9 +990,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a bz()
 		{
-				j2cs.ips62c24a value = ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("date"));
-
-				return value;
+				return ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("date"));
 		}
 
 		/// <summary>
@@ -1032,9 +1004,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a cg()
 		{
-				j2cs.ips62c24a value = ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("cc"));
-
-				return value;
+				return ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("cc"));
 		}
 
 		/// <summary>
@@ -1048,9 +1018,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a bt()
 		{
-				j2cs.ips62c24a value = ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("reply-to")));
-
-				return value;
+				return ((ips62c24bf)this).q.g(ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("reply-to")));
 		}
 
 		/// <summary>
@@ -1064,9 +1032,7 @@ namespace nsoftware.core
 		/// </returns>
 		public j2cs.ips62c24a ci()
 		{
-				j2cs.ips62c24a value = ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("to"));
-
-				return value;
+				return ips62c24aj.d2(this.b6(), j2cs.ips62c24a.d("to"));
 		}
 
 		public override void i(j2cs.ips62c24a name, int code, j2cs.ips62c24a detail, j2cs.ips62c24a extra)
@@ -1085,7 +1051,7 @@ namespace nsoftware.core
 				}
 				else
 				 {
-					this.p(new ips62c24bc(172));
+					this.p(new PopError(172));
 				}
 		}
 
@@ -1099,7 +1065,7 @@ namespace nsoftware.core
 					}
 					else
 					 {
-						this.p(new ips62c24bc(172));
+						this.p(new PopError(172));
 					}
 				}
 		}
@@ -1362,12 +1328,12 @@ namespace nsoftware.core
 	}
 
 	/// <summary>
-	/// Keyed hashing over a 64-byte block; key must be at least 64 bytes long, as made by a(), or
-	/// the loops below index past its end.
+	/// Keyed hashing over a 64-byte block; key must be at least 64 bytes long, as made by
+	/// MakeKeyBlock(), or the loops below index past its end.
 	/// </summary>
-	internal class ips62c24a6
+	internal class Hmac
 	{
-		internal static byte[] b(ips62c24e digest, byte[] key, byte[] data)
+		internal static byte[] Compute(ips62c24e digest, byte[] key, byte[] data)
 		{
 				byte[] innerPad = new byte[(64)];
 				int innerIndex;
@@ -1398,17 +1364,15 @@ namespace nsoftware.core
 				j2cs.ips62c24f.b(outerPad, (0), outerInput, (0), (64));
 				j2cs.ips62c24f.b(innerHash, (0), outerInput, (64), innerHash.Length);
 
-				byte[] result = digest.i(outerInput);
-
-				return result;
+				return digest.i(outerInput);
 		}
 
-		internal static byte[] a(ips62c24e digest, byte[] key)
+		internal static byte[] MakeKeyBlock(ips62c24e digest, byte[] key)
 		{
 				byte[] block;
 
 				// Keys longer than one block are first hashed, and the hash is padded with zero
-				// bytes up to the 64-byte block that b() reads.
+				// bytes up to the 64-byte block that Compute() reads.
 				if (key.Length > (64))
 				 {
 					block = digest.i(key);
@@ -1420,13 +1384,11 @@ namespace nsoftware.core
 					block = new byte[(64)];
 					j2cs.ips62c24f.b(key, (0), block, (0), key.Length);
 				}
-				byte[] result = block;
-
-				return result;
+				return block;
 		}
 	}
 
-	internal class ips62c24b5
+	internal class DateConverter
 	{
 		public static j2cs.ips62c24a lg = j2cs.ips62c24a.d("MM/dd/yyyy HH:mm:ss");
 		public static string[] b = new String[]{"ddd, d MMM yy HH:mm:ss zzz", "ddd, d MMM yyyy HH:mm:ss zzz", "d MMM yy HH:mm:ss zzz", "d MMM yyyy HH:mm:ss zzz", "ddd, d MMM yy HH:mm:ss zz", "ddd, d MMM yyyy HH:mm:ss zz", "ddd, d MMM yy HH:mm:ss zzz", "ddd, d MMM yyyy HH:mm:ss zzz", "ddd, d MMM yy HH:mm:ss z", "ddd, d MMM yyyy HH:mm:ss z", "ddd, dd MMM yyyy HH:mm:ss 'GMT'", "dddd, MMMM dd, yyyy h:mm:ss tt", "dddd, MMMM dd yyyy h:mm tt", "R", "s", "U", "u", "G", "g", "F", "f"};
@@ -1458,34 +1420,32 @@ namespace nsoftware.core
 	/// <summary>
 	/// Keyed hash using MD5; the key is turned into its block once, when the object is built.
 	/// </summary>
-	internal class ips62c24cl : ips62c24a6
+	internal class HmacMd5 : Hmac
 	{
-		internal byte[] a;
-		internal ips62c24e b;
+		internal byte[] keyBlock;
+		internal ips62c24e digest;
 
-		internal ips62c24cl(byte[] key)
+		internal HmacMd5(byte[] key)
 		{
 				try
 				 {
-					b = ips62c24e.a("MD5");
+					digest = ips62c24e.a("MD5");
 				}
 				catch (Exception error)
 				 {
 					throw new ips62c24l(error);
 				}
 
-				a = ips62c24a6.a(b, key);
+				keyBlock = Hmac.MakeKeyBlock(digest, key);
 		}
 
 		public byte[] c(byte[] data)
 		{
-				byte[] result = ips62c24a6.b(b, a, data);
-
-				return result;
+				return Hmac.Compute(digest, keyBlock, data);
 		}
 	}
 
-	internal class ips62c24a8
+	internal class BerReader
 	{
 		private byte[] buffer;
 		private int position = 0;
@@ -1499,9 +1459,9 @@ namespace nsoftware.core
 		private bool endOfContents = false;
 		private int ownerTag = 0;
 
-		private ips62c24a8 parent = null;
+		private BerReader parent = null;
 
-		internal ips62c24a8(byte[] data, int tagValue, ips62c24a8 outer)
+		internal BerReader(byte[] data, int tagValue, BerReader outer)
 		{
 				buffer = data;
 				ownerTag = tagValue;
@@ -1510,7 +1470,7 @@ namespace nsoftware.core
 				parent = outer;
 		}
 
-		internal ips62c24a8(byte[] data)
+		internal BerReader(byte[] data)
 		{
 				buffer = data;
 				limit = data.Length;
@@ -1518,9 +1478,7 @@ namespace nsoftware.core
 
 		internal bool d()
 		{
-				bool atEnd = !g();
-
-				return atEnd;
+				return !g();
 		}
 
 		internal bool g()
@@ -1581,7 +1539,7 @@ namespace nsoftware.core
 				// buffer; afterwards the reader works on that content alone, starting at offset 0.
 				if (position + length > buffer.Length)
 				 {
-					throw new ips62c24b0(447);
+					throw new CodecException(447);
 				}
 
 				byte[] content = new byte[length];
@@ -1602,7 +1560,7 @@ namespace nsoftware.core
 				// pad byte; anything wider does not fit 32 bits.
 				if (length > (5) || (length == (5) && first != (0)))
 				 {
-					throw new ips62c24b0(446);
+					throw new CodecException(446);
 				}
 
 				// A set top bit makes the value negative, so the shifts start from all ones to
@@ -1615,24 +1573,20 @@ namespace nsoftware.core
 				 {
 					value = value << (8) | f();
 				}
-				long result = value & (0xffffffffL);
-
-				return result;
+				return value & (0xffffffffL);
 		}
 
 		internal byte[] b(int index)
 		{
 				c(index);
-				byte[] content = i();
-
-				return content;
+				return i();
 		}
 
-		internal ips62c24a8 j()
+		internal BerReader j()
 		{
 				m();
 
-				ips62c24a8 child = new ips62c24a8(buffer, tag, this);
+				BerReader child = new BerReader(buffer, tag, this);
 				child.position = position;
 
 				// With a definite length the child may read only up to the end of this element;
@@ -1642,16 +1596,14 @@ namespace nsoftware.core
 				 {
 					child.limit = position + length;
 				}
-				ips62c24a8 result = child;
-
-				return result;
+				return child;
 		}
 
 		internal void k()
 		{
 				if (!d())
 				 {
-					throw new ips62c24b0(446);
+					throw new CodecException(446);
 				}
 
 				// An element of indefinite length ends in two end-of-contents bytes, which are
@@ -1676,7 +1628,7 @@ namespace nsoftware.core
 				 {
 					if (position + length > buffer.Length)
 					 {
-						throw new ips62c24b0(447);
+						throw new CodecException(447);
 					}
 
 					content = new byte[length];
@@ -1689,7 +1641,7 @@ namespace nsoftware.core
 
 				if ((tag & 32) == (0))
 				 {
-					throw new ips62c24b0(446);
+					throw new CodecException(446);
 				}
 
 				// Stepping back two bytes puts the reader on the tag and length of this element
@@ -1697,7 +1649,7 @@ namespace nsoftware.core
 				// segments.
 				position = position - 2;
 
-				ips62c24a8 child = j();
+				BerReader child = j();
 				ips62c24u collected = new ips62c24u();
 
 				// An indefinite-length string arrives as a run of segments up to end-of-contents;
@@ -1711,9 +1663,7 @@ namespace nsoftware.core
 				// position past the whole element.
 				child.k();
 
-				byte[] result = collected.y();
-
-				return result;
+				return collected.y();
 		}
 
 
@@ -1725,7 +1675,7 @@ namespace nsoftware.core
 				// tags only.
 				if ((tag & 31) == 31)
 				 {
-					throw new ips62c24b0(305);
+					throw new CodecException(305);
 				}
 
 				l();
@@ -1759,7 +1709,7 @@ namespace nsoftware.core
 					// int.
 					if (lengthByte > 4)
 					 {
-						throw new ips62c24b0(446);
+						throw new CodecException(446);
 					}
 
 					length = 0;
@@ -1788,7 +1738,7 @@ namespace nsoftware.core
 				}
 				else
 				 {
-					throw new ips62c24b0(447);
+					throw new CodecException(447);
 				}
 
 				return value;
@@ -1804,7 +1754,7 @@ namespace nsoftware.core
 				}
 				else
 				 {
-					throw new ips62c24b0(447);
+					throw new CodecException(447);
 				}
 
 				return value;
