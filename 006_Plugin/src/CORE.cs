@@ -144,11 +144,10 @@ internal static class CORE
 			if (StreamReader[0] == sFile)
 			{
 				// Si le FICHIER et DEJA LU ON ETRANGLE LA LECTURE ET EXTRAIT LA VALEUR
-				int StreamReaderMaxLength = StreamReader.Length;
 				// The loop runs to Length inclusive, so a key that is not cached ends in an
 				// out-of-range exception, which the catch below swallows before the file is read
 				// again from disk.
-				for (i = 1; i <= StreamReaderMaxLength; i++)
+				for (i = 1; i <= StreamReader.Length; i++)
 					if (StreamReader[i].Substring(0, StreamReader[i].IndexOf("=")).Equals(Value))
 					{
 						// Replace removes every occurrence of "key=" in the line, not just the
