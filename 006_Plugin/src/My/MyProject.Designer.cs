@@ -94,7 +94,7 @@ namespace My {
                     T Value = Microsoft.VisualBasic.CompilerServices.Conversions.ToGenericParameter<T>(RuntimeHelpers.GetObjectValue(TempValue));
                     if ((Value == null)) {
                         Value = new T();
-                        Thread.SetData(TempSlot, ((object)(Value)));
+                        Thread.SetData(TempSlot, Value);
                     }
                     return Value;
                 }
