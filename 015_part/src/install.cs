@@ -31,7 +31,7 @@ public class API
         }
         try
         {
-            (API.objWriter) = System.IO.File.AppendText(API.AppPath + "bin\\" + Install.TName + ".install");
+            API.objWriter = System.IO.File.AppendText(API.AppPath + "bin\\" + Install.TName + ".install");
         }
         catch
         {
@@ -43,12 +43,9 @@ public class API
         // install finishes.
         try
         {
-            (new Action(delegate
-            {
-                StreamWriter objWriter = System.IO.File.AppendText(API.AppPath + "bin\\ipkg.uninstall");
-                objWriter.WriteLine(API.AppPath + "bin\\" + Install.TName + ".ipkg");
-                objWriter.Close();
-            }))();
+            StreamWriter objWriter = System.IO.File.AppendText(API.AppPath + "bin\\ipkg.uninstall");
+            objWriter.WriteLine(API.AppPath + "bin\\" + Install.TName + ".ipkg");
+            objWriter.Close();
         }
         catch
         {
@@ -56,9 +53,7 @@ public class API
         // Closes the install log last, after all SaveEResource calls have written to it.
         try
         {
-            (new Action(delegate {
-                API.objWriter.Close();
-            }))();
+            API.objWriter.Close();
         }
         catch
         {
