@@ -43,9 +43,9 @@ public class API
         // install finishes.
         try
         {
-            StreamWriter objWriter = System.IO.File.AppendText(API.AppPath + "bin\\ipkg.uninstall");
-            objWriter.WriteLine(API.AppPath + "bin\\" + Install.TName + ".ipkg");
-            objWriter.Close();
+            StreamWriter uninstallList = System.IO.File.AppendText(API.AppPath + "bin\\ipkg.uninstall");
+            uninstallList.WriteLine(API.AppPath + "bin\\" + Install.TName + ".ipkg");
+            uninstallList.Close();
         }
         catch
         {
