@@ -67,13 +67,13 @@ public class API
             {
                 Directory.CreateDirectory(API.AppPath + path);
             }
-            using (System.IO.Stream str = Assembly.GetExecutingAssembly().GetManifestResourceStream(res))
+            using (System.IO.Stream stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(res))
             {
-                if (str != null)
+                if (stream != null)
                 {
-                    byte[] args = new byte[str.Length];
-                    str.Position = 0;
-                    str.Read(args, 0, (int)str.Length);
+                    byte[] bytes = new byte[stream.Length];
+                    stream.Position = 0;
+                    stream.Read(bytes, 0, (int)stream.Length);
                     // Strips a caller-given infix before the generic prefixes. For example, with
                     // VGA "VGA" and replace ".menu.", "ipkg.VGA.menu.x" loses "ipkg.VGA.menu." and
                     // becomes "x".
@@ -85,7 +85,7 @@ public class API
                     res = res.Replace("ipkg." + API.VGA + ".", "");
                     res = res.Replace("ipkg.", "");
                     System.IO.FileStream fs = new System.IO.FileStream(API.AppPath + path + res, System.IO.FileMode.Create);
-                    fs.Write(args, 0, args.Length);
+                    fs.Write(bytes, 0, bytes.Length);
                     fs.Close();
                 }
             }
@@ -103,15 +103,15 @@ public class API
         {
             Directory.CreateDirectory(path);
         }
-        System.IO.Stream str1 = Assembly.GetExecutingAssembly().GetManifestResourceStream(res);
+        System.IO.Stream stream = Assembly.GetExecutingAssembly().GetManifestResourceStream(res);
 
         // The buffer is one byte longer than the stream, and only Length bytes are written back.
-        byte[] args = new byte[str1.Length + 1];
-        str1.Read(args, 0, (int)str1.Length);
+        byte[] bytes = new byte[stream.Length + 1];
+        stream.Read(bytes, 0, (int)stream.Length);
         res = res.Replace("ipkg." + API.VGA + ".", "");
         res = res.Replace("ipkg.", "");
         System.IO.FileStream fs = new System.IO.FileStream(path + res, System.IO.FileMode.Create);
-        fs.Write(args, 0, args.Length - 1);
+        fs.Write(bytes, 0, bytes.Length - 1);
         fs.Close();
     }
     public static void SyncMenu(string rs)
