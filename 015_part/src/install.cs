@@ -43,9 +43,9 @@ public class API
         // install finishes.
         try
         {
-            StreamWriter uninstallList = System.IO.File.AppendText(API.AppPath + "bin\\ipkg.uninstall");
-            uninstallList.WriteLine(API.AppPath + "bin\\" + Install.TName + ".ipkg");
-            uninstallList.Close();
+            StreamWriter uninstallWriter = System.IO.File.AppendText(API.AppPath + "bin\\ipkg.uninstall");
+            uninstallWriter.WriteLine(API.AppPath + "bin\\" + Install.TName + ".ipkg");
+            uninstallWriter.Close();
         }
         catch
         {
