@@ -80,7 +80,7 @@ private void mQue_DataOnQueueChanged(object sender, System.EventArgs e)
 		
 		    // The queue is closed before disposing. Invoke moves the disposal onto the control's
 		    // UI thread.
-		    if(strSplit[1].ToString() == "Dispose"){mQue.Close(); FormUpdate _update = new FormUpdate(Kill); Invoke(_update);}
+		    if(strSplit[1] == "Dispose"){mQue.Close(); FormUpdate _update = new FormUpdate(Kill); Invoke(_update);}
 		}		
 
  }catch {} 

@@ -58,7 +58,7 @@ public class TProcess : Control
             API._i = 0;
             foreach (OpenNETCF.ToolHelp.ProcessEntry proc in procs)
             {
-                g.DrawString(proc.ExeFile.ToString(), API.FontSize[0], API.C_Black, 10, API._i * 20);
+                g.DrawString(proc.ExeFile, API.FontSize[0], API.C_Black, 10, API._i * 20);
                 API._i++;
             }
         }
