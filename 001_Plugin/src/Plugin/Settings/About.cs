@@ -43,12 +43,8 @@ namespace Plugin.Settings {
 		}
 		this.Controls.Add(Im);
 		
-		int ww = Im.Width;
-		
-		Rectangle rcs = Screen.PrimaryScreen.Bounds;
-		
 		// Panel height is the screen height minus a third of the image height.
-		Size = new Size(ww , (rcs.Height - (Im.Height / 3))); 
+		Size = new Size(Im.Width , (rc.Height - (Im.Height / 3))); 
 		
 	        // "|" lists the panel in the config panel. The last field is the image height.
 	        Text = (Width + "," + Height + "," + "20," + API._i+ ",1,0,0,0,1,|," + Im.Height);

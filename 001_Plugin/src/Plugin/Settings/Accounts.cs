@@ -116,8 +116,6 @@ namespace Plugin.Settings
 
 		try 
 		{
-	  		API._i = 0; 
-
 		 	API._i = 0;
 		 	// Disposes every icon slot. An empty slot throws, and the catch ends the loop early.
 		 	while(API._i <= ico.Length - 1)

@@ -69,18 +69,17 @@ private void mQue_DataOnQueueChanged(object sender, System.EventArgs e)
 		
 		 string str;
 		 string[] strSplit;
-		char c = ':';	  
 		
 		byte[] DATA = m.MessageBytes;		
 		str = System.Text.Encoding.Default.GetString(DATA, 0, DATA.GetLength(0));
 		
-		strSplit = str.Split(c);
+		strSplit = str.Split(':');
 		
 		if(strSplit[0] == "*" | strSplit[0] == "KMix"){
 		
 		    // The queue is closed before disposing. Invoke moves the disposal onto the control's
 		    // UI thread.
-		    if(strSplit[1] == "Dispose"){mQue.Close(); FormUpdate _update = new FormUpdate(Kill); Invoke(_update);}
+		    if(strSplit[1] == "Dispose"){mQue.Close(); Invoke(new FormUpdate(Kill));}
 		}		
 
  }catch {} 
