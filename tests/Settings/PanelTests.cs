@@ -141,7 +141,7 @@ public class PanelTests : PanelTest
 
         Type(Plugin(w), "alice", "secret");
         Assert.True(w.IsDisposed);
-        Assert.Contains("alice:" + API.SHA256("secret") + @":home\alice\", File.ReadAllLines(Tree.File(@"etc\.passwd")));
+        Assert.Contains("alice:" + API.HashPassword("secret") + @":home\alice\", File.ReadAllLines(Tree.File(@"etc\.passwd")));
         foreach (string dir in Directory.GetDirectories(Tree.File(@"etc\skel")))
         {
             foreach (string f in Directory.GetFiles(dir))
@@ -188,7 +188,7 @@ public class PanelTests : PanelTest
         Assert.False(w.Controls[0].Enabled);
         Type(w, null, "new");
         string[] lines = File.ReadAllLines(Tree.File(@"etc\.passwd"));
-        Assert.Equal(new[] { lines[0], "user1:" + API.SHA256("new") + @":home\user1\" }, lines);
+        Assert.Equal(new[] { lines[0], "user1:" + API.HashPassword("new") + @":home\user1\" }, lines);
     }
 
     [Fact]

@@ -127,10 +127,10 @@ public class API
     /// <param name="input">String</param>
     /// <returns>String</returns>
     /// 
-    public static String SHA256(string input)
+    public static String HashPassword(string input)
     {
-        MD5 sha256 = MD5.Create();
-        byte[] hash = sha256.ComputeHash(Encoding.Default.GetBytes(input));
+        MD5 md5 = MD5.Create();
+        byte[] hash = md5.ComputeHash(Encoding.Default.GetBytes(input));
         StringBuilder sb = new StringBuilder();
         for (int i = 0; i < hash.Length; i++)
         {

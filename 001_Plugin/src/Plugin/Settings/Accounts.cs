@@ -6,7 +6,7 @@
 /// 
 /// USER NAME: PASSWORD: HOMEDIR
 /// 
-/// password is stored as SHA256 hash code
+/// password is stored as MD5 hash code
 /// home\user\ - user home directory
 /// 
 

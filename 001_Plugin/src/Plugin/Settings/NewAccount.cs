@@ -94,7 +94,7 @@ namespace Plugin.Settings
 		string[] input = tty.ReadLine().Split(API.dchar2); 
 		
 		if(input[0] == TBox[0].Text)
-		{tts.WriteLine(TBox[0].Text + ":" + API.SHA256(TBox[1].Text) + ":" + "home\\" + TBox[0].Text + "\\"); API._z = 0;
+		{tts.WriteLine(TBox[0].Text + ":" + API.HashPassword(TBox[1].Text) + ":" + "home\\" + TBox[0].Text + "\\"); API._z = 0;
 		}else{API._z = 1;}
 		
 		if(API._z == 1){tts.WriteLine(input[0] + ":" + input[1] + ":" + input[2]);}			
@@ -110,9 +110,9 @@ namespace Plugin.Settings
    }  else
    {/// ADD USER
    
-   // Add appends "name:sha256:home\name\". Duplicate names are not checked.
+   // Add appends "name:md5:home\name\". Duplicate names are not checked.
    tts = File.AppendText(API.AppPath + "etc\\.passwd"); 
-   tts.WriteLine(TBox[0].Text + ":" + API.SHA256(TBox[1].Text) + ":home\\" + TBox[0].Text + "\\");
+   tts.WriteLine(TBox[0].Text + ":" + API.HashPassword(TBox[1].Text) + ":home\\" + TBox[0].Text + "\\");
    tts.Close();
    
    }
