@@ -31,8 +31,8 @@ public class API
     public static int[] xx;
     public static int[] yy;
     public static int IconArray;
-    public static string[] StreamReader = new string[1];
-    public static string StreamWriter;
+    public static string[] IniCache = new string[1];
+    public static string IniValues;
     public static System.Drawing.SolidBrush C_Black = new System.Drawing.SolidBrush(Color.Black);
     public static Font[] FontSize;
     public static int LocationX;
@@ -148,20 +148,20 @@ public class API
         int i = 0;
         try
         {
-            if (StreamReader[0] == sFile)
+            if (IniCache[0] == sFile)
             {
                 i = 1;
-                for (; i <= StreamReader.Length; i++)
+                for (; i <= IniCache.Length; i++)
                 {
-                    if (StreamReader[i].Substring(0, StreamReader[i].IndexOf("=")) == Value)
+                    if (IniCache[i].Substring(0, IniCache[i].IndexOf("=")) == Value)
                     {
-                        return StreamReader[i].Replace(Value + "=", "");
+                        return IniCache[i].Replace(Value + "=", "");
                     }
                 }
             }
             else
             {
-                StreamReader[0] = sFile;
+                IniCache[0] = sFile;
             }
         }
         catch
@@ -190,7 +190,7 @@ public class API
                 catch
                 {
                 }
-                StreamReader = new string[i];
+                IniCache = new string[i];
                 i++;
             }
             sr.Close();
@@ -206,7 +206,7 @@ public class API
         string[] split;
         if (Value == "")
         {
-            split = StreamWriter.Split(dchar2);
+            split = IniValues.Split(dchar2);
         }
         else
         {
@@ -279,7 +279,7 @@ public class API
             sw.Close();
         }
 
-        StreamWriter = "";
+        IniValues = "";
     }
 
     public static string RandomString(int size, bool lowerCase)
