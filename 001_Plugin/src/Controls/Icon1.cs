@@ -11,7 +11,7 @@ namespace Controls
         private string _Key;
         private string _Shell;
         private Image ICN;
-        private int _Array;
+        private int _Index;
         private int _Param;
         public PictureBox b;
         private int tx;
@@ -31,7 +31,7 @@ namespace Controls
             Width = (int)(ICN.Width*1.8);
             Height = (int)(ICN.Height*1.5);
             b.Size = new Size(Width,Height);
-            _Array = num;
+            _Index = num;
             _Key = key;
             _FullText = txt;
             _Text = txt;
@@ -96,7 +96,7 @@ namespace Controls
 
         private void b_MouseDown(object sender, MouseEventArgs e)
         {
-            API.IconArray = _Array;
+            API.IconIndex = _Index;
             if (this.rtext == 1)
             {
                 this.rtext = 0;
@@ -104,7 +104,7 @@ namespace Controls
             this.BringToFront();
             if (this.SelectMe != null)
             {
-                this.SelectMe(this._Array);
+                this.SelectMe(this._Index);
             }
             this._x = e.X + this.Parent.Parent.Location.X;
             this._y = e.Y + this._Param + this.Parent.Parent.Location.Y + this.Parent.Location.Y;

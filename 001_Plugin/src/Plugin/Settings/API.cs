@@ -30,7 +30,7 @@ public class API
     public static int[] y;
     public static int[] xx;
     public static int[] yy;
-    public static int IconArray;
+    public static int IconIndex;
     public static string[] IniCache = new string[1];
     public static string IniValues;
     public static System.Drawing.SolidBrush C_Black = new System.Drawing.SolidBrush(Color.Black);

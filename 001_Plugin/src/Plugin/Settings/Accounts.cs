@@ -176,7 +176,7 @@ namespace Plugin.Settings
     {
          // Selecting an icon makes it the current user, whose name appears in the header on
          // repaint.
-         cuser = ico[API.IconArray].FullText();
+         cuser = ico[API.IconIndex].FullText();
          Invalidate(); 
     }	
 	
