@@ -42,7 +42,7 @@ public abstract class PanelTest : TreeTest, IDisposable
     {
         API.AppPath = null;
         API.LOGIN = false;
-        global::Plugin.Settings.NewAccount.u = "";
+        global::Plugin.Settings.NewAccount.EditedUser = "";
     }
 
     /// <summary>Logs in, as the kernel does, for the controls that the panels build on.</summary>

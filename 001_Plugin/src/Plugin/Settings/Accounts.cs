@@ -102,7 +102,7 @@ namespace Plugin.Settings
         {
 	/// NEW USER
 	
-   		        NewAccount.u = "";  Text = "x,Settings.NewAccount";this.Parent.Focus();
+   		        NewAccount.EditedUser = "";  Text = "x,Settings.NewAccount";this.Parent.Focus();
 	
 	}
 
@@ -192,7 +192,7 @@ namespace Plugin.Settings
 			tmp[API._z] = API.tty.ReadLine().Split(API.dchar2); 
 				
 			if(tmp[API._z][0] == cuser)
-			{NewAccount.u = cuser; Text = "x,Settings.NewAccount"; this.Parent.Focus(); break;}
+			{NewAccount.EditedUser = cuser; Text = "x,Settings.NewAccount"; this.Parent.Focus(); break;}
 			
 			API._z++;						
 		}

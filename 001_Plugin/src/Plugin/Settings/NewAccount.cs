@@ -10,13 +10,13 @@ using OpenNETCF.Media;
 namespace Plugin.Settings
 {
    /// <summary>
-   /// Add or edit account dialog. A non-empty static u puts it in edit mode for that user, with the
+   /// Add or edit account dialog. A non-empty static EditedUser puts it in edit mode for that user, with the
    /// name field locked.
    /// </summary>
    public class NewAccount : Control
 {
    private int[] clc = new int[1];
-   public static string u = "";
+   public static string EditedUser = "";
    private TextBox[] TBox = new TextBox[2];
 
 
@@ -39,7 +39,7 @@ namespace Plugin.Settings
   	TBox[0] = new TextBox();
           TBox[0].Location = new Point(clc[0], Height/ 8);
           TBox[0].Font = API.FontSize[1];   
-	   if(u != ""){TBox[0].Text = u; TBox[0].Enabled = false;}
+	   if(EditedUser != ""){TBox[0].Text = EditedUser; TBox[0].Enabled = false;}
 	 TBox[0].Width = Width - clc[0] - 5;
           this.Controls.Add(TBox[0]);
 	  
@@ -85,7 +85,7 @@ namespace Plugin.Settings
    StreamReader tty; StreamWriter tts;
 
 	///EDIT USER
-   if(TBox[0].Text != "" & u != "")
+   if(TBox[0].Text != "" & EditedUser != "")
    {   
 	API._z = 0; tty = File.OpenText(API.AppPath + "etc\\.passwd"); tts = File.CreateText(API.AppPath + "etc\\.passwd.tmp");
 
