@@ -21,7 +21,7 @@ namespace Plugin.Settings
         private string wallpaper;
         private string TMP_img,TMP_bg;
         private PictureBox BG;
-	private Graphics e;
+	private Graphics g;
 	private int TAB = 1;
 	private ComboBox Dbox;
 	
@@ -81,7 +81,7 @@ namespace Plugin.Settings
 		// The list is rebuilt on every draw, so it always matches the current tab.
 		Dbox.Items.Clear();
 		
-		e = Graphics.FromImage(BG.Image);
+		g = Graphics.FromImage(BG.Image);
 		
 		if(TAB == 1)
 		{
@@ -90,8 +90,8 @@ namespace Plugin.Settings
 			foreach (FileInfo fi in di.GetFiles()){if(fi.Name.IndexOf(".conf") != -1){Dbox.Items.Add(fi.Name.Replace(".conf", ""));}}			
 			
 			// The skin preview is drawn first, then the frame image is drawn over it.
-			using(Bitmap preview = new Bitmap(API.AppPath + "art\\" + TMP_img + ".gif")){e.DrawImage(preview,10, 50);}
-			e.DrawImage(img[0],new Rectangle(0, 0, img[0].Width ,img[0].Height),0,0,img[0].Width ,img[0].Height,GraphicsUnit.Pixel,API.m_mattr);
+			using(Bitmap preview = new Bitmap(API.AppPath + "art\\" + TMP_img + ".gif")){g.DrawImage(preview,10, 50);}
+			g.DrawImage(img[0],new Rectangle(0, 0, img[0].Width ,img[0].Height),0,0,img[0].Width ,img[0].Height,GraphicsUnit.Pixel,API.m_mattr);
 		}else if(TAB == 2)
 		{
 			DirectoryInfo di = new DirectoryInfo(API.AppPath + "art\\" + TMP_img + "\\bg"); 
@@ -101,11 +101,11 @@ namespace Plugin.Settings
 			if(img[2] != null){img[2].Dispose();}
 			img[2] = new Bitmap(API.AppPath + "art\\" + TMP_img + "\\bg\\" + TMP_bg);
 
-			e.DrawImage(img[2],new Rectangle(API.x[5], API.xx[5], API.y[5] ,API.yy[5]),0,0,img[2].Width ,img[2].Height,GraphicsUnit.Pixel,API.m_mattr);
-			e.DrawImage(img[1],new Rectangle(0, 0, img[1].Width ,img[1].Height),0,0,img[1].Width ,img[1].Height,GraphicsUnit.Pixel,API.m_mattr);			
+			g.DrawImage(img[2],new Rectangle(API.x[5], API.xx[5], API.y[5] ,API.yy[5]),0,0,img[2].Width ,img[2].Height,GraphicsUnit.Pixel,API.m_mattr);
+			g.DrawImage(img[1],new Rectangle(0, 0, img[1].Width ,img[1].Height),0,0,img[1].Width ,img[1].Height,GraphicsUnit.Pixel,API.m_mattr);			
 		}
 		
-	e.Dispose(); BG.Invalidate();	
+	g.Dispose(); BG.Invalidate();	
 	}
 	
 
