@@ -11,7 +11,7 @@ public class ControlTests : PanelTest
     {
         Login();
         Controls.Cursor2 cursor = new Controls.Cursor2();
-        FieldInfo frame = typeof(Controls.Cursor2).GetField("n", BindingFlags.NonPublic | BindingFlags.Instance);
+        FieldInfo frame = typeof(Controls.Cursor2).GetField("frame", BindingFlags.NonPublic | BindingFlags.Instance);
         Open("Settings.About");
         HashSet<int> frames = new HashSet<int>();
         for (int i = 0; i < 8; i++)

@@ -5,15 +5,15 @@ namespace Controls
     public class Cursor2 : Control
     {
         private Image[] Image = new Image[8];
-        private int n;
+        private int frame;
         public Cursor2()
         {
 
-            for (n = 0; n <= 7; n++)
+            for (frame = 0; frame <= 7; frame++)
             {
-                Image[n] = new Bitmap(API.ArtPath + "ico\\cursor2." + n + ".gif");
+                Image[frame] = new Bitmap(API.ArtPath + "ico\\cursor2." + frame + ".gif");
             }
-            n = 0;
+            frame = 0;
             Width = Image[0].Width;
             Height = Image[0].Height;
             Paint += new PaintEventHandler(M_Paint);
@@ -21,16 +21,16 @@ namespace Controls
         }
         public void RotateImg()
         {
-            if (n == 7)
+            if (frame == 7)
             {
-                n = -1;
+                frame = -1;
             }
             Invalidate();
-            n++;
+            frame++;
         }
         private void M_Paint(object sender, PaintEventArgs e)
         {
-            e.Graphics.DrawImage(Image[n], 0, 0);
+            e.Graphics.DrawImage(Image[frame], 0, 0);
 
         }
     }
