@@ -30,7 +30,7 @@ namespace Controls
             Paint += new PaintEventHandler(Me_Paint);
             Scroller.MouseDown += new MouseEventHandler(Scroller_MouseDown);
             Scroller.MouseMove += new MouseEventHandler(Scroller_MouseMove);
-            MouseMove += new MouseEventHandler(Scroll1_MouseMove);
+            MouseMove += new MouseEventHandler(Scroll2_MouseMove);
         }
         public double SetValue
         {
@@ -74,7 +74,7 @@ namespace Controls
         public delegate void WorkDown(double val);
 
         public WorkDown ScrollDown;
-        private void Scroll1_MouseMove(object sender, MouseEventArgs e)
+        private void Scroll2_MouseMove(object sender, MouseEventArgs e)
         {
             if (e.Y < Scroller.Location.Y)
             {

@@ -46,9 +46,9 @@ namespace Plugin.Settings
 
             Paint += new PaintEventHandler(M_Paint);
             Click += new EventHandler(M_Click);
-            b.MouseDown += new MouseEventHandler(M_MouseMove);
+            b.MouseDown += new MouseEventHandler(M_MouseDown);
         }
-        private void M_MouseMove(object sender, MouseEventArgs e)
+        private void M_MouseDown(object sender, MouseEventArgs e)
         {
             if (e.Y < 23)
             {
