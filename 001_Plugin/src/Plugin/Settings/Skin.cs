@@ -19,7 +19,7 @@ namespace Plugin.Settings
         
         private Image[] img = new Image[3];
         private string wallpaper;
-        private string TMP_img,TMP_bg;
+        private string skinName,wallpaperName;
         private PictureBox BG;
 	private Graphics g;
 	private int TAB = 1;
@@ -52,7 +52,7 @@ namespace Plugin.Settings
 		
 		// Reduces the stored settings to bare names, such as the skin name without ".conf" and the
 		// wallpaper file without "bg\\".
-		TMP_img = API.Skin.Replace(".conf",""); TMP_bg = API.WPaper.Replace("bg\\",""); 
+		skinName = API.Skin.Replace(".conf",""); wallpaperName = API.WPaper.Replace("bg\\",""); 
 		
 		DrawBG();
 
@@ -66,10 +66,10 @@ namespace Plugin.Settings
 		{
 		          // A new skin clears the wallpaper, so the next tab 2 draw falls back to that
 		          // skin's first file.
-		          TMP_img = Dbox.SelectedItem.ToString(); TMP_bg = "";
+		          skinName = Dbox.SelectedItem.ToString(); wallpaperName = "";
 		}else if(TAB == 2)
 		{
-		    TMP_bg = Dbox.SelectedItem.ToString();
+		    wallpaperName = Dbox.SelectedItem.ToString();
 		}
 
 		    DrawBG();
@@ -90,16 +90,16 @@ namespace Plugin.Settings
 			foreach (FileInfo fi in di.GetFiles()){if(fi.Name.IndexOf(".conf") != -1){Dbox.Items.Add(fi.Name.Replace(".conf", ""));}}			
 			
 			// The skin preview is drawn first, then the frame image is drawn over it.
-			using(Bitmap preview = new Bitmap(API.AppPath + "art\\" + TMP_img + ".gif")){g.DrawImage(preview,10, 50);}
+			using(Bitmap preview = new Bitmap(API.AppPath + "art\\" + skinName + ".gif")){g.DrawImage(preview,10, 50);}
 			g.DrawImage(img[0],new Rectangle(0, 0, img[0].Width ,img[0].Height),0,0,img[0].Width ,img[0].Height,GraphicsUnit.Pixel,API.m_mattr);
 		}else if(TAB == 2)
 		{
-			DirectoryInfo di = new DirectoryInfo(API.AppPath + "art\\" + TMP_img + "\\bg"); 
+			DirectoryInfo di = new DirectoryInfo(API.AppPath + "art\\" + skinName + "\\bg"); 
 			// With no wallpaper chosen, the first listed file name is taken.
-			foreach (FileInfo fi in di.GetFiles()){if(fi.Name.Length > 5 ){Dbox.Items.Add(fi.Name);if(TMP_bg == ""){TMP_bg = fi.Name;}}}
+			foreach (FileInfo fi in di.GetFiles()){if(fi.Name.Length > 5 ){Dbox.Items.Add(fi.Name);if(wallpaperName == ""){wallpaperName = fi.Name;}}}
 			
 			if(img[2] != null){img[2].Dispose();}
-			img[2] = new Bitmap(API.AppPath + "art\\" + TMP_img + "\\bg\\" + TMP_bg);
+			img[2] = new Bitmap(API.AppPath + "art\\" + skinName + "\\bg\\" + wallpaperName);
 
 			g.DrawImage(img[2],new Rectangle(API.x[5], API.xx[5], API.y[5] ,API.yy[5]),0,0,img[2].Width ,img[2].Height,GraphicsUnit.Pixel,API.m_mattr);
 			g.DrawImage(img[1],new Rectangle(0, 0, img[1].Width ,img[1].Height),0,0,img[1].Width ,img[1].Height,GraphicsUnit.Pixel,API.m_mattr);			
@@ -115,12 +115,12 @@ namespace Plugin.Settings
 		{
    		         // Apply. This writes the skin choice to the user's desktop.conf and the wallpaper
    		         // into the skin's own .conf. A new skin whose wallpapers were not shown keeps its own.
-   		         if(TMP_bg == ""){TMP_bg = API.ReadFromINI(API.AppPath + "art\\" + TMP_img + ".conf", "home").Replace("bg\\","");}
-   		         API.SaveToINI(API.HomeDir + "desktop.conf", "Skin=" + TMP_img + ".conf");
-                         API.SaveToINI(API.AppPath + "art\\" + TMP_img + ".conf", "home=bg\\" + TMP_bg);
+   		         if(wallpaperName == ""){wallpaperName = API.ReadFromINI(API.AppPath + "art\\" + skinName + ".conf", "home").Replace("bg\\","");}
+   		         API.SaveToINI(API.HomeDir + "desktop.conf", "Skin=" + skinName + ".conf");
+                         API.SaveToINI(API.AppPath + "art\\" + skinName + ".conf", "home=bg\\" + wallpaperName);
 		         // The bar image uses the last five characters of the wallpaper name, so names
 		         // must be at least five characters long.
-		         API.SaveToINI(API.AppPath + "art\\" + TMP_img + ".conf", "bar=bg\\" + TMP_bg.Substring(TMP_bg.Length - 5,5));
+		         API.SaveToINI(API.AppPath + "art\\" + skinName + ".conf", "bar=bg\\" + wallpaperName.Substring(wallpaperName.Length - 5,5));
                          // Text "o," is the signal to the host that settings were applied.
                          Text = "o,"; this.Parent.Focus();
 		}else if(API.XYTopology(e.X, e.Y, 2) == true){this.Parent.Dispose();
