@@ -39,18 +39,18 @@ namespace Controls
         public delegate void Work( bool val, string name);
         public event Work CheckME
         {
-            add { Event1 += value; }
-            remove { Event1 -= value; }
+            add { CheckMEHandler += value; }
+            remove { CheckMEHandler -= value; }
         }
         private void RaiseEvent( bool val,string name)
         {
-            if (Event1 != null)
+            if (CheckMEHandler != null)
             {
-                Event1(val,name);
+                CheckMEHandler(val,name);
             }
         }
 
-        public Work Event1;
+        public Work CheckMEHandler;
         private void DOCheck()
         {
             if (chk)

@@ -5,7 +5,7 @@ namespace Controls
     public class Tree : Control
     {
         public System.Windows.Forms.TreeView TREE;
-        public Work Event1;
+        public Work TreeSelectHandler;
         private TreeViewEventArgs cache;
         private ImageList ImgList;
         public Tree()
@@ -34,15 +34,15 @@ namespace Controls
         public delegate void Work(string val);
         public event Work TreeSelect
         {
-            add { Event1 += value; }
-            remove { Event1 -= value; }
+            add { TreeSelectHandler += value; }
+            remove { TreeSelectHandler -= value; }
         }
 
         public void RaiseEvent(string val)
         {
-            if (Event1 != null)
+            if (TreeSelectHandler != null)
             {
-                Event1(val);
+                TreeSelectHandler(val);
             }
         }
         public void Node(string n)

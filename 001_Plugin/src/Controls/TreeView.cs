@@ -5,7 +5,7 @@ namespace Controls
     public class TreeView : Control
     {
         public Tree Nodes;
-        public Work Event1;
+        public Work TreeSelectHandler;
         private int topcut;
         public TreeView(int cutoff)
         {
@@ -18,15 +18,15 @@ namespace Controls
         public delegate void Work(string val);
         public event Work TreeSelect
         {
-            add { Event1 += value; }
-            remove { Event1 -= value; }
+            add { TreeSelectHandler += value; }
+            remove { TreeSelectHandler -= value; }
         }
 
         public void RaiseEvent(string val)
         {
-            if (Event1 != null)
+            if (TreeSelectHandler != null)
             {
-                Event1(val);
+                TreeSelectHandler(val);
             }
         }
 
