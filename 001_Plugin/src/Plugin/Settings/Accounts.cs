@@ -6,7 +6,7 @@
 /// 
 /// USER NAME: PASSWORD: HOMEDIR
 /// 
-/// password is stored as SHA256 hash code
+/// password is stored as MD5 hash code
 /// home\user\ - user home directory
 /// 
 
@@ -102,7 +102,7 @@ namespace Plugin.Settings
         {
 	/// NEW USER
 	
-   		        NewAccount.u = "";  Text = "x,Settings.NewAccount";this.Parent.Focus();
+   		        NewAccount.EditedUser = "";  Text = "x,Settings.NewAccount";this.Parent.Focus();
 	
 	}
 
@@ -116,8 +116,6 @@ namespace Plugin.Settings
 
 		try 
 		{
-	  		API._i = 0; 
-
 		 	API._i = 0;
 		 	// Disposes every icon slot. An empty slot throws, and the catch ends the loop early.
 		 	while(API._i <= ico.Length - 1)
@@ -178,7 +176,7 @@ namespace Plugin.Settings
     {
          // Selecting an icon makes it the current user, whose name appears in the header on
          // repaint.
-         cuser = ico[API.IconArray].FullText();
+         cuser = ico[API.IconIndex].FullText();
          Invalidate(); 
     }	
 	
@@ -194,7 +192,7 @@ namespace Plugin.Settings
 			tmp[API._z] = API.tty.ReadLine().Split(API.dchar2); 
 				
 			if(tmp[API._z][0] == cuser)
-			{NewAccount.u = cuser; Text = "x,Settings.NewAccount"; this.Parent.Focus(); break;}
+			{NewAccount.EditedUser = cuser; Text = "x,Settings.NewAccount"; this.Parent.Focus(); break;}
 			
 			API._z++;						
 		}

@@ -10,13 +10,13 @@ using OpenNETCF.Media;
 namespace Plugin.Settings
 {
    /// <summary>
-   /// Add or edit account dialog. A non-empty static u puts it in edit mode for that user, with the
+   /// Add or edit account dialog. A non-empty static EditedUser puts it in edit mode for that user, with the
    /// name field locked.
    /// </summary>
    public class NewAccount : Control
 {
    private int[] clc = new int[1];
-   public static string u = "";
+   public static string EditedUser = "";
    private TextBox[] TBox = new TextBox[2];
 
 
@@ -39,7 +39,7 @@ namespace Plugin.Settings
   	TBox[0] = new TextBox();
           TBox[0].Location = new Point(clc[0], Height/ 8);
           TBox[0].Font = API.FontSize[1];   
-	   if(u != ""){TBox[0].Text = u; TBox[0].Enabled = false;}
+	   if(EditedUser != ""){TBox[0].Text = EditedUser; TBox[0].Enabled = false;}
 	 TBox[0].Width = Width - clc[0] - 5;
           this.Controls.Add(TBox[0]);
 	  
@@ -80,12 +80,12 @@ namespace Plugin.Settings
  Directory.CreateDirectory(API.AppPath + "home\\" + TBox[0].Text);
  Directory.CreateDirectory(API.AppPath + "home\\" + TBox[0].Text + "\\.trash");
      // The home folder is seeded from etc\skel. Files the user already has are kept.
-     Synconize(API.AppPath + "etc\\skel\\",API.AppPath + "home\\" + TBox[0].Text + "\\");
+     Synchronize(API.AppPath + "etc\\skel\\",API.AppPath + "home\\" + TBox[0].Text + "\\");
 
    StreamReader tty; StreamWriter tts;
 
 	///EDIT USER
-   if(TBox[0].Text != "" & u != "")
+   if(TBox[0].Text != "" & EditedUser != "")
    {   
 	API._z = 0; tty = File.OpenText(API.AppPath + "etc\\.passwd"); tts = File.CreateText(API.AppPath + "etc\\.passwd.tmp");
 
@@ -94,7 +94,7 @@ namespace Plugin.Settings
 		string[] input = tty.ReadLine().Split(API.dchar2); 
 		
 		if(input[0] == TBox[0].Text)
-		{tts.WriteLine(TBox[0].Text + ":" + API.SHA256(TBox[1].Text) + ":" + "home\\" + TBox[0].Text + "\\"); API._z = 0;
+		{tts.WriteLine(TBox[0].Text + ":" + API.HashPassword(TBox[1].Text) + ":" + "home\\" + TBox[0].Text + "\\"); API._z = 0;
 		}else{API._z = 1;}
 		
 		if(API._z == 1){tts.WriteLine(input[0] + ":" + input[1] + ":" + input[2]);}			
@@ -110,9 +110,9 @@ namespace Plugin.Settings
    }  else
    {/// ADD USER
    
-   // Add appends "name:sha256:home\name\". Duplicate names are not checked.
+   // Add appends "name:md5:home\name\". Duplicate names are not checked.
    tts = File.AppendText(API.AppPath + "etc\\.passwd"); 
-   tts.WriteLine(TBox[0].Text + ":" + API.SHA256(TBox[1].Text) + ":home\\" + TBox[0].Text + "\\");
+   tts.WriteLine(TBox[0].Text + ":" + API.HashPassword(TBox[1].Text) + ":home\\" + TBox[0].Text + "\\");
    tts.Close();
    
    }
@@ -120,32 +120,32 @@ namespace Plugin.Settings
      /// <summary>
      /// Copies only subfolders of the template. Files sitting directly in skel are not copied.
      /// </summary>
-     private void Synconize(string p1,string p2){
+     private void Synchronize(string p1,string p2){
    
         DirectoryInfo di = new DirectoryInfo(p1);
 
         foreach (DirectoryInfo dir in di.GetDirectories())
         {
                               Directory.CreateDirectory(p2 +  dir.Name);
-                              SynconizeDIR(p1,dir.Name,p2);
-                              SyncronizeFILE(p1,dir.Name,p2);
+                              SynchronizeDIR(p1,dir.Name,p2);
+                              SynchronizeFILE(p1,dir.Name,p2);
 	}
      
      }
      
-     private void SynconizeDIR(string p1,string d,string p2){
+     private void SynchronizeDIR(string p1,string d,string p2){
         DirectoryInfo di = new DirectoryInfo(p1 + d + "\\");
         
         foreach (DirectoryInfo dir in di.GetDirectories())
         {
                               Directory.CreateDirectory(p2 + d + "\\" + dir.Name);
-                              SynconizeDIR(p1,d + "\\" + dir.Name,p2);
-                              SyncronizeFILE(p1,d + "\\" + dir.Name,p2);
+                              SynchronizeDIR(p1,d + "\\" + dir.Name,p2);
+                              SynchronizeFILE(p1,d + "\\" + dir.Name,p2);
         }
      
      }
      
-     private void SyncronizeFILE(string p1,string f,string p2){
+     private void SynchronizeFILE(string p1,string f,string p2){
      
         DirectoryInfo di = new DirectoryInfo(p1 + f + "\\");
         
