@@ -80,7 +80,7 @@ namespace Plugin.Settings
  Directory.CreateDirectory(API.AppPath + "home\\" + TBox[0].Text);
  Directory.CreateDirectory(API.AppPath + "home\\" + TBox[0].Text + "\\.trash");
      // The home folder is seeded from etc\skel. Files the user already has are kept.
-     Synchronize(API.AppPath + "etc\\skel\\",API.AppPath + "home\\" + TBox[0].Text + "\\");
+     Synconize(API.AppPath + "etc\\skel\\",API.AppPath + "home\\" + TBox[0].Text + "\\");
 
    StreamReader tty; StreamWriter tts;
 
@@ -120,32 +120,32 @@ namespace Plugin.Settings
      /// <summary>
      /// Copies only subfolders of the template. Files sitting directly in skel are not copied.
      /// </summary>
-     private void Synchronize(string p1,string p2){
+     private void Synconize(string p1,string p2){
    
         DirectoryInfo di = new DirectoryInfo(p1);
 
         foreach (DirectoryInfo dir in di.GetDirectories())
         {
                               Directory.CreateDirectory(p2 +  dir.Name);
-                              SynchronizeDIR(p1,dir.Name,p2);
-                              SynchronizeFILE(p1,dir.Name,p2);
+                              SynconizeDIR(p1,dir.Name,p2);
+                              SyncronizeFILE(p1,dir.Name,p2);
 	}
      
      }
      
-     private void SynchronizeDIR(string p1,string d,string p2){
+     private void SynconizeDIR(string p1,string d,string p2){
         DirectoryInfo di = new DirectoryInfo(p1 + d + "\\");
         
         foreach (DirectoryInfo dir in di.GetDirectories())
         {
                               Directory.CreateDirectory(p2 + d + "\\" + dir.Name);
-                              SynchronizeDIR(p1,d + "\\" + dir.Name,p2);
-                              SynchronizeFILE(p1,d + "\\" + dir.Name,p2);
+                              SynconizeDIR(p1,d + "\\" + dir.Name,p2);
+                              SyncronizeFILE(p1,d + "\\" + dir.Name,p2);
         }
      
      }
      
-     private void SynchronizeFILE(string p1,string f,string p2){
+     private void SyncronizeFILE(string p1,string f,string p2){
      
         DirectoryInfo di = new DirectoryInfo(p1 + f + "\\");
         
