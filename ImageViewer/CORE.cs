@@ -24,8 +24,8 @@ internal class CORE
     public static int[] y;
     public static int[] xx;
     public static int[] yy;
-    public static string[] StreamReader = new string[1];
-    public static string StreamWriter;
+    public static string[] IniCache = new string[1];
+    public static string IniValues;
 
     public static int _X;
     public static int _Y;
@@ -151,16 +151,16 @@ internal class CORE
         // try to get value from RAM
         try
         {
-            if (StreamReader[0] == sFile)
+            if (IniCache[0] == sFile)
             {
-                for (i = 1; i <= StreamReader.Length; i++)
+                for (i = 1; i <= IniCache.Length; i++)
                 {
-                    if (StreamReader[i].Substring(0, StreamReader[i].IndexOf("=")) == Value)
-                        return (StreamReader[i].Replace(Value + "=", ""));
+                    if (IniCache[i].Substring(0, IniCache[i].IndexOf("=")) == Value)
+                        return (IniCache[i].Replace(Value + "=", ""));
                 }
             }
             else // new file, so replace RAM file and read values
-                StreamReader[0] = sFile;
+                IniCache[0] = sFile;
         }
         catch { }
 
@@ -182,7 +182,7 @@ internal class CORE
                         RValue = A.Replace(Value + "=", "");
                 }
                 catch { }
-                StreamReader = new string[i];
+                IniCache = new string[i];
                 i++;
             }
             sr.Close();
@@ -203,7 +203,7 @@ internal class CORE
     {
         string[] StreamValue;
         if (Value == "")
-            StreamValue = StreamWriter.Split(dchar2);
+            StreamValue = IniValues.Split(dchar2);
         else
             StreamValue = Value.Split(dchar2);
 
@@ -261,7 +261,7 @@ internal class CORE
                 Stw.WriteLine(StreamValue[_i]);
             Stw.Close();
         }
-        StreamWriter = "";
+        IniValues = "";
     }
 
     public string RandomString(int size, bool lowerCase)

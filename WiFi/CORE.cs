@@ -19,7 +19,7 @@ internal static class CORE
 	public static string[] y;
 	public static string[] xx;
 	public static string[] yy;
-	public static string StreamWriter;
+	public static string IniValues;
 	public static Font[] FontSize = new Font[5];
 	public static int _X;
 	public static int _Y;
@@ -31,7 +31,7 @@ internal static class CORE
 	public static SolidBrush C_Black = new SolidBrush(Color.Black);
 	public static SolidBrush C_White = new SolidBrush(Color.White);
 	
-	public static string[] StreamReader = new string[1];
+	public static string[] IniCache = new string[1];
 	public static ImageAttributes m_mattr = new ImageAttributes();
 	
 	public static void INIT()
@@ -141,26 +141,26 @@ internal static class CORE
 		{
 			// The cache holds one file at a time: slot 0 is the file name and slots 1 onward are
 			// its raw lines, so asking for a different file discards the previous cache.
-			if (StreamReader[0] == sFile)
+			if (IniCache[0] == sFile)
 			{
 				// Si le FICHIER et DEJA LU ON ETRANGLE LA LECTURE ET EXTRAIT LA VALEUR
 				// The loop runs to Length inclusive, so a key that is not cached ends in an
 				// out-of-range exception, which the catch below swallows before the file is read
 				// again from disk.
-				for (i = 1; i <= StreamReader.Length; i++)
-					if (StreamReader[i].Substring(0, StreamReader[i].IndexOf("=")).Equals(Value))
+				for (i = 1; i <= IniCache.Length; i++)
+					if (IniCache[i].Substring(0, IniCache[i].IndexOf("=")).Equals(Value))
 					{
 						// Replace removes every occurrence of "key=" in the line, not just the
 						// leading one, so a value that itself contains "key=" comes back altered.
-						return StreamReader[i].Replace(Value + "=", "");
+						return IniCache[i].Replace(Value + "=", "");
 					}
 			}
 			else
 			{
 				// Shrinking to one slot while keeping slot 0 resets the cache before it is
 				// refilled for the new file.
-				StreamReader = (string[]) Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(StreamReader, new string[1]);
-				StreamReader[0] = sFile; // IDENTIFi LE FICHIER COMME DEJA LU
+				IniCache = (string[]) Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(IniCache, new string[1]);
+				IniCache[0] = sFile; // IDENTIFi LE FICHIER COMME DEJA LU
 			}
 		}
 		catch (Exception)
@@ -194,8 +194,8 @@ internal static class CORE
 
 					// The array grows by one slot per line, so after reading N lines it holds N+1
 					// entries with the file name in slot 0.
-					StreamReader = (string[]) Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(StreamReader, new string[i + 1]);
-	                StreamReader[i] = OneLine;
+					IniCache = (string[]) Microsoft.VisualBasic.CompilerServices.Utils.CopyArray(IniCache, new string[i + 1]);
+	                IniCache[i] = OneLine;
 
 					i++;
 				}

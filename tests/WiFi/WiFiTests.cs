@@ -143,7 +143,7 @@ public class WiFiTests : TreeTest
         string conf = Tree.File(@"usr\WiFi.conf");
         string shipped = File.ReadAllText(conf);
         File.WriteAllText(conf, "xy0=0,300,0,300\r\nxy1=30,0,24,0\r\n");
-        typeof(WiFi).Assembly.GetType("CORE").GetField("StreamReader").SetValue(null, new string[1]);
+        typeof(WiFi).Assembly.GetType("CORE").GetField("IniCache").SetValue(null, new string[1]);
         Kernel k = new Kernel();
         Control scan = OpenWiFi(k);
         Assert.Equal(new Size(300, 300), scan.Parent.Size);
