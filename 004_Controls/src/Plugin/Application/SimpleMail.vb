@@ -123,8 +123,8 @@ Public Class Wizard1
             ElseIf CTAB = 3 Then
                 If STR = "Gmail" Then
                     Add_Account(ACC)
-                    StreamWriter = "Name=Gmail:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
-                    StreamWriter = StreamWriter & ":POPServer=pop.gmail.com:POPPort=995:POPSSL=1:SMTPServer=smtp.gmail.com:SMTPPort=465:SMTPSSL=1"
+                    INIPairs = "Name=Gmail:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
+                    INIPairs = INIPairs & ":POPServer=pop.gmail.com:POPPort=995:POPSSL=1:SMTPServer=smtp.gmail.com:SMTPPort=465:SMTPSSL=1"
                     SaveToINI(HomeDir & "mail\account" & ACC & ".conf", "")
                     If API.parent = True Then
                         Me.Parent.Parent.Dispose()
@@ -133,8 +133,8 @@ Public Class Wizard1
                     Me.Parent.Dispose()
                 ElseIf STR = "Ryerson" Then
                     Add_Account(ACC)
-                    StreamWriter = "Name=Ryerson:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
-                    StreamWriter = StreamWriter & ":POPServer=mail.ryerson.ca:POPPort=995:POPSSL=1:SMTPServer=mail.ryerson.ca:SMTPPort=465:SMTPSSL=1"
+                    INIPairs = "Name=Ryerson:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
+                    INIPairs = INIPairs & ":POPServer=mail.ryerson.ca:POPPort=995:POPSSL=1:SMTPServer=mail.ryerson.ca:SMTPPort=465:SMTPSSL=1"
                     SaveToINI(HomeDir & "mail\account" & ACC & ".conf", "")
                     RefreshAccounts()
                     If API.parent = True Then
@@ -144,22 +144,22 @@ Public Class Wizard1
                 End If
             ElseIf CTAB = 5 Then
                 Add_Account(ACC)
-                StreamWriter = "POPServer=" & TextBox1.Text & ":SMTPServer=" & TextBox2.Text & ":POPUsername=" & TextBox3.Text & ":POPPassword=" & TextBox4.Text & ":SMTPUsername=" & TextBox5.Text & ":SMTPPassword=" & TextBox6.Text
+                INIPairs = "POPServer=" & TextBox1.Text & ":SMTPServer=" & TextBox2.Text & ":POPUsername=" & TextBox3.Text & ":POPPassword=" & TextBox4.Text & ":SMTPUsername=" & TextBox5.Text & ":SMTPPassword=" & TextBox6.Text
 
                 If ChkBox1.CheckState = CheckState.Checked Then
-                    StreamWriter = StreamWriter & ":POPPort=995"
-                    StreamWriter = StreamWriter & ":POPSSL=1"
+                    INIPairs = INIPairs & ":POPPort=995"
+                    INIPairs = INIPairs & ":POPSSL=1"
                 Else
-                    StreamWriter = StreamWriter & ":POPPort=110"
-                    StreamWriter = StreamWriter & ":POPSSL=0"
+                    INIPairs = INIPairs & ":POPPort=110"
+                    INIPairs = INIPairs & ":POPSSL=0"
                 End If
 
                 If ChkBox2.CheckState = CheckState.Checked Then
-                    StreamWriter = StreamWriter & ":SMTPPort=465"
-                    StreamWriter = StreamWriter & ":SMTPSSL=1"
+                    INIPairs = INIPairs & ":SMTPPort=465"
+                    INIPairs = INIPairs & ":SMTPSSL=1"
                 Else
-                    StreamWriter = StreamWriter & ":SMTPPort=25"
-                    StreamWriter = StreamWriter & ":SMTPSSL=0"
+                    INIPairs = INIPairs & ":SMTPPort=25"
+                    INIPairs = INIPairs & ":SMTPSSL=0"
                 End If
 
                 SaveToINI(HomeDir & "mail\account" & ACC & ".conf", "")
