@@ -78,10 +78,10 @@ Module CORE
             For i = 0 To 4
                 ' Each fontN is "name,size,style". For example, "Arial,9,1" gives Arial 9 pt Bold,
                 ' because FontStyle.Bold is 1.
-                Dim x As String = ReadFromINI(app, "font" & CStr(i))
-                Dim y As String() = x.Split(",")
+                Dim fontLine As String = ReadFromINI(app, "font" & CStr(i))
+                Dim fontFields As String() = fontLine.Split(",")
 
-                FontSize(i) = New Font(y(0), CInt(y(1)), CType(CInt(y(2)), FontStyle))
+                FontSize(i) = New Font(fontFields(0), CInt(fontFields(1)), CType(CInt(fontFields(2)), FontStyle))
                 ReDim Preserve FontSize(i + 1)
 
             Next
@@ -103,13 +103,13 @@ Module CORE
                 yy(i) = 0
 
                 ' Each xyN is "x,xx,y,yy", which XYTopology uses as left, right, top and bottom.
-                Dim action As String = ReadFromINI(app, "xy" & CStr(i))
-                Dim myActions() As String = action.Split(",")
+                Dim xyLine As String = ReadFromINI(app, "xy" & CStr(i))
+                Dim xyFields() As String = xyLine.Split(",")
 
-                x(i) = myActions(0)
-                xx(i) = myActions(1)
-                y(i) = myActions(2)
-                yy(i) = myActions(3)
+                x(i) = xyFields(0)
+                xx(i) = xyFields(1)
+                y(i) = xyFields(2)
+                yy(i) = xyFields(3)
 
             Next
 
@@ -117,7 +117,7 @@ Module CORE
 
     End Sub
 
-    Function ReadFromINI(ByRef sFile As String, ByRef Value As String) As String
+    Function ReadFromINI(ByRef sFile As String, ByRef Key As String) As String
         Dim cadena As String
         Dim devolucion As String
         Dim x As Integer
@@ -128,8 +128,8 @@ Module CORE
             If INICache(0) = sFile Then
                 For x = 1 To INICache.Length
 
-                    If INICache(x).Substring(0, INICache(x).IndexOf("=")) = Value Then
-                        Return INICache(x).Replace(Value & "=", "")
+                    If INICache(x).Substring(0, INICache(x).IndexOf("=")) = Key Then
+                        Return INICache(x).Replace(Key & "=", "")
                     End If
                 Next
             Else
@@ -152,8 +152,8 @@ Module CORE
                 cadena = fichero.ReadLine()
 
                 Try
-                    If cadena.Substring(0, cadena.IndexOf("=")) = Value Then
-                        devolucion = cadena.Replace(Value & "=", "")
+                    If cadena.Substring(0, cadena.IndexOf("=")) = Key Then
+                        devolucion = cadena.Replace(Key & "=", "")
                     End If
                 Catch ex As Exception
                 End Try
