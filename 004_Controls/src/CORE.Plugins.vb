@@ -4,7 +4,7 @@ Module API
     ''' <summary>
     ''' Path of the message last opened by double-click in Inbox.
     ''' </summary>
-    Public MDQ As String
+    Public OpenedMail As String
     Public ACC As String = "0", parent As Boolean = True
 End Module
 

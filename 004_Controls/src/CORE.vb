@@ -280,11 +280,11 @@ Module CORE
     End Sub
 
     Public _X As Integer
-    Public _Y As Integer
+    Public DragOffsetY As Integer
     Public _i As Integer
     Public _z As Integer
     Public _txt As String
-    Public _bool As Boolean
+    Public Dragging As Boolean
 
     ''' <summary>
     ''' Uses strict comparisons, so a point on an edge is outside. n must not exceed the ixy of the

@@ -29,7 +29,7 @@ Class Inbox
             TM = New Timer
             TM.Interval = 500
             TM.Enabled = False
-            _bool = False
+            Dragging = False
             Call ReadRead()
             Call DrawBT()
         End With
@@ -90,9 +90,9 @@ Class Inbox
     Private Sub M_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles IBox.DoubleClick
         On Error Resume Next
         GUI.myBaloon.Dispose()
-        ' Taken before the rename below, so MDQ keeps the ".unread" name of a message that was
+        ' Taken before the rename below, so OpenedMail keeps the ".unread" name of a message that was
         ' unread.
-        MDQ = Mail(_row, 0)
+        OpenedMail = Mail(_row, 0)
         Me.Parent.Parent.Text = "x,Application.ViewMail"
         Me.Parent.Parent.Parent.Focus()
         ' Marking read is only a rename. The list is then reread and redrawn so the row loses its
@@ -138,7 +138,7 @@ Class Inbox
         GUI.myBaloon.BringToFront()
         ' IBox_MouseMove subtracts this offset from the cursor position so the grabbed point stays
         ' under the pointer.
-        _Y = e.Y + Me.Location.Y
+        DragOffsetY = e.Y + Me.Location.Y
     End Sub
     Private Function ReadAttachment(ByRef content As String) As String
         ' The +10 skips the 9 characters of "filename=" and the opening quote, and the length
@@ -171,10 +171,10 @@ o:
         cut1 = f
     End Function
     Private Sub IBox_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ibox.MouseMove
-        If _bool Then IBox.Location = New Point(IBox.Location.X, MousePosition.Y - _Y)
+        If Dragging Then IBox.Location = New Point(IBox.Location.X, MousePosition.Y - DragOffsetY)
     End Sub
     Private Sub IBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ibox.MouseUp
-        _bool = False
+        Dragging = False
         TM.Enabled = False
     End Sub
     ''' <summary>
@@ -185,7 +185,7 @@ o:
         On Error Resume Next
         GUI.myBaloon.Dispose()
         Call DrawBT_Select(Color.White)
-        _bool = True
+        Dragging = True
         TM.Enabled = False
     End Sub
 End Class

@@ -33,10 +33,10 @@ Public Class Baloon1 : Inherits Control
     End Sub
 
     ''' <summary>
-    ''' One tap clears CORE._bool and disposes the balloon.
+    ''' One tap clears CORE.Dragging and disposes the balloon.
     ''' </summary>
     Private Sub Baloon1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Click
-        CORE._bool = False
+        CORE.Dragging = False
         Me.Dispose()
     End Sub
 

@@ -21,7 +21,7 @@ Public Class ViewMail
         e = Graphics.FromImage(bmp)
         e.FillRectangle(New SolidBrush(Color.White), 0, 0, bmp.Width, bmp.Height)
         _i = 10
-        Dim MailReader As New System.IO.StreamReader(MDQ.Replace(".unread.dat", ".body").Replace(".read.dat", ".body"))
+        Dim MailReader As New System.IO.StreamReader(OpenedMail.Replace(".unread.dat", ".body").Replace(".read.dat", ".body"))
         ' With no body to read, the loop is passed by: On Error Resume Next would go on into it, endlessly.
         Do While MailReader IsNot Nothing AndAlso MailReader.Peek <> -1
             _txt = MailReader.ReadLine
