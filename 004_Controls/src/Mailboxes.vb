@@ -13,10 +13,10 @@ Class Inbox
     ''' One point smaller than Fnt2 and used for unread rows.
     ''' </summary>
     Dim Fnt3 As Font = New Font("Arial", x(17) - 1, FontStyle.Bold)
-    Dim l As Integer, FontSize As font
+    Dim l As Integer, RowFont As font
     Dim id(2) As String, box() As String
     WithEvents IBox As PictureBox, TM As Timer
-    Dim _row As Integer, e As Graphics
+    Dim _row As Integer, g As Graphics
 
     Sub New()
         Me.Width = Screen.PrimaryScreen.Bounds.Width
@@ -30,37 +30,37 @@ Class Inbox
             TM.Interval = 500
             TM.Enabled = False
             Dragging = False
-            Call ReadRead()
+            Call ReadInbox()
             Call DrawBT()
         End With
     End Sub
     Private Sub DrawBT()
         On Error Resume Next
-        e = Graphics.FromImage(Me.IBox.Image)
-        e.FillRectangle(New SolidBrush(Color.White), 0, 0, Me.IBox.Image.Width, Me.IBox.Image.Height)
+        g = Graphics.FromImage(Me.IBox.Image)
+        g.FillRectangle(New SolidBrush(Color.White), 0, 0, Me.IBox.Image.Width, Me.IBox.Image.Height)
         l = 4
         For _i = 0 To Mail.Length - 1
             If Mail(_i, 1) = 1 Then
-                FontSize = Fnt3
+                RowFont = Fnt3
             Else
-                FontSize = Fnt1
+                RowFont = Fnt1
             End If
-            e.DrawString(Mail(_i, 3), FontSize, C_Black, xx(17), l)
+            g.DrawString(Mail(_i, 3), RowFont, C_Black, xx(17), l)
             ' Rows start at 4 pixels and advance by y(17); M_MouseDown maps a click back to a row
             ' with the same numbers.
             l += y(17)
         Next
-        e.Dispose()
+        g.Dispose()
         Me.IBox.Invalidate()
     End Sub
     Private Sub DrawBT_Select(ByVal c As Color)
         On Error Resume Next
-        e = Graphics.FromImage(IBox.Image)
-        e.DrawRectangle(New Pen(c), 5, _row * y(17) - 1, IBox.Width - GUI.img(3).Width - 10, y(17) + 3)
-        e.Dispose()
+        g = Graphics.FromImage(IBox.Image)
+        g.DrawRectangle(New Pen(c), 5, _row * y(17) - 1, IBox.Width - GUI.img(3).Width - 10, y(17) + 3)
+        g.Dispose()
         Me.IBox.Invalidate()
     End Sub
-    Sub ReadRead()
+    Sub ReadInbox()
         On Error Resume Next
         Dim MS As StreamReader
         ' Only *.dat files in the inbox folder of the current account (GUI.index) are listed.
@@ -98,7 +98,7 @@ Class Inbox
         ' Marking read is only a rename. The list is then reread and redrawn so the row loses its
         ' bold font.
         File.Move(Mail(_row, 0), Mail(_row, 0).Replace(".unread", ".read"))
-        Call ReadRead()
+        Call ReadInbox()
         Call DrawBT()
     End Sub
     Private Sub M_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ibox.MouseDown
@@ -112,16 +112,16 @@ Class Inbox
         ' row 0 and e.Y = 34 is row 1.
         _row = (e.Y - 4) \ y(17)
         Call DrawBT_Select(Color.Blue)
-        Dim _Y_ As Integer
+        Dim baloonTop As Integer
         GUI.myBaloon.Dispose()
         ' This empty balloon only supplies a height for placement before the real one is built.
         GUI.myBaloon = New Controls.Baloon1("", 2016)
-        _Y_ = e.Y - GUI.myBaloon.Height / 2.5 + (Location.Y - GUI.img(1).Height)
+        baloonTop = e.Y - GUI.myBaloon.Height / 2.5 + (Location.Y - GUI.img(1).Height)
         Dim d As Integer
         ' If the balloon would start above the top, it goes below the cursor and gets 2015 instead
         ' of 2016.
-        If _Y_ < 1 Then
-            _Y_ = e.Y + GUI.myBaloon.Height - 5
+        If baloonTop < 1 Then
+            baloonTop = e.Y + GUI.myBaloon.Height - 5
             d = 2015
         Else
             d = 2016
@@ -134,7 +134,7 @@ Class Inbox
         Else
             _X = ((Me.Parent.Parent.Width - GUI.myBaloon.Width) / 2)
         End If
-        GUI.myBaloon.Location = New Point(_X, _Y_)
+        GUI.myBaloon.Location = New Point(_X, baloonTop)
         GUI.myBaloon.BringToFront()
         ' IBox_MouseMove subtracts this offset from the cursor position so the grabbed point stays
         ' under the pointer.
