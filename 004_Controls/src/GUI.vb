@@ -235,7 +235,7 @@ Public Class GUI
     End If
     If XYTopology(e.X, e.Y, 40) Then
       For i = 0 To ibox.Length - 1
-        If myAcc(i).GetArray = GUI.index Then
+        If myAcc(i).GetAccountNumber = GUI.index Then
           myAcc(i).Dispose()
         End If
       Next

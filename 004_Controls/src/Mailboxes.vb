@@ -264,16 +264,16 @@ End Class
 
 Class Accounts
     Inherits Control
-    Dim myarray As Integer, Font1Size As Font
+    Dim accountNumber As Integer, Font1Size As Font
     Dim drawBrush As New SolidBrush(Color.Black), memH As Integer
     Sub New(ByVal i As Integer)
-        myarray = i
+        accountNumber = i
         Me.Width = GUI.img(3).Width
         Me.Height = GUI.img(3).Height
         Font1Size = New Font("Arial", x(16), FontStyle.Bold)
     End Sub
-    Function GetArray() As String
-        Return myarray
+    Function GetAccountNumber() As String
+        Return accountNumber
     End Function
     Private Sub Accounts_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.DoubleClick
         ' memH = 0 means expanded. The full height is kept here so a second double-click restores
@@ -290,12 +290,12 @@ Class Accounts
     Private Sub Accounts_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         ' Hovering over an account switches GUI.index, which selects the inbox, outbox and config
         ' paths.
-        GUI.index = myarray
+        GUI.index = accountNumber
     End Sub
-    Private Sub Inbox_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub Accounts_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         On Error Resume Next
         e.Graphics.DrawImage(GUI.img(3), 0, 0)
         ' The account name is read from its .conf file on every paint.
-        e.Graphics.DrawString(ReadFromINI(HomeDir & "mail\account" & myarray & ".conf", "Name"), Font1Size, drawBrush, xx(16), y(16))
+        e.Graphics.DrawString(ReadFromINI(HomeDir & "mail\account" & accountNumber & ".conf", "Name"), Font1Size, drawBrush, xx(16), y(16))
     End Sub
 End Class

@@ -283,7 +283,7 @@ Public Class MailTests
         Account(10, server.Plain, "0")
         Using k As Kernel = CType(Start(), Kernel), b As New Boxes()
             Dim g As Control = MailWindow(k)
-            Assert.Equal({"10", "2"}, Parts(g, "Accounts").Select(Function(a) CStr(CObj(a).GetArray())).OrderBy(Function(n) n))
+            Assert.Equal({"10", "2"}, Parts(g, "Accounts").Select(Function(a) CStr(CObj(a).GetAccountNumber())).OrderBy(Function(n) n))
             Tap(Bar(g), Spot(39))
             Dim wizard As Control = k.Windows.Last().Plugin
             Field(Of ComboBox)(wizard, "ComboBox1").SelectedIndex = 2
@@ -292,7 +292,7 @@ Public Class MailTests
             For i As Integer = 1 To 5
                 Tap(wizard, Spot(3))
             Next
-            Assert.Equal({"10", "2", "3"}, Parts(g, "Accounts").Select(Function(a) CStr(CObj(a).GetArray())).OrderBy(Function(n) n))
+            Assert.Equal({"10", "2", "3"}, Parts(g, "Accounts").Select(Function(a) CStr(CObj(a).GetAccountNumber())).OrderBy(Function(n) n))
         End Using
         Assert.Contains("Name=Test2", IO.File.ReadAllLines(Path.Combine(Home, "account2.conf")))
         Assert.Subset(New HashSet(Of String)(IO.File.ReadAllLines(Path.Combine(Home, "account3.conf"))),
@@ -315,7 +315,7 @@ Public Class MailTests
             Assert.True(IO.File.Exists(Path.Combine(Home, "account1.conf")))
             Assert.Equal(2, Parts(g, "Accounts").Count)
             ' The pointer over account 1 makes it the one the toolbar acts on.
-            Raise(Parts(g, "Accounts").First(Function(a) CObj(a).GetArray() = "1"), "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 5, 5, 0))
+            Raise(Parts(g, "Accounts").First(Function(a) CObj(a).GetAccountNumber() = "1"), "OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, 5, 5, 0))
             Tap(Bar(g), Spot(40))
             Assert.Equal({"account0.conf", "inbox0", "outbox0", "sent0", "trash0"}, Directory.GetFileSystemEntries(Home).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
             Assert.Single(Parts(g, "Accounts"))
