@@ -16,7 +16,7 @@ Public Class GUI
   Private myMail() As Inbox
   Private mySend() As Outbox
   Private Shared myAcc() As Accounts
-  Private Shared ibox() As String
+  Private Shared accountFiles() As String
   Public Shared myBaloon As Global.Controls.Baloon1
   Private Shared myGUI As GUI
 
@@ -72,25 +72,25 @@ Public Class GUI
     Plugin.Application.Status.Log.Text &= "Total Messages:" & total & "...wait" & vbCrLf
     Dim LastSubject As Object
     Try
-      For RecievedMessage As Object = 1 To POPControl.MessageCount
-        POPControl.MessageNumber = RecievedMessage
+      For ReceivedMessage As Object = 1 To POPControl.MessageCount
+        POPControl.MessageNumber = ReceivedMessage
         POPControl.RetrieveHeaders()
         If IsInFolder(HomeDir & "mail\inbox" & x & "\", POPControl.MessageUID & ".body") AndAlso Not (File.Exists(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".unread.dat") Or File.Exists(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".read.dat")) Then
-          Plugin.Application.Status.Log.Text &= "Recieving Message: " & RecievedMessage & vbCrLf
+          Plugin.Application.Status.Log.Text &= "Recieving Message: " & ReceivedMessage & vbCrLf
           POPControl.Retrieve()
-          Dim Reader As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".unread.dat")
-          Dim Writer As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".body")
-          Reader.WriteLine(POPControl.MessageFrom)
-          Reader.WriteLine(POPControl.MessageSubject.Replace(vbCrLf, ""))
-          Reader.WriteLine(POPControl.MessageReplyTo.Replace(vbCrLf, ""))
-          Reader.WriteLine("0")
-          Reader.WriteLine(POPControl.MessageHeaders)
-          Reader.Close()
-          Writer.WriteLine(POPControl.MessageText)
-          Writer.Close()
+          Dim HeaderWriter As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".unread.dat")
+          Dim BodyWriter As StreamWriter = File.CreateText(HomeDir & "mail\inbox" & x & "\" & POPControl.MessageUID & ".body")
+          HeaderWriter.WriteLine(POPControl.MessageFrom)
+          HeaderWriter.WriteLine(POPControl.MessageSubject.Replace(vbCrLf, ""))
+          HeaderWriter.WriteLine(POPControl.MessageReplyTo.Replace(vbCrLf, ""))
+          HeaderWriter.WriteLine("0")
+          HeaderWriter.WriteLine(POPControl.MessageHeaders)
+          HeaderWriter.Close()
+          BodyWriter.WriteLine(POPControl.MessageText)
+          BodyWriter.Close()
           LastSubject = POPControl.MessageSubject
         End If
-      Next RecievedMessage
+      Next ReceivedMessage
     Finally
       POPControl.Disconnect()
     End Try
@@ -135,29 +135,29 @@ Public Class GUI
   Public Sub ReadAccounts()
     On Error Resume Next
     Dim i As Object
-    ibox = Directory.GetFileSystemEntries(HomeDir & "mail\", "account*.conf")
+    accountFiles = Directory.GetFileSystemEntries(HomeDir & "mail\", "account*.conf")
     myMail(0).Dispose()
     mySend(0).Dispose()
-    For i = 0 To ibox.Length - 1
+    For i = 0 To accountFiles.Length - 1
       myAcc(i).Dispose()
     Next
-    For i = 0 To ibox.Length - 1
+    For i = 0 To accountFiles.Length - 1
       ReDim Preserve myMail(i)
       myMail(0) = New Inbox
       myMail(0).Location = New Point(img(3).Width, img(1).Height)
       myMail(0).Size = New Size(H.Width, Screen.PrimaryScreen.Bounds.Height)
     Next i
 
-    For i = 0 To ibox.Length - 1
+    For i = 0 To accountFiles.Length - 1
       ReDim Preserve mySend(i)
       mySend(0) = New Outbox
       mySend(0).Location = New Point(img(3).Width, img(1).Height)
       mySend(0).Size = New Size(H.Width, Screen.PrimaryScreen.Bounds.Height)
     Next i
 
-    For i = 0 To ibox.Length - 1
+    For i = 0 To accountFiles.Length - 1
       ReDim Preserve myAcc(i)
-      myAcc(i) = New Accounts(CInt(Path.GetFileNameWithoutExtension(ibox(i)).Substring(7)))
+      myAcc(i) = New Accounts(CInt(Path.GetFileNameWithoutExtension(accountFiles(i)).Substring(7)))
       _z = myAcc(i).Height * i + xx(7)
 
       myAcc(i).Location = New Point(0, _z)
@@ -224,7 +224,7 @@ Public Class GUI
       Exit Sub
     End If
     If XYTopology(e.X, e.Y, 39) Then
-      API.ACC = ibox.Length
+      API.ACC = accountFiles.Length
       ' After a deletion the count can name an account in use: the next free number is taken.
       Do While File.Exists(HomeDir & "mail\account" & API.ACC & ".conf")
         API.ACC = CInt(API.ACC) + 1
@@ -234,7 +234,7 @@ Public Class GUI
       Exit Sub
     End If
     If XYTopology(e.X, e.Y, 40) Then
-      For i = 0 To ibox.Length - 1
+      For i = 0 To accountFiles.Length - 1
         If myAcc(i).GetAccountNumber = GUI.index Then
           myAcc(i).Dispose()
         End If
