@@ -43,7 +43,7 @@ Public Class Wizard1
     Inherits System.Windows.Forms.Control
     Dim CTAB As Integer = 1
     Dim PTAB As Integer
-    Dim STR As String
+    Dim Provider As String
     Private WithEvents ComboBox1 As ComboBox
     Private WithEvents TextBox1 As TextBox
     Private WithEvents TextBox2 As TextBox
@@ -106,7 +106,7 @@ Public Class Wizard1
         ChkBox1.Location = New Point(MX(0), y(1) * 7)
         ChkBox2.Location = New Point(MX(0), y(1) * 7)
     End Sub
-    Private Sub SDf3_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
+    Private Sub Wizard1_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
         On Error Resume Next
         If e.X > x(2) And e.X < xx(2) And e.Y > y(2) And e.Y < yy(2) Then
             If CTAB < 2 Then Exit Sub
@@ -119,9 +119,9 @@ Public Class Wizard1
                     MessageBoxButtons.OK, _
                     MessageBoxIcon.Error, _
                     MessageBoxDefaultButton.Button1)
-                STR = ComboBox1.Items(ComboBox1.SelectedIndex)
+                Provider = ComboBox1.Items(ComboBox1.SelectedIndex)
             ElseIf CTAB = 3 Then
-                If STR = "Gmail" Then
+                If Provider = "Gmail" Then
                     Add_Account(ACC)
                     INIPairs = "Name=Gmail:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
                     INIPairs = INIPairs & ":POPServer=pop.gmail.com:POPPort=995:POPSSL=1:SMTPServer=smtp.gmail.com:SMTPPort=465:SMTPSSL=1"
@@ -131,7 +131,7 @@ Public Class Wizard1
                     End If
                     RefreshAccounts()
                     Me.Parent.Dispose()
-                ElseIf STR = "Ryerson" Then
+                ElseIf Provider = "Ryerson" Then
                     Add_Account(ACC)
                     INIPairs = "Name=Ryerson:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
                     INIPairs = INIPairs & ":POPServer=mail.ryerson.ca:POPPort=995:POPSSL=1:SMTPServer=mail.ryerson.ca:SMTPPort=465:SMTPSSL=1"
@@ -197,7 +197,7 @@ Public Class Wizard1
         AccountWriter.WriteLine("Signature=")
         AccountWriter.Close()
     End Sub
-    Private Sub aEd_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub Wizard1_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         On Error Resume Next
         e.Graphics.DrawImage(img(0), 0, 0)
         ' The fields are removed and added only when the page changes: doing it on every paint paints again, endlessly.
@@ -222,10 +222,10 @@ Public Class Wizard1
             e.Graphics.DrawString("Choose Mail Provider", FontSize(2), drawBrush, xx(1), y(1))
         ElseIf CTAB = 2 Then
             If NewPage Then Me.Controls.Remove(ComboBox1)
-            If STR = "Gmail" Or STR = "Ryerson" Then
+            If Provider = "Gmail" Or Provider = "Ryerson" Then
                 e.Graphics.DrawString("Username:", FontSize(1), drawBrush, MX(0), y(1) * 3)
                 e.Graphics.DrawString("Password:", FontSize(1), drawBrush, MX(0), y(1) * 5)
-                e.Graphics.DrawString(STR & " Login Information", FontSize(2), drawBrush, xx(1), y(1))
+                e.Graphics.DrawString(Provider & " Login Information", FontSize(2), drawBrush, xx(1), y(1))
             Else
                 e.Graphics.DrawString("POP  :", FontSize(1), drawBrush, MX(0), y(1) * 3)
                 e.Graphics.DrawString("SMTP :", FontSize(1), drawBrush, MX(0), y(1) * 5)
@@ -234,7 +234,7 @@ Public Class Wizard1
             If NewPage Then Me.Controls.Add(TextBox1)
             If NewPage Then Me.Controls.Add(TextBox2)
         ElseIf CTAB = 3 Then
-            If STR = "Gmail" Or STR = "Ryerson" Then
+            If Provider = "Gmail" Or Provider = "Ryerson" Then
                 e.Graphics.DrawString("Finished", FontSize(2), drawBrush, xx(1), y(1))
             Else
                 e.Graphics.DrawString("Username:", FontSize(1), drawBrush, MX(0), y(1) * 3)
@@ -245,7 +245,7 @@ Public Class Wizard1
                 If NewPage Then Me.Controls.Add(ChkBox1)
             End If
         ElseIf CTAB = 4 Then
-            If STR = "Gmail" Or STR = "Ryerson" Then
+            If Provider = "Gmail" Or Provider = "Ryerson" Then
             Else
                 e.Graphics.DrawString("Username:", FontSize(1), drawBrush, MX(0), y(1) * 3)
                 e.Graphics.DrawString("Password:", FontSize(1), drawBrush, MX(0), y(1) * 5)
