@@ -78,7 +78,7 @@ Module CORE
             For i = 0 To 4
                 ' Each fontN is "name,size,style". For example, "Arial,9,1" gives Arial 9 pt Bold,
                 ' because FontStyle.Bold is 1.
-                Dim fontLine As String = ReadFromINI(app, "font" & CStr(i))
+                Dim fontLine As String = ReadFromINI(app, "font" & i)
                 Dim fontFields As String() = fontLine.Split(",")
 
                 FontSize(i) = New Font(fontFields(0), CInt(fontFields(1)), CType(CInt(fontFields(2)), FontStyle))
@@ -103,7 +103,7 @@ Module CORE
                 yy(i) = 0
 
                 ' Each xyN is "x,xx,y,yy", which XYTopology uses as left, right, top and bottom.
-                Dim xyLine As String = ReadFromINI(app, "xy" & CStr(i))
+                Dim xyLine As String = ReadFromINI(app, "xy" & i)
                 Dim xyFields() As String = xyLine.Split(",")
 
                 x(i) = xyFields(0)
