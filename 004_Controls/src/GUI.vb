@@ -68,8 +68,7 @@ Public Class GUI
       Exit Sub
     End Try
 
-    Dim total As Object = POPControl.MessageCount
-    Plugin.Application.Status.Log.Text &= "Total Messages:" & total & "...wait" & vbCrLf
+    Plugin.Application.Status.Log.Text &= "Total Messages:" & POPControl.MessageCount & "...wait" & vbCrLf
     Dim LastSubject As Object
     Try
       For ReceivedMessage As Object = 1 To POPControl.MessageCount

@@ -144,8 +144,7 @@ Class Inbox
         ' The +10 skips the 9 characters of "filename=" and the opening quote, and the length
         ' drops the closing quote: filename="a.txt" gives a.txt.
         Dim start As Integer = content.IndexOf("filename=") + 10
-        Dim attachment As String = content.Substring(start, content.Length - start - 1)
-        Return attachment
+        Return content.Substring(start, content.Length - start - 1)
     End Function
     Private Function ReadBoundary(ByRef content As String) As String
         Dim start As Integer = content.IndexOf("boundary=") + 10
