@@ -7,7 +7,7 @@ Namespace Plugin.Application
 Public Class ViewMail
     Inherits System.Windows.Forms.Control
     Dim bmp As System.Drawing.Image
-    Dim e As System.Drawing.Graphics
+    Dim g As System.Drawing.Graphics
     Public Sub New()
         Me.Name = "View Mail"
         Me.Text = Screen.PrimaryScreen.Bounds.Width - x(31) & "," & Screen.PrimaryScreen.Bounds.Height - xx(31) & "," & y(31) & "," & yy(31) & ",1,1,1,1,1,,"
@@ -18,18 +18,18 @@ Public Class ViewMail
     Private Sub DrawBT()
         On Error Resume Next
         bmp = New Bitmap(Me.Width, Me.Height)
-        e = Graphics.FromImage(bmp)
-        e.FillRectangle(New SolidBrush(Color.White), 0, 0, bmp.Width, bmp.Height)
+        g = Graphics.FromImage(bmp)
+        g.FillRectangle(New SolidBrush(Color.White), 0, 0, bmp.Width, bmp.Height)
         _i = 10
         Dim MailReader As New System.IO.StreamReader(OpenedMail.Replace(".unread.dat", ".body").Replace(".read.dat", ".body"))
         ' With no body to read, the loop is passed by: On Error Resume Next would go on into it, endlessly.
         Do While MailReader IsNot Nothing AndAlso MailReader.Peek <> -1
             _txt = MailReader.ReadLine
-            e.DrawString(_txt, FontSize(0), C_Black, 10, _i)
+            g.DrawString(_txt, FontSize(0), C_Black, 10, _i)
             _i = _i + 8
         Loop
         MailReader.Close()
-        e.Dispose()
+        g.Dispose()
 
         Invalidate()
     End Sub
