@@ -14,7 +14,7 @@ Module CORE
     Public xx() As Integer
     Public yy() As Integer
 
-    Public StreamReader(0) As String
+    Public INICache(0) As String
 
     Public FontSize(4) As Font
 
@@ -78,10 +78,10 @@ Module CORE
             For i = 0 To 4
                 ' Each fontN is "name,size,style". For example, "Arial,9,1" gives Arial 9 pt Bold,
                 ' because FontStyle.Bold is 1.
-                Dim x As String = ReadFromINI(app, "font" & CStr(i))
-                Dim y As String() = x.Split(",")
+                Dim fontLine As String = ReadFromINI(app, "font" & i)
+                Dim fontFields As String() = fontLine.Split(",")
 
-                FontSize(i) = New Font(y(0), CInt(y(1)), CType(CInt(y(2)), FontStyle))
+                FontSize(i) = New Font(fontFields(0), CInt(fontFields(1)), CType(CInt(fontFields(2)), FontStyle))
                 ReDim Preserve FontSize(i + 1)
 
             Next
@@ -103,13 +103,13 @@ Module CORE
                 yy(i) = 0
 
                 ' Each xyN is "x,xx,y,yy", which XYTopology uses as left, right, top and bottom.
-                Dim action As String = ReadFromINI(app, "xy" & CStr(i))
-                Dim myActions() As String = action.Split(",")
+                Dim xyLine As String = ReadFromINI(app, "xy" & i)
+                Dim xyFields() As String = xyLine.Split(",")
 
-                x(i) = myActions(0)
-                xx(i) = myActions(1)
-                y(i) = myActions(2)
-                yy(i) = myActions(3)
+                x(i) = xyFields(0)
+                xx(i) = xyFields(1)
+                y(i) = xyFields(2)
+                yy(i) = xyFields(3)
 
             Next
 
@@ -117,7 +117,7 @@ Module CORE
 
     End Sub
 
-    Function ReadFromINI(ByRef sFile As String, ByRef Value As String) As String
+    Function ReadFromINI(ByRef sFile As String, ByRef Key As String) As String
         Dim cadena As String
         Dim devolucion As String
         Dim x As Integer
@@ -125,16 +125,16 @@ Module CORE
         Try
             ' The cache holds the file name in slot 0 and that file's lines from slot 1 on. A
             ' different file resets it to the name alone before reading.
-            If StreamReader(0) = sFile Then
-                For x = 1 To StreamReader.Length
+            If INICache(0) = sFile Then
+                For x = 1 To INICache.Length
 
-                    If StreamReader(x).Substring(0, StreamReader(x).IndexOf("=")) = Value Then
-                        Return StreamReader(x).Replace(Value & "=", "")
+                    If INICache(x).Substring(0, INICache(x).IndexOf("=")) = Key Then
+                        Return INICache(x).Replace(Key & "=", "")
                     End If
                 Next
             Else
-                ReDim Preserve StreamReader(0)
-                StreamReader(0) = sFile
+                ReDim Preserve INICache(0)
+                INICache(0) = sFile
             End If
         Catch ex As Exception
         End Try
@@ -152,14 +152,14 @@ Module CORE
                 cadena = fichero.ReadLine()
 
                 Try
-                    If cadena.Substring(0, cadena.IndexOf("=")) = Value Then
-                        devolucion = cadena.Replace(Value & "=", "")
+                    If cadena.Substring(0, cadena.IndexOf("=")) = Key Then
+                        devolucion = cadena.Replace(Key & "=", "")
                     End If
                 Catch ex As Exception
                 End Try
 
-                ReDim Preserve StreamReader(x)
-                StreamReader(x) = cadena
+                ReDim Preserve INICache(x)
+                INICache(x) = cadena
 
                 x = x + 1
             Loop
@@ -176,7 +176,7 @@ Module CORE
 
     ''' <summary>
     ''' Value holds "key=value" pairs joined by ":", such as "a=1:b=2". If Value is empty, the pairs
-    ''' pending in StreamWriter are used.
+    ''' pending in INIPairs are used.
     ''' </summary>
     Public Sub SaveToINI(ByVal File As String, Optional ByVal Value As String = "")
 
@@ -192,7 +192,7 @@ Module CORE
         Dim k As System.IO.StreamWriter
 
         If Value = "" Then
-            v = StreamWriter.Split(":")
+            v = INIPairs.Split(":")
         Else
             v = Value.Split(":")
         End If
@@ -240,12 +240,12 @@ Module CORE
         End If
 
         ' Clears the pending pairs so the next call does not write them again.
-        StreamWriter = ""
+        INIPairs = ""
         ' Empties ReadFromINI's cache, so it reads the saved lines.
-        ReDim StreamReader(0)
+        ReDim INICache(0)
 
     End Sub
-    Public StreamWriter As String
+    Public INIPairs As String
 
     Public Function RandomString(ByVal size As Integer, ByVal lowerCase As Boolean) As String
 
@@ -280,11 +280,11 @@ Module CORE
     End Sub
 
     Public _X As Integer
-    Public _Y As Integer
+    Public DragOffsetY As Integer
     Public _i As Integer
     Public _z As Integer
     Public _txt As String
-    Public _bool As Boolean
+    Public Dragging As Boolean
 
     ''' <summary>
     ''' Uses strict comparisons, so a point on an edge is outside. n must not exceed the ixy of the

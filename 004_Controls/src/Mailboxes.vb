@@ -13,10 +13,10 @@ Class Inbox
     ''' One point smaller than Fnt2 and used for unread rows.
     ''' </summary>
     Dim Fnt3 As Font = New Font("Arial", x(17) - 1, FontStyle.Bold)
-    Dim l As Integer, FontSize As font
+    Dim l As Integer, RowFont As font
     Dim id(2) As String, box() As String
     WithEvents IBox As PictureBox, TM As Timer
-    Dim _row As Integer, e As Graphics
+    Dim _row As Integer, g As Graphics
 
     Sub New()
         Me.Width = Screen.PrimaryScreen.Bounds.Width
@@ -29,38 +29,38 @@ Class Inbox
             TM = New Timer
             TM.Interval = 500
             TM.Enabled = False
-            _bool = False
-            Call ReadRead()
+            Dragging = False
+            Call ReadInbox()
             Call DrawBT()
         End With
     End Sub
     Private Sub DrawBT()
         On Error Resume Next
-        e = Graphics.FromImage(Me.IBox.Image)
-        e.FillRectangle(New SolidBrush(Color.White), 0, 0, Me.IBox.Image.Width, Me.IBox.Image.Height)
+        g = Graphics.FromImage(Me.IBox.Image)
+        g.FillRectangle(New SolidBrush(Color.White), 0, 0, Me.IBox.Image.Width, Me.IBox.Image.Height)
         l = 4
         For _i = 0 To Mail.Length - 1
             If Mail(_i, 1) = 1 Then
-                FontSize = Fnt3
+                RowFont = Fnt3
             Else
-                FontSize = Fnt1
+                RowFont = Fnt1
             End If
-            e.DrawString(Mail(_i, 3), FontSize, C_Black, xx(17), l)
+            g.DrawString(Mail(_i, 3), RowFont, C_Black, xx(17), l)
             ' Rows start at 4 pixels and advance by y(17); M_MouseDown maps a click back to a row
             ' with the same numbers.
             l += y(17)
         Next
-        e.Dispose()
+        g.Dispose()
         Me.IBox.Invalidate()
     End Sub
     Private Sub DrawBT_Select(ByVal c As Color)
         On Error Resume Next
-        e = Graphics.FromImage(IBox.Image)
-        e.DrawRectangle(New Pen(c), 5, _row * y(17) - 1, IBox.Width - GUI.img(3).Width - 10, y(17) + 3)
-        e.Dispose()
+        g = Graphics.FromImage(IBox.Image)
+        g.DrawRectangle(New Pen(c), 5, _row * y(17) - 1, IBox.Width - GUI.img(3).Width - 10, y(17) + 3)
+        g.Dispose()
         Me.IBox.Invalidate()
     End Sub
-    Sub ReadRead()
+    Sub ReadInbox()
         On Error Resume Next
         Dim MS As StreamReader
         ' Only *.dat files in the inbox folder of the current account (GUI.index) are listed.
@@ -90,15 +90,15 @@ Class Inbox
     Private Sub M_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles IBox.DoubleClick
         On Error Resume Next
         GUI.myBaloon.Dispose()
-        ' Taken before the rename below, so MDQ keeps the ".unread" name of a message that was
+        ' Taken before the rename below, so OpenedMail keeps the ".unread" name of a message that was
         ' unread.
-        MDQ = Mail(_row, 0)
+        OpenedMail = Mail(_row, 0)
         Me.Parent.Parent.Text = "x,Application.ViewMail"
         Me.Parent.Parent.Parent.Focus()
         ' Marking read is only a rename. The list is then reread and redrawn so the row loses its
         ' bold font.
         File.Move(Mail(_row, 0), Mail(_row, 0).Replace(".unread", ".read"))
-        Call ReadRead()
+        Call ReadInbox()
         Call DrawBT()
     End Sub
     Private Sub M_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ibox.MouseDown
@@ -112,16 +112,16 @@ Class Inbox
         ' row 0 and e.Y = 34 is row 1.
         _row = (e.Y - 4) \ y(17)
         Call DrawBT_Select(Color.Blue)
-        Dim _Y_ As Integer
+        Dim baloonTop As Integer
         GUI.myBaloon.Dispose()
         ' This empty balloon only supplies a height for placement before the real one is built.
         GUI.myBaloon = New Controls.Baloon1("", 2016)
-        _Y_ = e.Y - GUI.myBaloon.Height / 2.5 + (Location.Y - GUI.img(1).Height)
+        baloonTop = e.Y - GUI.myBaloon.Height / 2.5 + (Location.Y - GUI.img(1).Height)
         Dim d As Integer
         ' If the balloon would start above the top, it goes below the cursor and gets 2015 instead
         ' of 2016.
-        If _Y_ < 1 Then
-            _Y_ = e.Y + GUI.myBaloon.Height - 5
+        If baloonTop < 1 Then
+            baloonTop = e.Y + GUI.myBaloon.Height - 5
             d = 2015
         Else
             d = 2016
@@ -134,18 +134,17 @@ Class Inbox
         Else
             _X = ((Me.Parent.Parent.Width - GUI.myBaloon.Width) / 2)
         End If
-        GUI.myBaloon.Location = New Point(_X, _Y_)
+        GUI.myBaloon.Location = New Point(_X, baloonTop)
         GUI.myBaloon.BringToFront()
         ' IBox_MouseMove subtracts this offset from the cursor position so the grabbed point stays
         ' under the pointer.
-        _Y = e.Y + Me.Location.Y
+        DragOffsetY = e.Y + Me.Location.Y
     End Sub
     Private Function ReadAttachment(ByRef content As String) As String
         ' The +10 skips the 9 characters of "filename=" and the opening quote, and the length
         ' drops the closing quote: filename="a.txt" gives a.txt.
         Dim start As Integer = content.IndexOf("filename=") + 10
-        Dim attachment As String = content.Substring(start, content.Length - start - 1)
-        Return attachment
+        Return content.Substring(start, content.Length - start - 1)
     End Function
     Private Function ReadBoundary(ByRef content As String) As String
         Dim start As Integer = content.IndexOf("boundary=") + 10
@@ -171,10 +170,10 @@ o:
         cut1 = f
     End Function
     Private Sub IBox_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ibox.MouseMove
-        If _bool Then IBox.Location = New Point(IBox.Location.X, MousePosition.Y - _Y)
+        If Dragging Then IBox.Location = New Point(IBox.Location.X, MousePosition.Y - DragOffsetY)
     End Sub
     Private Sub IBox_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Ibox.MouseUp
-        _bool = False
+        Dragging = False
         TM.Enabled = False
     End Sub
     ''' <summary>
@@ -185,7 +184,7 @@ o:
         On Error Resume Next
         GUI.myBaloon.Dispose()
         Call DrawBT_Select(Color.White)
-        _bool = True
+        Dragging = True
         TM.Enabled = False
     End Sub
 End Class
@@ -264,16 +263,16 @@ End Class
 
 Class Accounts
     Inherits Control
-    Dim myarray As Integer, Font1Size As Font
+    Dim accountNumber As Integer, Font1Size As Font
     Dim drawBrush As New SolidBrush(Color.Black), memH As Integer
     Sub New(ByVal i As Integer)
-        myarray = i
+        accountNumber = i
         Me.Width = GUI.img(3).Width
         Me.Height = GUI.img(3).Height
         Font1Size = New Font("Arial", x(16), FontStyle.Bold)
     End Sub
-    Function GetArray() As String
-        Return myarray
+    Function GetAccountNumber() As String
+        Return accountNumber
     End Function
     Private Sub Accounts_DoubleClick(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.DoubleClick
         ' memH = 0 means expanded. The full height is kept here so a second double-click restores
@@ -290,12 +289,12 @@ Class Accounts
     Private Sub Accounts_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
         ' Hovering over an account switches GUI.index, which selects the inbox, outbox and config
         ' paths.
-        GUI.index = myarray
+        GUI.index = accountNumber
     End Sub
-    Private Sub Inbox_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
+    Private Sub Accounts_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
         On Error Resume Next
         e.Graphics.DrawImage(GUI.img(3), 0, 0)
         ' The account name is read from its .conf file on every paint.
-        e.Graphics.DrawString(ReadFromINI(HomeDir & "mail\account" & myarray & ".conf", "Name"), Font1Size, drawBrush, xx(16), y(16))
+        e.Graphics.DrawString(ReadFromINI(HomeDir & "mail\account" & accountNumber & ".conf", "Name"), Font1Size, drawBrush, xx(16), y(16))
     End Sub
 End Class
