@@ -14,7 +14,7 @@ Module CORE
     Public xx() As Integer
     Public yy() As Integer
 
-    Public INICache(0) As String
+    Public IniCache(0) As String
 
     Public FontSize(4) As Font
 
@@ -125,16 +125,16 @@ Module CORE
         Try
             ' The cache holds the file name in slot 0 and that file's lines from slot 1 on. A
             ' different file resets it to the name alone before reading.
-            If INICache(0) = sFile Then
-                For x = 1 To INICache.Length
+            If IniCache(0) = sFile Then
+                For x = 1 To IniCache.Length
 
-                    If INICache(x).Substring(0, INICache(x).IndexOf("=")) = Key Then
-                        Return INICache(x).Replace(Key & "=", "")
+                    If IniCache(x).Substring(0, IniCache(x).IndexOf("=")) = Key Then
+                        Return IniCache(x).Replace(Key & "=", "")
                     End If
                 Next
             Else
-                ReDim Preserve INICache(0)
-                INICache(0) = sFile
+                ReDim Preserve IniCache(0)
+                IniCache(0) = sFile
             End If
         Catch ex As Exception
         End Try
@@ -158,8 +158,8 @@ Module CORE
                 Catch ex As Exception
                 End Try
 
-                ReDim Preserve INICache(x)
-                INICache(x) = cadena
+                ReDim Preserve IniCache(x)
+                IniCache(x) = cadena
 
                 x = x + 1
             Loop
@@ -176,7 +176,7 @@ Module CORE
 
     ''' <summary>
     ''' Value holds "key=value" pairs joined by ":", such as "a=1:b=2". If Value is empty, the pairs
-    ''' pending in INIPairs are used.
+    ''' pending in IniValues are used.
     ''' </summary>
     Public Sub SaveToINI(ByVal File As String, Optional ByVal Value As String = "")
 
@@ -192,7 +192,7 @@ Module CORE
         Dim k As System.IO.StreamWriter
 
         If Value = "" Then
-            v = INIPairs.Split(":")
+            v = IniValues.Split(":")
         Else
             v = Value.Split(":")
         End If
@@ -240,12 +240,12 @@ Module CORE
         End If
 
         ' Clears the pending pairs so the next call does not write them again.
-        INIPairs = ""
+        IniValues = ""
         ' Empties ReadFromINI's cache, so it reads the saved lines.
-        ReDim INICache(0)
+        ReDim IniCache(0)
 
     End Sub
-    Public INIPairs As String
+    Public IniValues As String
 
     Public Function RandomString(ByVal size As Integer, ByVal lowerCase As Boolean) As String
 

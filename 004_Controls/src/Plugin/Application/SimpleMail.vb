@@ -123,8 +123,8 @@ Public Class Wizard1
             ElseIf CTAB = 3 Then
                 If Provider = "Gmail" Then
                     Add_Account(ACC)
-                    INIPairs = "Name=Gmail:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
-                    INIPairs = INIPairs & ":POPServer=pop.gmail.com:POPPort=995:POPSSL=1:SMTPServer=smtp.gmail.com:SMTPPort=465:SMTPSSL=1"
+                    IniValues = "Name=Gmail:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
+                    IniValues = IniValues & ":POPServer=pop.gmail.com:POPPort=995:POPSSL=1:SMTPServer=smtp.gmail.com:SMTPPort=465:SMTPSSL=1"
                     SaveToINI(HomeDir & "mail\account" & ACC & ".conf", "")
                     If API.parent = True Then
                         Me.Parent.Parent.Dispose()
@@ -133,8 +133,8 @@ Public Class Wizard1
                     Me.Parent.Dispose()
                 ElseIf Provider = "Ryerson" Then
                     Add_Account(ACC)
-                    INIPairs = "Name=Ryerson:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
-                    INIPairs = INIPairs & ":POPServer=mail.ryerson.ca:POPPort=995:POPSSL=1:SMTPServer=mail.ryerson.ca:SMTPPort=465:SMTPSSL=1"
+                    IniValues = "Name=Ryerson:POPUsername=" & TextBox1.Text & ":POPPassword=" & TextBox2.Text & ":SMTPUsername=" & TextBox1.Text & ":SMTPPassword=" & TextBox2.Text
+                    IniValues = IniValues & ":POPServer=mail.ryerson.ca:POPPort=995:POPSSL=1:SMTPServer=mail.ryerson.ca:SMTPPort=465:SMTPSSL=1"
                     SaveToINI(HomeDir & "mail\account" & ACC & ".conf", "")
                     RefreshAccounts()
                     If API.parent = True Then
@@ -144,22 +144,22 @@ Public Class Wizard1
                 End If
             ElseIf CTAB = 5 Then
                 Add_Account(ACC)
-                INIPairs = "POPServer=" & TextBox1.Text & ":SMTPServer=" & TextBox2.Text & ":POPUsername=" & TextBox3.Text & ":POPPassword=" & TextBox4.Text & ":SMTPUsername=" & TextBox5.Text & ":SMTPPassword=" & TextBox6.Text
+                IniValues = "POPServer=" & TextBox1.Text & ":SMTPServer=" & TextBox2.Text & ":POPUsername=" & TextBox3.Text & ":POPPassword=" & TextBox4.Text & ":SMTPUsername=" & TextBox5.Text & ":SMTPPassword=" & TextBox6.Text
 
                 If ChkBox1.CheckState = CheckState.Checked Then
-                    INIPairs = INIPairs & ":POPPort=995"
-                    INIPairs = INIPairs & ":POPSSL=1"
+                    IniValues = IniValues & ":POPPort=995"
+                    IniValues = IniValues & ":POPSSL=1"
                 Else
-                    INIPairs = INIPairs & ":POPPort=110"
-                    INIPairs = INIPairs & ":POPSSL=0"
+                    IniValues = IniValues & ":POPPort=110"
+                    IniValues = IniValues & ":POPSSL=0"
                 End If
 
                 If ChkBox2.CheckState = CheckState.Checked Then
-                    INIPairs = INIPairs & ":SMTPPort=465"
-                    INIPairs = INIPairs & ":SMTPSSL=1"
+                    IniValues = IniValues & ":SMTPPort=465"
+                    IniValues = IniValues & ":SMTPSSL=1"
                 Else
-                    INIPairs = INIPairs & ":SMTPPort=25"
-                    INIPairs = INIPairs & ":SMTPSSL=0"
+                    IniValues = IniValues & ":SMTPPort=25"
+                    IniValues = IniValues & ":SMTPSSL=0"
                 End If
 
                 SaveToINI(HomeDir & "mail\account" & ACC & ".conf", "")
