@@ -211,8 +211,9 @@ namespace SimpleOS
             DirectoryInfo d = new DirectoryInfo(apppath+"splash\\");
             
             int i = 0;
-            string[] myFiles = new string[d.GetFiles().Length];
-            foreach (FileInfo fi in d.GetFiles())
+            FileInfo[] splashFiles = d.GetFiles();
+            string[] myFiles = new string[splashFiles.Length];
+            foreach (FileInfo fi in splashFiles)
             {
                myFiles[i]=fi.Name;
                 i++;
